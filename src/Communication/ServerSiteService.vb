@@ -1,0 +1,132 @@
+Imports Expand.Communication.Services
+Imports Expand.Core.Setting
+Imports Expand.Data
+Imports Expand.Data.Db
+
+Namespace Communication
+''' <summary>
+''' One per site: it hosts the WCF BmsService, owns the site's database layer and sends logs out
+''' through LogMessage.
+''' </summary>
+Public Class ServerSiteService
+    Inherits System.MarshalByRefObject
+    Implements IDisposable
+
+    Public Delegate Sub LogMessageEventHandler(ByVal sender As Object, ByVal message As LogMessage)
+    Public Event LogMessage As LogMessageEventHandler
+    Private fBmsService As ServerSiteServiceWcfHost(Of BmsService, IBmsService)
+    Private fOwinService As ServerSiteServiceOwinServer
+
+    Public ReadOnly Property BmsService As ServerSiteServiceWcfHost(Of BmsService, IBmsService)
+        Get
+            Return fBmsService
+        End Get
+    End Property
+
+    Public ReadOnly Property OwinService As ServerSiteServiceOwinServer
+        Get
+            Return fOwinService
+        End Get
+    End Property
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Dispose(True)
+        System.GC.SuppressFinalize(Me)
+    End Sub
+
+    ''' <summary>
+    ''' Only the OWIN server is disposed here, and any error from it is swallowed.
+    ''' </summary>
+    Protected Overridable Sub Dispose(disposing As Boolean)
+        If disposing Then
+
+            Try
+                Me.OwinService.Dispose()
+            Catch ex As Exception
+
+            End Try
+
+        End If
+    End Sub
+    Private fSite As ServerSite
+    Public ReadOnly Property Site() As ServerSite
+        Get
+            Return fSite
+        End Get
+    End Property
+    Public Sub New(ByVal site As ServerSite)
+        fSite = site
+    End Sub
+    Public ReadOnly Property Datastore() As DevExpress.Xpo.DB.IDataStore
+        Get
+            Return DbLayer.Datastore
+        End Get
+    End Property
+    Private _dbLayer As DbLayer
+
+    ''' <summary>
+    ''' Lazy: the first read creates the layer.
+    ''' </summary>
+    Public ReadOnly Property DbLayer() As DbLayer
+        Get
+            InitialiseDbLayer()
+            Return _dbLayer
+        End Get
+    End Property
+
+    Private Sub InitialiseDbLayer()
+
+        If _dbLayer Is Nothing Then
+            ' The connection string is read once, so later setting changes don't reach an existing
+            ' layer.
+            _dbLayer = New DbLayer(GetSetting().ConnectionString, True, False)
+            ' From here on, sessions made through DataModule.OnCreateSession come from this layer.
+            DataModule.OnCreateSession = Function(a) _dbLayer.GetSession()
+        End If
+    End Sub
+    Private IsInitiated As Boolean
+    Private Sub Initiate()
+        InitialiseDbLayer()
+        fBmsService = New ServerSiteServiceWcfHost(Of BmsService, IBmsService)(New BmsService(Me))
+        IsInitiated = True
+    End Sub
+    Public Sub Start()
+
+        ' Initiate runs once, and later Start calls reuse the same WCF host.
+        If Not IsInitiated Then Me.Initiate()
+
+        Me.BmsService.Open()
+
+    End Sub
+    Public Sub [Stop]()
+    End Sub
+    Public Sub Abort()
+    End Sub
+    Public Function GetSetting() As IServerSiteSetting
+        Return Me.Site.GetSetting
+    End Function
+
+    Private SiteGuid As Guid
+    Public Sub SetGuid(guid As Guid)
+        Me.SiteGuid = guid
+    End Sub
+
+    Public Sub LogInfo(service As String, message As String)
+        RaiseEvent LogMessage(Me, New LogMessage(Expand.Communication.LogMessage.LogType.Info, $"({service}) {message}"))
+    End Sub
+
+    Public Sub LogError(service As String, message As String, ex As Exception)
+        RaiseEvent LogMessage(Me, New LogMessage(Expand.Communication.LogMessage.LogType.Error, $"({service}) {message} - {ex?.Message}", ex))
+    End Sub
+
+
+    ''' <summary>
+    ''' Always reports Closed whatever state the hosts are in.
+    ''' </summary>
+    Public ReadOnly Property State() As ServiceModel.CommunicationState
+        Get
+            Return ServiceModel.CommunicationState.Closed
+        End Get
+    End Property
+End Class
+End Namespace

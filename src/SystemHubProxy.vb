@@ -1,0 +1,9 @@
+Imports Microsoft.AspNet.SignalR.Client
+
+Public Class SystemHubProxy
+
+End Class
+
+Public Class HubProxyBase
+
+End Class
