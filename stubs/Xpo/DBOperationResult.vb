@@ -1,0 +1,70 @@
+' Stand-in for DevExpress XPO (not served by any registry): OperationResult, the envelope the WCF
+' service contracts of src return (ILicenseService, IVersionService, IServerSiteActions,
+' ISerializableObjectLayerService), and the client helper that calls a channel through it.
+' Written from the callers (ExpandClientBase.vb, SerializableObjectLayerServiceClient2.vb).
+Imports System.ServiceModel
+
+Namespace DevExpress.Xpo.DB
+
+    ''' <summary>The result of a service call, or the error it ended with.</summary>
+    <Serializable>
+    Public Class OperationResult(Of T)
+        Public Property Result As T
+        ''' <summary>Nothing when the call succeeded.</summary>
+        Public Property ErrorMessage As String
+        ''' <summary>Type name of the exception on the service side, when the call failed.</summary>
+        Public Property ErrorType As String
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(result As T)
+            Me.Result = result
+        End Sub
+
+        Public Sub New(ex As Exception)
+            ErrorMessage = ex.Message
+            ErrorType = ex.GetType().FullName
+        End Sub
+
+        Public ReadOnly Property HasError As Boolean
+            Get
+                Return ErrorMessage IsNot Nothing
+            End Get
+        End Property
+
+        ''' <summary>Returns Result, or throws the error the service reported.</summary>
+        Public Function HandleError() As T
+            If HasError Then Throw New FaultException(ErrorMessage)
+            Return Result
+        End Function
+    End Class
+
+    Public Delegate Function OperationResultChannelPredicate(Of T)() As OperationResult(Of T)
+
+    Public Class OperationResult
+
+        ''' <summary>
+        ''' Runs the predicate (a call on the channel). When the call fails with a communication error
+        ''' the channel is aborted and set to Nothing (so the caller makes a new one) and the error is
+        ''' returned as the result's error.
+        ''' </summary>
+        Public Shared Function ExecuteClient(Of R, TChannel)(predicate As OperationResultChannelPredicate(Of R), ByRef channel As TChannel) As OperationResult(Of R)
+            Try
+                Return predicate()
+            Catch ex As CommunicationException
+                Dim co = TryCast(channel, ICommunicationObject)
+                If co IsNot Nothing Then co.Abort()
+                channel = Nothing
+                Return New OperationResult(Of R)(ex)
+            Catch ex As TimeoutException
+                Dim co = TryCast(channel, ICommunicationObject)
+                If co IsNot Nothing Then co.Abort()
+                channel = Nothing
+                Return New OperationResult(Of R)(ex)
+            End Try
+        End Function
+
+    End Class
+
+End Namespace
