@@ -460,7 +460,7 @@ Namespace Communication.Services
             Return CreateCurrentUserSession()
         End Function
 
-        Public Function CreateSession(ByVal UserId As Integer) As ExpandSession
+        Public Function CreateSession(ByVal UserId As Integer) As ExpandSession Implements ISessionCreator.CreateSession
             Return New ExpandSession(UserId, DataLayer)
         End Function
 
@@ -938,7 +938,7 @@ Namespace Communication.Services
                                                                 End If
                                                                 Try
                                                                     eInvoice.ImportInProgress = False
-                                                                    eInvoice.ImportSucceeded = True
+                                                                    eInvoice.ImportSucceeded = t.Exception Is Nothing
                                                                     eInvoice.ReleaseLock()
                                                                     uow.CommitChanges()
                                                                     uow.Dispose()

@@ -211,10 +211,10 @@ Public Class CoreService
         Return CreateBmsSystemSession()
     End Function
 
-    Public Function CreateBmsSystemSession() As ExpandSession Implements ISessionCreator.CreateBmsSystemSession
+    Public Function CreateBmsSystemSession() As ExpandSession
         Return New ExpandSession(-1, Me.DataLayer)
     End Function
-    Public Function CreateCurrentUserSession() As ExpandSession Implements ISessionCreator.CreateCurrentUserSession
+    Public Function CreateCurrentUserSession() As ExpandSession
 
         If GetIdentity.UserId > 0 Then
             Return New ExpandSession(GetIdentity.UserId, Me.DataLayer)
@@ -578,7 +578,7 @@ Public Class CoreService
                                                     End If
                                                     Try
                                                         invoice.ImportInProgress = False
-                                                        invoice.ImportSucceeded = True
+                                                        invoice.ImportSucceeded = t.Exception Is Nothing
                                                         invoice.ReleaseLock()
                                                         session.CommitChanges()
                                                         session.Dispose()
