@@ -57,7 +57,7 @@ Public Class AttachmentFileInfo
         End Set
     End Property
 
-    Public Property FileName As String Implements Expand.Core.IFileInfo.FileName
+    Public Property FileName As String
         Get
             Return fFileName
         End Get
@@ -66,7 +66,7 @@ Public Class AttachmentFileInfo
         End Set
     End Property
 
-    Public Property Extension As String Implements Expand.Core.IFileInfo.Extension
+    Public Property Extension As String
         Get
             Return fExtension
         End Get
