@@ -1,0 +1,30 @@
+Namespace Security
+    ''' <summary>
+    ''' One thing the security system guards, e.g. SecuritySystem.Structure.User.Admin. The item
+    ''' holds the rule that decides which users it allows.
+    ''' </summary>
+    Public Class SecurityItem
+
+        Private ReadOnly fRule As Func(Of UserSecurityInfo, Boolean)
+
+        Public ReadOnly Property Name As String
+
+        Public Sub New(Name As String, Rule As Func(Of UserSecurityInfo, Boolean))
+            Me.Name = Name
+            fRule = Rule
+        End Sub
+
+        ''' <summary>
+        ''' True when the user is allowed this item. Nothing (an unknown user) is allowed nothing.
+        ''' </summary>
+        Public Function Allowed(User As UserSecurityInfo) As Boolean
+            If User Is Nothing Then Return False
+            Return fRule(User)
+        End Function
+
+        Public Overrides Function ToString() As String
+            Return Name
+        End Function
+
+    End Class
+End Namespace
