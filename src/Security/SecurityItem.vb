@@ -22,6 +22,13 @@ Namespace Security
             Return fRule(User)
         End Function
 
+        ''' <summary>
+        ''' The item's value for the user: 1 when the item allows the user, otherwise 0.
+        ''' </summary>
+        Public Function Value(User As UserSecurityInfo) As Integer
+            Return If(Allowed(User), 1, 0)
+        End Function
+
         Public Overrides Function ToString() As String
             Return Name
         End Function

@@ -11,7 +11,7 @@ Namespace Validation
             If String.IsNullOrWhiteSpace(Value) Then Return False
             Try
                 Dim fAddress As New MailAddress(Value.Trim)
-                Return fAddress.Address = Value.Trim AndAlso fAddress.Host.Length > 0
+                Return fAddress.Address = Value.Trim
             Catch ex As FormatException
                 Return False
             End Try
