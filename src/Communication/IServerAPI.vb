@@ -11,6 +11,7 @@ Namespace Communication
     ''' </summary>
     <ServiceContract(ProtectionLevel:=ProtectionLevel.None)> _
     Public Interface IServerAPI
+        Inherits IDisposable
 
         <OperationContract()>
         Function StopAll() As Boolean
@@ -29,6 +30,8 @@ Namespace Communication
         ''' </summary>
         <OperationContract(IsOneWay:=True)>
         Sub LogError(Message As String, ex As Exception)
+        <OperationContract(IsOneWay:=True)>
+        Sub LogInfo(Message As String)
         <OperationContract()>
         Function GetServerSiteStatusAll() As List(Of ServerSiteStatus)
         <OperationContract()>

@@ -144,7 +144,7 @@ Public Class LocalServerStatus
     ''' <summary>
     ''' Not part of IServerAPI, so callers holding only the interface cannot reach it.
     ''' </summary>
-    Public Sub LogInfo(Message As String)
+    Public Sub LogInfo(Message As String) Implements IServerAPI.LogInfo
         Using chan = CreateChannel()
             chan.LogInfo(Message)
         End Using

@@ -115,7 +115,7 @@ Public MustInherit Class RemoteObjectBase(Of T As {Class, IBaseService, IDisposa
         fBinding = BindingHelper.CreateNetHttpBinding(RemoteHostSetting, RemoteHostSetting)
         fEndpoint = New EndpointAddress(
             New Uri($"https://{RemoteHostSetting.LiteHttp.Address}:{RemoteHostSetting.LiteHttp.Port}/expand/{RemoteHostSetting.DbCode}/x/{GetType(T).Name}"),
-            New DnsEndpointIdentity(RemoteHostSetting.Certificate.GetCertificate.GetNameInfo(Security.Cryptography.X509Certificates.X509NameType.DnsName, False)))
+            New DnsEndpointIdentity(RemoteHostSetting.Certificate.GetCertificate.GetNameInfo(System.Security.Cryptography.X509Certificates.X509NameType.DnsName, False)))
         Dim tmp As ChannelFactory(Of T) = New ChannelFactory(Of T)(fBinding, fEndpoint)
         For Each op In tmp.Endpoint.Contract.Operations
             Dim OperationSerializerBehavior = op.Behaviors.Find(Of DataContractSerializerOperationBehavior)()
@@ -131,9 +131,9 @@ Public MustInherit Class RemoteObjectBase(Of T As {Class, IBaseService, IDisposa
         tmp.Credentials.UserName.Password = Credentials.Password
         ' The same configured certificate serves as the client certificate and as the default
         ' service certificate. The server certificate is checked by CustomCertificateValidator.
-        tmp.Credentials.ClientCertificate.Certificate = New Security.Cryptography.X509Certificates.X509Certificate2(Convert.FromBase64String(fRemoteHostSetting.Certificate.Data), fRemoteHostSetting.Certificate.PlainPassword)
-        tmp.Credentials.ServiceCertificate.DefaultCertificate = New Security.Cryptography.X509Certificates.X509Certificate2(Convert.FromBase64String(fRemoteHostSetting.Certificate.Data), fRemoteHostSetting.Certificate.PlainPassword)
-        tmp.Credentials.ServiceCertificate.Authentication.CertificateValidationMode = Security.X509CertificateValidationMode.Custom
+        tmp.Credentials.ClientCertificate.Certificate = New System.Security.Cryptography.X509Certificates.X509Certificate2(Convert.FromBase64String(fRemoteHostSetting.Certificate.Data), fRemoteHostSetting.Certificate.PlainPassword)
+        tmp.Credentials.ServiceCertificate.DefaultCertificate = New System.Security.Cryptography.X509Certificates.X509Certificate2(Convert.FromBase64String(fRemoteHostSetting.Certificate.Data), fRemoteHostSetting.Certificate.PlainPassword)
+        tmp.Credentials.ServiceCertificate.Authentication.CertificateValidationMode = ServiceModel.Security.X509CertificateValidationMode.Custom
         tmp.Credentials.ServiceCertificate.Authentication.CustomCertificateValidator = New CustomCertificateValidator()
         ' The new factory is swapped in before the old one is closed. Errors from closing the old
         ' one are ignored.

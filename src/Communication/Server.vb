@@ -65,7 +65,7 @@ Public Class Server
         RaiseLogError(Message, ex, "ApiLogError")
     End Sub
 
-    Public Sub ApiLogInfo(ByVal Message As String)
+    Public Sub ApiLogInfo(ByVal Message As String) Implements IServerAPI.LogInfo
         RaiseLogInfo(Message)
     End Sub
 
@@ -302,6 +302,11 @@ Public Class Server
 
     Public Function UpdateVersionsFromExpandCentral() As Boolean Implements IServerAPI.UpdateVersionsFromExpandCentral
     End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        StopAll()
+        StatusServer.Close()
+    End Sub
 
     Private Sub GetVersionInfo()
 

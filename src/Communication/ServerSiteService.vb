@@ -82,12 +82,14 @@ Public Class ServerSiteService
             _dbLayer = New DbLayer(GetSetting().ConnectionString, True, False)
             ' From here on, sessions made through DataModule.OnCreateSession come from this layer.
             DataModule.OnCreateSession = Function(a) _dbLayer.GetSession()
+            DataModule.OnGetSiteSetting = AddressOf fSite.GetSetting
         End If
     End Sub
     Private IsInitiated As Boolean
     Private Sub Initiate()
         InitialiseDbLayer()
         fBmsService = New ServerSiteServiceWcfHost(Of BmsService, IBmsService)(New BmsService(Me))
+        fOwinService = New ServerSiteServiceOwinServer(Me)
         IsInitiated = True
     End Sub
     Public Sub Start()
@@ -96,11 +98,16 @@ Public Class ServerSiteService
         If Not IsInitiated Then Me.Initiate()
 
         Me.BmsService.Open()
+        Me.OwinService.Start()
 
     End Sub
     Public Sub [Stop]()
+        If Me.OwinService?.State = ServiceModel.CommunicationState.Opened Then Me.OwinService.Stop()
+        Me.BmsService?.Close()
     End Sub
     Public Sub Abort()
+        If Me.OwinService?.State = ServiceModel.CommunicationState.Opened Then Me.OwinService.Stop()
+        Me.BmsService?.Abort()
     End Sub
     Public Function GetSetting() As IServerSiteSetting
         Return Me.Site.GetSetting

@@ -1309,7 +1309,7 @@ Namespace Communication.Services
         Protected Overridable Sub Dispose(disposing As Boolean)
             disposedValue = True
         End Sub
-        Public Sub Dispose()
+        Public Sub Dispose() Implements IDisposable.Dispose
             Dispose(True)
         End Sub
 

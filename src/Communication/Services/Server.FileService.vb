@@ -27,7 +27,7 @@ Namespace Communication.Services
         End Sub
 
 
-        Public Function UploadFileBegin() As System.Guid Implements Services.IFileService.UploadFileBegin
+        Public Function UploadFileBegin() As System.Guid Implements IFileService.UploadFileBegin
             Try
                 Dim token As System.Guid = Guid.NewGuid
                 If File.Exists(Path.Combine(GetTempFilePath(token))) Then
@@ -41,7 +41,7 @@ Namespace Communication.Services
             End Try
         End Function
 
-        Public Function UploadFileChunk(uploadToken As System.Guid, offset As Long, upload As Byte()) As Boolean Implements Services.IFileService.UploadFileChunk
+        Public Function UploadFileChunk(uploadToken As System.Guid, offset As Long, upload As Byte()) As Boolean Implements IFileService.UploadFileChunk
             Try
                 Using fs As New FileStream(GetTempFilePath(uploadToken), FileMode.OpenOrCreate, FileAccess.Write)
                     Dim buffer As Byte() = upload
@@ -55,7 +55,7 @@ Namespace Communication.Services
                 Throw ServerError("UploadFileChunk", ex)
             End Try
         End Function
-        Public Function UploadFileEnd(uploadToken As System.Guid, relativeStoragePath As String, fileMD5Hash As String) As Boolean Implements Services.IFileService.UploadFileEnd
+        Public Function UploadFileEnd(uploadToken As System.Guid, relativeStoragePath As String, fileMD5Hash As String) As Boolean Implements IFileService.UploadFileEnd
             Try
                 If File.Exists(GetTempFilePath(uploadToken)) Then
                     If fileMD5Hash = New FileInfo(GetTempFilePath(uploadToken)).ToMD5Hash Then
@@ -76,7 +76,7 @@ Namespace Communication.Services
                 Throw ServerError("UploadFileEnd", ex)
             End Try
         End Function
-        Public Sub UploadFileCancel(uploadToken As System.Guid) Implements Services.IFileService.UploadFileCancel
+        Public Sub UploadFileCancel(uploadToken As System.Guid) Implements IFileService.UploadFileCancel
             Try
                 File.Delete(GetTempFilePath(uploadToken))
             Catch ex As Exception
@@ -88,7 +88,7 @@ Namespace Communication.Services
             Return Path.Combine(ServiceHost.TempPath, uploadToken.ToString & ".tmp")
         End Function
 
-        Public Function GetFilePath(relativeStoragePath As String) As String Implements Services.IFileService.GetFilePath
+        Public Function GetFilePath(relativeStoragePath As String) As String Implements IFileService.GetFilePath
             Try
                 Dim storageRoot As String = ServiceHost.GetSetting.DataStoragePath
                 Dim directoryPath As String = Path.Combine(storageRoot, Path.GetDirectoryName(relativeStoragePath))
@@ -111,7 +111,7 @@ Namespace Communication.Services
                 full.StartsWith(root & Path.DirectorySeparatorChar, StringComparison.OrdinalIgnoreCase)
         End Function
 
-        Public Function DownloadFileBegin(storageRelativePath As String) As Services.DownloadFileInfo Implements Services.IFileService.DownloadFileBegin
+        Public Function DownloadFileBegin(storageRelativePath As String) As DownloadFileInfo Implements IFileService.DownloadFileBegin
             Try
                 Dim token As Guid = Guid.NewGuid
                 Dim infileName As String = GetFilePath(storageRelativePath)
@@ -145,7 +145,7 @@ Namespace Communication.Services
             End Try
         End Function
 
-        Public Function DownloadFileChunk(relativeStoragePath As String, offset As Long, bufferSize As Integer) As Byte() Implements Services.IFileService.DownloadFileChunk
+        Public Function DownloadFileChunk(relativeStoragePath As String, offset As Long, bufferSize As Integer) As Byte() Implements IFileService.DownloadFileChunk
             Try
                 Using fs As New FileStream(GetFilePath(relativeStoragePath), FileMode.Open, FileAccess.Read, FileShare.Read)
                     Dim buffer As Byte() = New Byte(bufferSize * 1024 - 1) {}
@@ -165,7 +165,7 @@ Namespace Communication.Services
                 Throw ServerError("DownloadFileChunk", ex)
             End Try
         End Function
-        Public Function DownloadFileEnd(downloadToken As Guid) As Boolean Implements Services.IFileService.DownloadFileEnd
+        Public Function DownloadFileEnd(downloadToken As Guid) As Boolean Implements IFileService.DownloadFileEnd
             Try
                 If (File.Exists(GetTempFilePath(downloadToken))) Then
                     File.Delete(GetTempFilePath(downloadToken))
@@ -176,7 +176,7 @@ Namespace Communication.Services
                 Throw ServerError("DownloadFileEnd", ex)
             End Try
         End Function
-        Public Function CopyFile(fromStorageRelativePath As String, toStorageRelativePath As String) As Boolean Implements Services.IFileService.CopyFile
+        Public Function CopyFile(fromStorageRelativePath As String, toStorageRelativePath As String) As Boolean Implements IFileService.CopyFile
             Try
                 If File.Exists(GetFilePath(fromStorageRelativePath)) Then
                     File.Copy(GetFilePath(fromStorageRelativePath), GetFilePath(toStorageRelativePath))
@@ -190,7 +190,7 @@ Namespace Communication.Services
                 End Try
             End Try
         End Function
-        Public Function DeleteFile(storageRelativePath As String) As Boolean Implements Services.IFileService.DeleteFile
+        Public Function DeleteFile(storageRelativePath As String) As Boolean Implements IFileService.DeleteFile
             Try
                 If File.Exists(GetFilePath(storageRelativePath)) Then File.Delete(GetFilePath(storageRelativePath))
                 Return True
@@ -202,7 +202,7 @@ Namespace Communication.Services
                 End Try
             End Try
         End Function
-        Public Function FileList(storageRelativePath As String) As Services.FolderFileInfo() Implements Services.IFileService.FileList
+        Public Function FileList(storageRelativePath As String) As FolderFileInfo() Implements IFileService.FileList
             Try
                 Dim list As New List(Of FolderFileInfo)
                 If Directory.Exists(GetFilePath(storageRelativePath)) Then
@@ -229,7 +229,7 @@ Namespace Communication.Services
                 End Try
             End Try
         End Function
-        Public Function GetFileInfo(storageRelativePath As String) As Services.FolderFileInfo Implements Services.IFileService.GetFileInfo
+        Public Function GetFileInfo(storageRelativePath As String) As FolderFileInfo Implements IFileService.GetFileInfo
             Try
                 If File.Exists(GetFilePath(storageRelativePath)) Then
                     Dim info As New FileInfo(GetFilePath(storageRelativePath))
@@ -251,7 +251,7 @@ Namespace Communication.Services
 
             End Try
         End Function
-        Public Function FileExists(storageRelativePath As String) As Boolean Implements Services.IFileService.FileExists
+        Public Function FileExists(storageRelativePath As String) As Boolean Implements IFileService.FileExists
             Try
                 Return File.Exists(GetFilePath(storageRelativePath))
             Catch ex As Exception
