@@ -15,40 +15,38 @@ Namespace Data
         ''' <summary>
         ''' Checks that the user exists and is active, that the password matches, and that the
         ''' computer (hardware key) is registered, authorised and not denied; then records the
-        ''' client's session (one UserSession per user, computer and Windows session).
+        ''' user's session (one UserSession per user, its GUID kept while the user stays signed in).
         ''' </summary>
         Public Shared Function AuthenticateUser(uow As UnitOfWork, username As String, password As String, hardwareKey As String, sessionId As Integer) As AuthenticateUserResult
-            Dim user As User = uow.FindObject(Of User)(New BinaryOperator(New FunctionOperator(FunctionOperatorType.Lower, User.Fields.Username), New OperandValue(If(username, String.Empty).ToLower()), BinaryOperatorType.Equal))
-            If user Is Nothing OrElse Not Global.Expand.Security.Authentication.AuthenticationModule.ValidateUserPassword(user, password) Then
+            Dim usr As User = uow.FindObject(Of User)(New BinaryOperator(New FunctionOperator(FunctionOperatorType.Lower, User.Fields.Username), New OperandValue(If(username, String.Empty).ToLower()), BinaryOperatorType.Equal))
+            If usr Is Nothing OrElse Not Global.Expand.Security.Authentication.AuthenticationModule.ValidateUserPassword(usr, password) Then
                 Return New AuthenticateUserResult(StatusEnum.AuthFailure)
             End If
-            If user.Inactive Then Return New AuthenticateUserResult(StatusEnum.UserInactive)
+            If usr.Inactive Then Return New AuthenticateUserResult(StatusEnum.UserInactive)
 
-            Dim hardware As UserHardware = uow.FindObject(Of UserHardware)(UserHardware.Fields.HardwareKey = hardwareKey)
-            If hardware Is Nothing Then Return New AuthenticateUserResult(StatusEnum.NotRegistered)
-            If hardware.IsAccessDenied Then Return New AuthenticateUserResult(StatusEnum.HardwareDenied)
-            If Not hardware.IsAuthorised Then Return New AuthenticateUserResult(StatusEnum.HardwareNotAuthorised)
+            Dim hw As UserHardware = uow.FindObject(Of UserHardware)(UserHardware.Fields.HardwareKey = hardwareKey)
+            If hw Is Nothing Then Return New AuthenticateUserResult(StatusEnum.NotRegistered)
+            If hw.IsAccessDenied Then Return New AuthenticateUserResult(StatusEnum.HardwareDenied)
+            If Not hw.IsAuthorised Then Return New AuthenticateUserResult(StatusEnum.HardwareNotAuthorised)
 
-            Dim session As UserSession = uow.FindObject(Of UserSession)(SessionCriteria(user.ID, hardwareKey, sessionId))
-            If session Is Nothing Then
-                session = New UserSession(uow)
-                session.GUID = Guid.NewGuid()
-                session.UserId = user.ID
-                session.HardwareKey = hardwareKey
-                session.WindowsSessionId = sessionId
+            Dim sess As UserSession = uow.FindObject(Of UserSession)(UserSession.Fields.UserId = usr.ID)
+            If sess Is Nothing Then
+                sess = New UserSession(uow)
+                sess.GUID = Guid.NewGuid()
+                sess.UserId = usr.ID
             End If
-            session.Username = user.Username
+            sess.Username = usr.Username
             uow.CommitChanges()
             Return New AuthenticateUserResult(StatusEnum.Success)
         End Function
 
         ''' <summary>
-        ''' Removes the client's recorded session(s).
+        ''' Removes the user's recorded session: the user has signed out.
         ''' </summary>
         Public Shared Function DisconnectUser(uow As UnitOfWork, userId As Integer, hardwareKey As String, sessionId As Integer) As AuthenticateUserResult
-            Dim sessions As New XPCollection(Of UserSession)(uow, SessionCriteria(userId, hardwareKey, sessionId))
-            For Each session In sessions.ToList()
-                session.Delete()
+            Dim sessions As New XPCollection(Of UserSession)(uow, UserSession.Fields.UserId = userId)
+            For Each sess In sessions.ToList()
+                sess.Delete()
             Next
             uow.CommitChanges()
             Return New AuthenticateUserResult(StatusEnum.Success)
@@ -62,20 +60,12 @@ Namespace Data
         End Function
 
         ''' <summary>
-        ''' Active users, and the users and sessions signed in now.
+        ''' Active users, and the users signed in now.
         ''' </summary>
         Public Shared Function GetUserUsage(uow As UnitOfWork) As UserUsageInfo
-            Dim sessions = New XPCollection(Of UserSession)(uow, Nothing).ToList()
             Return New UserUsageInfo With {
                 .ActiveUsers = New XPCollection(Of User)(uow, User.Fields.Inactive = False).Count,
-                .ConnectedUsers = sessions.Select(Function(s) s.UserId).Distinct().Count(),
-                .ConnectedSessions = sessions.Count}
-        End Function
-
-        Private Shared Function SessionCriteria(userId As Integer, hardwareKey As String, sessionId As Integer) As CriteriaOperator
-            Return CriteriaOperator.And(
-                CriteriaOperator.And(UserSession.Fields.UserId = userId, UserSession.Fields.HardwareKey = hardwareKey),
-                UserSession.Fields.WindowsSessionId = sessionId)
+                .ConnectedUsers = New XPCollection(Of UserSession)(uow, Nothing).Select(Function(s) s.UserId).Distinct().Count()}
         End Function
 
     End Class

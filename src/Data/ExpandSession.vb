@@ -34,15 +34,6 @@ Namespace Data
         End Property
 
         ''' <summary>
-        ''' The data layer this session works on.
-        ''' </summary>
-        Public ReadOnly Property ExpandDataLayer As ThreadSafeDataLayer
-            Get
-                Return fDataLayer
-            End Get
-        End Property
-
-        ''' <summary>
         ''' When True the session disposes itself once its data layer is disposed (the client
         ''' disconnects).
         ''' </summary>

@@ -18,7 +18,7 @@ Namespace Data
         ''' <summary>
         ''' The site's settings (Setting.ToSettingInfo), filled in by the service per call.
         ''' </summary>
-        Public Property SettingInfo As Object
+        Public Property SettingInfo As SettingInfo
 
         Public Shared Function FromUser(user As User) As MainUserInfo
             Return New MainUserInfo With {

@@ -12,14 +12,9 @@ Namespace Data
         <DataMember>
         Public Property ActiveUsers As Integer
         ''' <summary>
-        ''' Distinct users with a recorded session (signed in).
+        ''' Users with a recorded session (signed in).
         ''' </summary>
         <DataMember>
         Public Property ConnectedUsers As Integer
-        ''' <summary>
-        ''' Recorded sessions (one per signed-in client).
-        ''' </summary>
-        <DataMember>
-        Public Property ConnectedSessions As Integer
     End Class
 End Namespace
