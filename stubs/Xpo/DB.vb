@@ -27,12 +27,15 @@
 ' - UpdateStatement(table, "N0"): Operands/Parameters as Insert (the columns to set), Condition on the row
 '   (QueryOperand(key, "N0") = value). DeleteStatement(table, "N0"): Condition.
 ' - Values: Boolean, Integer/Long/Short/Byte, enums (stored as their number), Decimal, Double/Single,
-'   String/Char, Date, Guid (stored as text), Byte(). Read back as the column's .NET type
+'   String/Char, Date, Guid (stored as text), Byte(). Statements that go over WCF (BmsClient) are read by
+'   the DataContractSerializer, which does not know the program's enum types: put an enum value into a
+'   statement as its number (Convert.ChangeType(v, [Enum].GetUnderlyingType(t))). Read back as the column's .NET type
 '   (QueryOperand.ColumnType, else the column of the node's DBTable, else SQLite's own type:
 '   Long/Double/String/Byte()). DBNull is returned as Nothing.
 ' - UpdateSchema: a missing table is created with all its columns, a missing column is added.
-'   A column that is IsIdentity (and the single primary key column) becomes
-'   INTEGER PRIMARY KEY AUTOINCREMENT.
+'   A column with IsIdentity becomes INTEGER PRIMARY KEY AUTOINCREMENT; otherwise the PrimaryKey
+'   columns form the primary key. Missing Indexes are created. Only with AutoCreateOption
+'   DatabaseAndSchema or SchemaOnly; otherwise nothing is changed.
 Imports System.Collections.Specialized
 Imports System.Text
 Imports DevExpress.Data.Filtering

@@ -418,28 +418,28 @@ Namespace DevExpress.Data.Filtering
             Me.Value = value
         End Sub
 
-        Public Shared Widening Operator CType(value As Boolean) As OperandValue
+        Public Shared Overloads Widening Operator CType(value As Boolean) As OperandValue
             Return New OperandValue(value)
         End Operator
-        Public Shared Widening Operator CType(value As Integer) As OperandValue
+        Public Shared Overloads Widening Operator CType(value As Integer) As OperandValue
             Return New OperandValue(value)
         End Operator
-        Public Shared Widening Operator CType(value As Long) As OperandValue
+        Public Shared Overloads Widening Operator CType(value As Long) As OperandValue
             Return New OperandValue(value)
         End Operator
-        Public Shared Widening Operator CType(value As String) As OperandValue
+        Public Shared Overloads Widening Operator CType(value As String) As OperandValue
             Return New OperandValue(value)
         End Operator
-        Public Shared Widening Operator CType(value As Guid) As OperandValue
+        Public Shared Overloads Widening Operator CType(value As Guid) As OperandValue
             Return New OperandValue(value)
         End Operator
-        Public Shared Widening Operator CType(value As Date) As OperandValue
+        Public Shared Overloads Widening Operator CType(value As Date) As OperandValue
             Return New OperandValue(value)
         End Operator
-        Public Shared Widening Operator CType(value As Decimal) As OperandValue
+        Public Shared Overloads Widening Operator CType(value As Decimal) As OperandValue
             Return New OperandValue(value)
         End Operator
-        Public Shared Widening Operator CType(value As Double) As OperandValue
+        Public Shared Overloads Widening Operator CType(value As Double) As OperandValue
             Return New OperandValue(value)
         End Operator
 
