@@ -1,0 +1,94 @@
+' Stand-in for DevExpress XPO (not served by any registry): IDataLayer and ThreadSafeDataLayer, written
+' from the callers in src (DatalayerHelper.GetDataLayer: New ThreadSafeDataLayer(store, assembly);
+' sessions and units of work take it; Dispose). The layer passes statements to its IDataStore one
+' call at a time and, on first use, creates the tables of the persistent classes of its assemblies
+' unless the store says the schema already exists.
+Imports System.Reflection
+Imports DevExpress.Xpo.DB
+Imports DevExpress.Xpo.Metadata
+
+Namespace DevExpress.Xpo
+
+    Public Interface IDataLayer
+        Inherits IDisposable
+        ReadOnly Property Dictionary As XPDictionary
+        ReadOnly Property ConnectionProvider As IDataStore
+        Function SelectData(ParamArray selects As SelectStatement()) As SelectedData
+        Function ModifyData(ParamArray dmlStatements As ModificationStatement()) As ModificationResult
+        Sub UpdateSchema()
+    End Interface
+
+    Public Class ThreadSafeDataLayer
+        Implements IDataLayer
+
+        Private ReadOnly fStore As IDataStore
+        Private ReadOnly fAssemblies As Assembly()
+        Private ReadOnly fDictionary As New XPDictionary()
+        Private ReadOnly fLock As New Object()
+        Private fSchemaChecked As Boolean
+
+        ''' <summary>A layer over store for the persistent classes of the assemblies.</summary>
+        Public Sub New(store As IDataStore, ParamArray assemblies As Assembly())
+            fStore = store
+            fAssemblies = If(assemblies, New Assembly() {})
+        End Sub
+
+        Public ReadOnly Property Dictionary As XPDictionary Implements IDataLayer.Dictionary
+            Get
+                Return fDictionary
+            End Get
+        End Property
+
+        ''' <summary>The store the layer works on.</summary>
+        Public ReadOnly Property ConnectionProvider As IDataStore Implements IDataLayer.ConnectionProvider
+            Get
+                Return fStore
+            End Get
+        End Property
+
+        Public ReadOnly Property IsDisposed As Boolean
+            Get
+                Return fDisposed
+            End Get
+        End Property
+        Private fDisposed As Boolean
+
+        ''' <summary>Creates the tables (and missing columns) of all persistent classes of the assemblies.</summary>
+        Public Sub UpdateSchema() Implements IDataLayer.UpdateSchema
+            Dim tables = fDictionary.GetClassInfos(fAssemblies).Select(Function(ci) ci.Table).ToArray()
+            SyncLock fLock
+                fSchemaChecked = True
+                fStore.UpdateSchema(False, tables)
+            End SyncLock
+        End Sub
+
+        Private Sub EnsureSchema()
+            If fSchemaChecked Then Return
+            SyncLock fLock
+                If fSchemaChecked Then Return
+                fSchemaChecked = True
+            End SyncLock
+            If fStore.AutoCreateOption <> AutoCreateOption.SchemaAlreadyExists Then UpdateSchema()
+        End Sub
+
+        Public Function SelectData(ParamArray selects As SelectStatement()) As SelectedData Implements IDataLayer.SelectData
+            EnsureSchema()
+            SyncLock fLock
+                Return fStore.SelectData(selects)
+            End SyncLock
+        End Function
+
+        Public Function ModifyData(ParamArray dmlStatements As ModificationStatement()) As ModificationResult Implements IDataLayer.ModifyData
+            EnsureSchema()
+            SyncLock fLock
+                Return fStore.ModifyData(dmlStatements)
+            End SyncLock
+        End Function
+
+        ''' <summary>Ends the layer; the store belongs to whoever made it and stays open.</summary>
+        Public Sub Dispose() Implements IDisposable.Dispose
+            fDisposed = True
+        End Sub
+    End Class
+
+End Namespace
