@@ -4,10 +4,9 @@
 ' binding element so that the bindings BindingHelper puts together are valid WCF bindings:
 '   LiteHttp(s)TransportBindingElement -> WCF's Http(s)TransportBindingElement;
 '   JsonRpcMessageEncodingBindingElement -> WCF's text encoding (no JSON-RPC);
-'   FiMessageEncodingBindingElement -> WCF's binary encoding (no Fast Infoset; the GZip profile turns on
-'     the binary encoding's GZip compression);
-'   ContentNegotiationBindingElement -> passes everything through to the element below it (the
-'     compression settings are kept, not acted on).
+'   FiMessageEncodingBindingElement -> WCF's binary encoding (no Fast Infoset);
+'   ContentNegotiationBindingElement -> passes everything through to the element below it.
+' Writer profile, vocabulary and compression settings are kept, not acted on.
 Imports System.ServiceModel.Channels
 Imports System.Xml
 
@@ -94,30 +93,17 @@ Namespace Noemax.WCFX.Channels
     Public Class FiMessageEncodingBindingElement
         Inherits WrappedMessageEncodingBindingElement
 
-        Private fWriterProfile As FastInfosetWriterProfile
-
         Public Sub New()
             MyBase.New(New BinaryMessageEncodingBindingElement())
-            WriterProfile = FastInfosetWriterProfile.GZip
         End Sub
 
         Protected Sub New(elementToBeCloned As FiMessageEncodingBindingElement)
             MyBase.New(CType(elementToBeCloned.Inner.Clone(), MessageEncodingBindingElement))
-            fWriterProfile = elementToBeCloned.fWriterProfile
+            WriterProfile = elementToBeCloned.WriterProfile
             MaxVocabularyStringLength = elementToBeCloned.MaxVocabularyStringLength
         End Sub
 
         Public Property WriterProfile As FastInfosetWriterProfile
-            Get
-                Return fWriterProfile
-            End Get
-            Set(value As FastInfosetWriterProfile)
-                fWriterProfile = value
-                If value = FastInfosetWriterProfile.GZip Then
-                    DirectCast(Inner, BinaryMessageEncodingBindingElement).CompressionFormat = CompressionFormat.GZip
-                End If
-            End Set
-        End Property
 
         Public Property MaxVocabularyStringLength As Integer
 
