@@ -25,6 +25,7 @@ Public Module AuthenticationTokenModule
             fNewToken = (11111111 + CInt(BitConverter.ToUInt32(fBytes, 0) Mod 88888888UI)).ToString
         End Using
         fUser.TokenHash = HashPassword(fUser.GUID, fNewToken)
+        fUser.TokenCreatedOn = Now
         fUser.Save(True, False, False)
 
         If Not String.IsNullOrWhiteSpace(User.Mobile) Then
