@@ -118,6 +118,10 @@ Namespace DevExpress.Xpo
             Return New QueryOperand(refMember.Name, ownerAlias, refMember.ColumnType)
         End Function
 
+        Private Shared Function IsNullValue(op As CriteriaOperator) As Boolean
+            Return op Is Nothing OrElse (TypeOf op Is OperandValue AndAlso Not TypeOf op Is ParameterValue AndAlso CType(op, OperandValue).Value Is Nothing)
+        End Function
+
         Private Function TranslateValue(value As Object) As CriteriaOperator
             Dim obj = TryCast(value, PersistentBase)
             If obj IsNot Nothing Then Return New OperandValue(XpoEvaluator.KeyOf(obj))
@@ -140,6 +144,19 @@ Namespace DevExpress.Xpo
             If TypeOf op Is OperandValue Then Return TranslateValue(CType(op, OperandValue).Value)
             If TypeOf op Is BinaryOperator Then
                 Dim b = CType(op, BinaryOperator)
+                ' "= Nothing" / "<> Nothing" mean Is Null / Is Not Null.
+                If b.OperatorType = BinaryOperatorType.Equal OrElse b.OperatorType = BinaryOperatorType.NotEqual Then
+                    Dim other As CriteriaOperator = Nothing
+                    If IsNullValue(b.RightOperand) Then
+                        other = b.LeftOperand
+                    ElseIf IsNullValue(b.LeftOperand) Then
+                        other = b.RightOperand
+                    End If
+                    If other IsNot Nothing Then
+                        Dim isNull As CriteriaOperator = New UnaryOperator(UnaryOperatorType.IsNull, Translate(other, ctx))
+                        Return If(b.OperatorType = BinaryOperatorType.Equal, isNull, New UnaryOperator(UnaryOperatorType.Not, isNull))
+                    End If
+                End If
                 Return New BinaryOperator(Translate(b.LeftOperand, ctx), Translate(b.RightOperand, ctx), b.OperatorType)
             End If
             If TypeOf op Is GroupOperator Then
