@@ -10,6 +10,7 @@ Namespace Data.Objects
     <Persistent("tblSale")>
     Public Class Sale
         Inherits BaseObject
+        Implements IActivitiesObject
 
         Public Sub New(session As Session)
             MyBase.New(session)
@@ -34,6 +35,14 @@ Namespace Data.Objects
         Public ReadOnly Property Notes As XPCollection(Of Note)
             Get
                 Return GetCollection(Of Note)(NameOf(Notes))
+            End Get
+        End Property
+
+        ''' <summary>Users waiting for the sale's edit lock.</summary>
+        <Association("Sale")>
+        Public ReadOnly Property Activities As XPCollection(Of UserActivity) Implements IActivitiesObject.Activities
+            Get
+                Return GetCollection(Of UserActivity)(NameOf(Activities))
             End Get
         End Property
 
