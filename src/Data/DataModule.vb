@@ -21,7 +21,7 @@ Namespace Data
         ''' <summary>
         ''' Gives the settings of the site this process serves.
         ''' </summary>
-        Public OnGetSiteSetting As Func(Of MemoryServerSiteSetting)
+        Public OnGetSiteSetting As Func(Of IServerSiteSetting)
 
         ''' <summary>
         ''' A session from OnCreateSession; Nothing when it is not set.
@@ -35,7 +35,7 @@ Namespace Data
         ''' <summary>
         ''' The current site's settings from OnGetSiteSetting; Nothing when it is not set.
         ''' </summary>
-        Public Function GetSiteSetting() As MemoryServerSiteSetting
+        Public Function GetSiteSetting() As IServerSiteSetting
             Dim getter = OnGetSiteSetting
             If getter Is Nothing Then Return Nothing
             Return getter()
