@@ -33,7 +33,7 @@ Public Class AuthFailureException
     Public Property Reason As Data.AuthenticateUserResult.AuthenticateUserStatusEnum
 
     Sub New(Reason As Data.AuthenticateUserResult.AuthenticateUserStatusEnum)
-        MyBase.New(Data.AuthenticateUserResult.GetMessage(Reason))
+        MyBase.New(Expand.Data.AuthenticateUserResult.GetMessage(Reason))
         Me.Reason = Reason
     End Sub
 End Class

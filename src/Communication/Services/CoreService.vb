@@ -437,7 +437,7 @@ Public Class CoreService
             If (Compress) Then
                 Return CompressedSerialiser.Compress(ServiceHost.Datastore.ModifyData(CompressedSerialiser.Decompress(Of List(Of ModificationStatement))(dmlStatementsData).ToArray))
             Else
-                Return CompressedSerialiser.Serialise(ServiceHost.Datastore.ModifyData(CompressedSerialiser.Deserialise(Of List(Of ModificationStatement))(dmlStatementsData).ToArray))
+                Return CompressedSerialiser.Serialise(Of ModificationResult)(ServiceHost.Datastore.ModifyData(CompressedSerialiser.Deserialise(Of List(Of ModificationStatement))(dmlStatementsData).ToArray))
             End If
         Catch ex As Exception
             Throw ServerError("ModifyData", ex)
@@ -688,7 +688,7 @@ Public Class CoreService
             If Compress Then
                 outP = CompressedSerialiser.Compress(res)
             Else
-                outP = CompressedSerialiser.Serialise(res)
+                outP = CompressedSerialiser.Serialise(Of SelectedData)(res)
             End If
             Return outP
 

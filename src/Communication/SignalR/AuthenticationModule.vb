@@ -45,7 +45,7 @@ Public Class AuthenticationAttribute
                 Dim env = request.Environment
                 ' AuthorizeHubMethodInvocation reads the principal back under the same
                 ' "server.User" key, so both keys must match.
-                env("server.User") = New System.Security.Claims.ClaimsPrincipal(New ConnectedUser(sessn.Username.ToLower, Expand.Security.SecuritySystem.GetInfo(sessn.UserId, False)))
+                env("server.User") = New System.Security.Claims.ClaimsPrincipal(CType(New ConnectedUser(sessn.Username.ToLower, Expand.Security.SecuritySystem.GetInfo(sessn.UserId, False)), System.Security.Principal.IIdentity))
 
                 Return True
             End Using
