@@ -546,9 +546,6 @@ Namespace DevExpress.Xpo.DB
     Public Class SelectStatementResult
         Private fRows As SelectStatementResultRow() = New SelectStatementResultRow() {}
 
-        Public Sub New()
-        End Sub
-
         Public Sub New(ParamArray rows As SelectStatementResultRow())
             If rows IsNot Nothing Then fRows = rows
         End Sub
@@ -566,9 +563,6 @@ Namespace DevExpress.Xpo.DB
     <Serializable>
     Public Class SelectedData
         Private fResultSet As SelectStatementResult() = New SelectStatementResult() {}
-
-        Public Sub New()
-        End Sub
 
         Public Sub New(ParamArray resultSet As SelectStatementResult())
             If resultSet IsNot Nothing Then fResultSet = resultSet
