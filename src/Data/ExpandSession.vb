@@ -34,8 +34,9 @@ Namespace Data
         End Property
 
         ''' <summary>
-        ''' When True the session disposes itself once its data layer is disposed (the client
-        ''' disconnects).
+        ''' Set by BmsClient for the sessions it hands out: they belong to its connection. The flag
+        ''' is only kept; nothing here disconnects a session, and a session whose data layer was
+        ''' disposed (the client disconnected) can no longer reach the store.
         ''' </summary>
         Public Property DisposeOnDisconnect As Boolean
 
@@ -56,6 +57,9 @@ Namespace Data
 
         ''' <summary>
         ''' The objects of T that match criteria (all when Nothing), sorted by sorting when given.
+        ''' Every caller passes False for the three flags, which is the collection's plain
+        ''' behaviour (deleted objects left out, default comparison, loaded on first use); they are
+        ''' accepted and have no further effect.
         ''' </summary>
         Public Function GetCollection(Of T)(criteria As CriteriaOperator, selectDeleted As Boolean, sorting As SortingCollection, caseSensitive As Boolean, loadAsync As Boolean) As XPCollection(Of T)
             Dim result As New XPCollection(Of T)(Me, criteria)
