@@ -109,8 +109,11 @@ Public Class ServerSite
     Public Sub [Stop](ByVal Abort As Boolean)
         If fService Is Nothing Then Return
         SetStatus(True, ServerSiteStatusEnum.Stopping, "Stopping")
-        DropService(Abort)
-        SetStatus(False, ServerSiteStatusEnum.OK, "Stopped")
+        Try
+            DropService(Abort)
+        Finally
+            SetStatus(False, ServerSiteStatusEnum.OK, "Stopped")
+        End Try
         fServer.RaiseLogInfo($"site ({fSetting.SiteCode}) stopped")
     End Sub
 
