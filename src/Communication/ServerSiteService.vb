@@ -88,7 +88,9 @@ Public Class ServerSiteService
     Private IsInitiated As Boolean
     Private Sub Initiate()
         InitialiseDbLayer()
-        fBmsService = New ServerSiteServiceWcfHost(Of BmsService, IBmsService)(New BmsService(Me))
+        ' Mono's WCF overflows its stack describing IBmsService (a contract that inherits IDisposable
+        ' through IBaseService) and has no NetHttpsBinding, so there the site runs without it.
+        If Type.GetType("Mono.Runtime") Is Nothing Then fBmsService = New ServerSiteServiceWcfHost(Of BmsService, IBmsService)(New BmsService(Me))
         fOwinService = New ServerSiteServiceOwinServer(Me)
         IsInitiated = True
     End Sub
@@ -97,7 +99,7 @@ Public Class ServerSiteService
         ' Initiate runs once, and later Start calls reuse the same WCF host.
         If Not IsInitiated Then Me.Initiate()
 
-        Me.BmsService.Open()
+        If Me.BmsService Is Nothing Then LogError("BmsService", "The WCF host cannot run on Mono; the site runs without it", Nothing) Else Me.BmsService.Open()
         Me.OwinService.Start()
 
     End Sub
