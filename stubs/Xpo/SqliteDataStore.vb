@@ -24,9 +24,14 @@ Namespace DevExpress.Xpo.DB
         Private ReadOnly fLock As New Object
 
         ''' <param name="connectionString">Microsoft.Data.Sqlite form, "Data Source=/path/file.db".</param>
+        ''' <param name="autoCreateOption">DatabaseAndSchema: the database file is created when missing; otherwise it must exist.</param>
         Public Sub New(connectionString As String, autoCreateOption As AutoCreateOption)
             fAutoCreateOption = autoCreateOption
-            fConnection = New SqliteConnection(connectionString)
+            Dim builder As New SqliteConnectionStringBuilder(connectionString)
+            If autoCreateOption <> AutoCreateOption.DatabaseAndSchema AndAlso builder.Mode = SqliteOpenMode.ReadWriteCreate Then
+                builder.Mode = SqliteOpenMode.ReadWrite
+            End If
+            fConnection = New SqliteConnection(builder.ToString())
         End Sub
 
         Public ReadOnly Property AutoCreateOption As AutoCreateOption Implements IDataStore.AutoCreateOption
