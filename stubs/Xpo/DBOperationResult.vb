@@ -45,23 +45,18 @@ Namespace DevExpress.Xpo.DB
     Public Class OperationResult
 
         ''' <summary>
-        ''' Runs the predicate (a call on the channel). When the call fails with a communication error
-        ''' the channel is aborted and set to Nothing (so the caller makes a new one) and the error is
-        ''' returned as the result's error.
+        ''' Runs the predicate (a call on the channel) and returns its result. When the call fails with a
+        ''' communication error or a timeout, the channel is aborted and set to Nothing (so the caller makes
+        ''' a new one) and the exception goes on to the caller.
         ''' </summary>
         Public Shared Function ExecuteClient(Of R, TChannel)(predicate As OperationResultChannelPredicate(Of R), ByRef channel As TChannel) As OperationResult(Of R)
             Try
                 Return predicate()
-            Catch ex As CommunicationException
+            Catch ex As Exception When TypeOf ex Is CommunicationException OrElse TypeOf ex Is TimeoutException
                 Dim co = TryCast(channel, ICommunicationObject)
                 If co IsNot Nothing Then co.Abort()
                 channel = Nothing
-                Return New OperationResult(Of R)(ex)
-            Catch ex As TimeoutException
-                Dim co = TryCast(channel, ICommunicationObject)
-                If co IsNot Nothing Then co.Abort()
-                channel = Nothing
-                Return New OperationResult(Of R)(ex)
+                Throw
             End Try
         End Function
 
