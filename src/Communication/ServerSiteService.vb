@@ -83,6 +83,7 @@ Public Class ServerSiteService
             ' From here on, sessions made through DataModule.OnCreateSession come from this layer.
             DataModule.OnCreateSession = Function(a) _dbLayer.GetSession()
             DataModule.OnGetSiteSetting = AddressOf fSite.GetSetting
+            SmtpHelper.OnGetSettings = Function() GetSetting().Email
         End If
     End Sub
     Private IsInitiated As Boolean
