@@ -330,7 +330,7 @@ Namespace Communication.SignalR
                 Return True
             Else
 
-                Using uow As ExpandSession = SessionProvider.CreateSession(-1)
+                Using uow As ExpandSession = GetSession()
                     For Each user In offlineRecipient
                         Dim msg As New ChatMessage(uow)
                         msg.SentTo = user

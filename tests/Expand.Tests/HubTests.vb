@@ -1,0 +1,96 @@
+Imports System.Threading
+Imports Expand.Communication.SignalR
+Imports Expand.Data
+Imports Expand.Data.Objects
+Imports Microsoft.AspNet.SignalR.Client
+Imports Xunit
+
+''' <summary>
+''' The site's SignalR hub (SystemHub) as a client reaches it: after Server.AutoStart, over HTTP on
+''' the site's HttpTransport, with the session token of a signed-in user in the "Session-Token" header.
+''' </summary>
+Public Class HubTests
+
+    ''' <summary>Signs the user in as the BMS service does (AuthHelper) and returns its session token.</summary>
+    Private Shared Function SignIn(t As TestSite, username As String) As String
+        Dim userId = t.AddUser(username, "pw-" & username, "hw-" & username)
+        Using uow = t.NewSession()
+            Dim result = AuthHelper.AuthenticateUser(uow, username, "pw-" & username, "hw-" & username, 0)
+            Assert.Equal(AuthenticateUserResult.AuthenticateUserStatusEnum.Success, result.Result)
+            Return uow.FindObject(Of UserSession)(UserSession.Fields.UserId = userId).GUID.ToString()
+        End Using
+    End Function
+
+    Private Shared Function Connect(t As TestSite, token As String, ByRef proxy As IHubProxy,
+                                    Optional onChat As Action(Of ChatMessageModel) = Nothing) As HubConnection
+        Dim connection As New HubConnection($"http://127.0.0.1:{t.HttpPort}/")
+        If token IsNot Nothing Then connection.Headers.Add("Session-Token", token)
+        proxy = connection.CreateHubProxy("systemHub")
+        If onChat IsNot Nothing Then proxy.On(Of ChatMessageModel)("ChatMessage", onChat)
+        connection.Start().Wait(TimeSpan.FromSeconds(20))
+        Return connection
+    End Function
+
+    Private Shared Function StoredChat(t As TestSite, sentTo As String) As ChatMessage
+        Using session = t.NewSession()
+            Return session.FindObject(Of ChatMessage)(New DevExpress.Data.Filtering.OperandProperty("SentTo") = sentTo)
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub SignedInUserConnectsAndSeesTheOthers()
+        Using t As New TestSite
+            t.Server.AutoStart()
+            Dim aliceHub As IHubProxy = Nothing, bobHub As IHubProxy = Nothing
+            Using alice = Connect(t, SignIn(t, "alice"), aliceHub), bob = Connect(t, SignIn(t, "bob"), bobHub)
+                Assert.Equal(ConnectionState.Connected, alice.State)
+                Dim users = aliceHub.Invoke(Of List(Of ConnectedUserModel))("GetConnectedUsers").Result
+                Assert.Equal({"bob"}, users.Select(Function(u) u.Username.ToLower()))
+                Assert.Equal("bob Test", users(0).Fullname)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ChatToAnOfflineUserIsStoredAndDeliveredWhenHeConnects()
+        Using t As New TestSite
+            t.Server.AutoStart()
+            Dim aliceToken = SignIn(t, "alice"), bobToken = SignIn(t, "bob")
+            Dim aliceHub As IHubProxy = Nothing, bobHub As IHubProxy = Nothing
+            Using alice = Connect(t, aliceToken, aliceHub)
+                Assert.False(aliceHub.Invoke(Of Boolean)("SendMessage", New ChatMessageModel With {.ToUser = "bob", .Message = "while away"}).Result)
+                Assert.False(StoredChat(t, "bob").IsDelivered)
+
+                Dim received As New Concurrent.BlockingCollection(Of ChatMessageModel)
+                Using bob = Connect(t, bobToken, bobHub, AddressOf received.Add)
+                    Dim offline As ChatMessageModel = Nothing
+                    Assert.True(received.TryTake(offline, 10000))
+                    Assert.Equal("while away", offline.Message)
+                    Assert.Equal("alice", offline.From)
+                    Assert.True(StoredChat(t, "bob").IsDelivered)
+
+                    ' Now bob is online: the message goes to him at once.
+                    Assert.True(aliceHub.Invoke(Of Boolean)("SendMessage", New ChatMessageModel With {.From = "alice", .ToUser = "bob", .Message = "live"}).Result)
+                    Dim live As ChatMessageModel = Nothing
+                    Assert.True(received.TryTake(live, 10000))
+                    Assert.Equal("live", live.Message)
+                End Using
+            End Using
+        End Using
+    End Sub
+
+    <Theory>
+    <InlineData(Nothing)>
+    <InlineData("not-a-guid")>
+    <InlineData("0f8fad5b-d9cb-469f-a165-70867728950e")>
+    Public Sub ConnectionWithoutAKnownSessionTokenIsRefused(token As String)
+        Using t As New TestSite
+            t.Server.AutoStart()
+            SignIn(t, "alice")
+            Dim proxy As IHubProxy = Nothing
+            Dim ex = Assert.ThrowsAny(Of AggregateException)(Sub() Connect(t, token, proxy))
+            Assert.Contains("401", Assert.IsType(Of HttpClientException)(ex.InnerException).Message)
+        End Using
+    End Sub
+
+End Class
