@@ -29,8 +29,8 @@ Namespace Communication
             Set(ByVal value As Integer)
                 fSkip = value
                 If SelectStatement?.Operands.Count > 2 Then
-                    ActualTopSelectedRecords = SelectStatement.TopSelectedRecords
-                    Dim topSelectedRecords As Integer = If(PageAmount < ActualTopSelectedRecords, PageAmount, If(ActualTopSelectedRecords = 0, PageAmount, ActualTopSelectedRecords))
+                    If value = 0 Then ActualTopSelectedRecords = SelectStatement.TopSelectedRecords
+                    Dim topSelectedRecords As Integer = If(PageAmount < ActualTopSelectedRecords - Skip, PageAmount, If(ActualTopSelectedRecords = 0, PageAmount, ActualTopSelectedRecords - Skip))
                     SelectStatement.TopSelectedRecords = topSelectedRecords
                     SelectStatement.SkipSelectedRecords = Skip
                     If SelectStatement.SortProperties.Count = 0 AndAlso SelectStatement.GroupCondition Is Nothing AndAlso If(SelectStatement.GroupProperties?.Count, 0) = 0 Then

@@ -38,11 +38,11 @@ Public Class ExpandSelectStatement
             ' Only statements with more than two operands are paged. With no statement set, the
             ' comparison is not true and nothing changes.
             If SelectStatement?.Operands.Count > 2 Then
-                ActualTopSelectedRecords = SelectStatement.TopSelectedRecords
+                If value = 0 Then ActualTopSelectedRecords = SelectStatement.TopSelectedRecords
                 ' The requested top is kept in ActualTopSelectedRecords, and each query then asks
                 ' for at most PageAmount rows. With PageAmount 5000, a top of 12000 becomes 5000,
                 ' 300 stays 300, and 0 (no limit) becomes 5000.
-                SelectStatement.TopSelectedRecords = If(PageAmount < ActualTopSelectedRecords, PageAmount, If(ActualTopSelectedRecords = 0, PageAmount, ActualTopSelectedRecords))
+                SelectStatement.TopSelectedRecords = If(PageAmount < ActualTopSelectedRecords - Skip, PageAmount, If(ActualTopSelectedRecords = 0, PageAmount, ActualTopSelectedRecords - Skip))
                 SelectStatement.SkipSelectedRecords = Skip
                 ' Paging by skip needs a fixed row order, so when there is no sort and no grouping
                 ' the first primary-key column is sorted ascending. The key must be a

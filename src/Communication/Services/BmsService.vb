@@ -1117,7 +1117,7 @@ Namespace Communication.Services
                         SelectResult = Nothing
                     End With
                 Next
-                Dim esd = New ExpandSelectedDataV3(SRList.ToArray())
+                Dim esd = New ExpandSelectedDataV3(SRList.ToArray()) With {.ProcessedUpUntil = selectedData.ProcessedUpUntil}
                 xInfo($"{DateTime.Now.ToString("HH:mm:ss")} - SvrSelectData: {(Now.Subtract(dtNow)).TotalMilliseconds}")
                 Return esd
             Catch ex As Exception

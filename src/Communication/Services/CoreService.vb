@@ -752,7 +752,7 @@ Public Class CoreService
             Next
 
 
-            Dim esr As New ExpandSelectedDataV3(selres.ToArray)
+            Dim esr As New ExpandSelectedDataV3(selres.ToArray) With {.ProcessedUpUntil = res.ProcessedUpUntil}
             xInfo($"{Date.Now.ToString("HH:mm:ss")} - SvrSelectData: {Now.Subtract(t2).TotalMilliseconds}", "SelectDataV3")
             Return esr
         Catch ex As Exception
