@@ -575,10 +575,10 @@ Public Class BmsClient
     Public Function ClearAwaitingUser(DataType As Type, ID As Integer, AllAwaitingUsers As Boolean, Optional RetryCount As Integer = 0) As AwaitingUsersResult Implements IBmsClient.ClearAwaitingUser
         Using channel = New Lease(Of IBmsService)(Me.ChannelPool)
             Try
-                channel.Item.ClearAwaitingUser(DataType.FullName, ID, AllAwaitingUsers)
+                Return channel.Item.ClearAwaitingUser(DataType.FullName, ID, AllAwaitingUsers)
             Catch ex As Exception
                 HandleOperationException(ex, RetryCount)
-                ClearAwaitingUser(DataType, ID, AllAwaitingUsers, RetryCount + 1)
+                Return ClearAwaitingUser(DataType, ID, AllAwaitingUsers, RetryCount + 1)
             End Try
         End Using
     End Function
@@ -731,7 +731,7 @@ Public Class BmsClient
     Public Function RegisterClient(HardwareID As String, WindowsUsername As String, WindowsComputerName As String, IPAddress As String, Fullname As String, Comment As String, Username As String, Password As String, Optional RetryCount As Integer = 0) As RegisterClientResultEnum Implements IBmsClient.RegisterClient
         Using Channel = New Lease(Of IBmsService)(Me.ChannelPool)
             Try
-                Return Channel.Item.RegisterClient(HardwareID, WindowsUsername, WindowsComputerName, Fullname, IPAddress, Comment, Username, Password)
+                Return Channel.Item.RegisterClient(HardwareID, WindowsUsername, WindowsComputerName, IPAddress, Fullname, Comment, Username, Password)
             Catch ex As Exception
                 HandleOperationException(ex, RetryCount)
                 Return RegisterClient(HardwareID, WindowsUsername, WindowsComputerName, IPAddress, Fullname, Comment, Username, Password, RetryCount + 1)

@@ -963,7 +963,7 @@ Namespace Communication.Services
                 Dim eUser As User = uow.FindObject(Of User)(New BinaryOperator(New FunctionOperator(FunctionOperatorType.Lower, User.Fields.Username), New OperandValue(Username.ToLower()), BinaryOperatorType.Equal))
                 If eUser Is Nothing OrElse Not AuthenticationModule.ValidateUserPassword(eUser, Password) Then Return RegisterClientResultEnum.LoginFailure
                 Dim regMachine As UserHardware = Nothing
-                uow.FindObject(Of UserHardware)(UserHardware.Fields.HardwareKey = HardwareID)
+                regMachine = uow.FindObject(Of UserHardware)(UserHardware.Fields.HardwareKey = HardwareID)
                 'If we do then lets just return the current state
                 If regMachine IsNot Nothing Then
                     If regMachine.IsAuthorised Then

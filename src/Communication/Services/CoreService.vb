@@ -609,7 +609,7 @@ Public Class CoreService
                 Return RegisterClientResultEnum.LoginFailure
             End If
             Dim clientHardware As UserHardware = Nothing
-            uow.FindObject(Of UserHardware)(UserHardware.Fields.HardwareKey = HardwareID)
+            clientHardware = uow.FindObject(Of UserHardware)(UserHardware.Fields.HardwareKey = HardwareID)
             If clientHardware IsNot Nothing Then
                 If clientHardware.IsAuthorised Then
                     Return RegisterClientResultEnum.Authorised
