@@ -861,8 +861,8 @@ Namespace Communication.Services
                     If sale.Dealer Is Nothing Then
                         Return
                     End If
-                    Dim toNotify As New List(Of Expand.Data.Objects.User)
                     For Each sn As Expand.Data.Objects.SaleStatusNotification In sale.Status.Notifications
+                        Dim toNotify As New List(Of Expand.Data.Objects.User)
                         toNotify.AddRange(sale.Dealer.Users.Where(Function(u) (sn.ToDealerAccountsOfficer And u.IsAccountsOfficer) OrElse (sn.ToDealerPrincipal And u.IsDealerPrincipal) OrElse (sn.ToDealerSalesCoordinator And u.IsSalesCoordinator)))
 
                         toNotify.AddRange(sale.Dealer.AccountManager.Dealer.Users.Where(Function(u) (sn.ToPartnerSupportAccounts And u.IsAccountsOfficer)))

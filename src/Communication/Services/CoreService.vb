@@ -488,8 +488,8 @@ Public Class CoreService
                 If theSale.Dealer Is Nothing Then
                     Return
                 End If
-                Dim notifyTo As New List(Of User)
                 For Each notification In theSale.Status.Notifications
+                    Dim notifyTo As New List(Of User)
                     notifyTo.AddRange(theSale.Dealer.Users.Where(Function(u)
                                                                      If notification.ToDealerAccountsOfficer And u.IsAccountsOfficer Then
                                                                          Return True
