@@ -10,6 +10,8 @@ Module Program
     Sub Main()
         Dim store = ServerSettingHelper.GetSettingsStore()
         SmtpHelper.RegisterIMailer()
+        Expand.Communication.Server.LicenseService = New ExpandCentralStandIn
+        Expand.Communication.Server.VersionService = New ExpandCentralStandIn
         Dim server As New Server(store)
         AddHandler server.LogInfo, Sub(message) Console.WriteLine($"{Now:HH:mm:ss} INFO  {message}")
         AddHandler server.ErrorOccurred, Sub(sender, e) Console.WriteLine($"{Now:HH:mm:ss} ERROR {e.Message}{If(e.Exception Is Nothing, "", " - " & e.Exception.Message)}")

@@ -101,7 +101,19 @@ Public Class Server
         End If
     End Function
 
+    ''' <summary>
+    ''' Expand Central, the central licence and version server; the program hands in its clients.
+    ''' </summary>
+    Public Shared LicenseService As ILicenseService
+    Public Shared VersionService As IVersionService
+
     Public Function GetLicenseFromExpandCentral(SiteCode As String, CurrentHash As String) As String Implements IServerAPI.GetLicenseFromExpandCentral
+        Try
+            Return LicenseService.GetLicense(SiteCode, CurrentHash).HandleError()
+        Catch ex As Exception
+            RaiseLogError($"Licence for site {SiteCode} from Expand Central failed: {ex.Message}", ex)
+            Return Nothing
+        End Try
     End Function
 
     Public Function GetServerSiteStatusAll() As List(Of ServerSiteStatus) Implements IServerAPI.GetServerSiteStatusAll
@@ -300,7 +312,22 @@ Public Class Server
         Return False
     End Function
 
+    ''' <summary>
+    ''' The newest client version Expand Central offers becomes the proposed client version.
+    ''' </summary>
     Public Function UpdateVersionsFromExpandCentral() As Boolean Implements IServerAPI.UpdateVersionsFromExpandCentral
+        Try
+            Using Setting = SettingsLease()
+                Dim Store = Setting.Item
+                Dim Versions = VersionService.GetVersionsSince(Store.Service.ServiceName, GetCurrentVersionNumber(Store), False).HandleError()
+                If Versions Is Nothing OrElse Versions.Length = 0 Then Return False
+                Store.UpdateInfo.ProposedClientVersion = Versions.Max(Function(v) v.ClientCurrentVersion)
+                Return True
+            End Using
+        Catch ex As Exception
+            RaiseLogError($"Versions from Expand Central failed: {ex.Message}", ex)
+            Return False
+        End Try
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
