@@ -320,7 +320,7 @@ Namespace Extensions
             Mail.Body = Note.GetNotificationText(AdditionalText)
             ' With no Setting row FirstOrDefault yields 0, so no template is used and none of the
             ' template fields below are added; only the plain Body goes out.
-            Dim TemplateId As Integer = (From s As Setting In Note.ISession.Query(Of Setting) Select s.NoteNotificationTemplateId).FirstOrDefault
+            Dim TemplateId As Integer = (From s As Setting In Note.Session.Query(Of Setting) Select s.NoteNotificationTemplateId).FirstOrDefault
             If TemplateId > 0 Then
                 Mail.TemplateId = TemplateId
                 If Note.ISession IsNot Nothing Then
