@@ -60,8 +60,9 @@ Public MustInherit Class RemoteObjectBase(Of T As {Class, IBaseService, IDisposa
         If String.IsNullOrEmpty(RemoteHostSetting.Certificate.Data) Then Throw New ConfigurationErrorsException("No Client Certificate configured, cannot connect")
         fBindingSetting = RemoteHostSetting.LiteHttp
         ConfigureFactory()
-        ' Takes one channel from the pool during construction, before IsConnected is set.
-        ChannelPool.Take()
+        ' Takes (and so opens) one channel during construction, before IsConnected is set, and puts
+        ' it back in the pool.
+        ChannelPool.Return(ChannelPool.Take())
         fIsConnected = True
         OnReady()
     End Sub
@@ -157,7 +158,7 @@ Public MustInherit Class RemoteObjectBase(Of T As {Class, IBaseService, IDisposa
                 ' The factory is rebuilt with IsDisposing set, so the last channel taken sends the
                 ' "|true" suffix in its user name.
                 ConfigureFactory()
-                ChannelPool.Take()
+                ChannelPool.Return(ChannelPool.Take())
                 ChannelPool.Clear()
                 fFactory.CloseOrAbort(False)
                 fFactory = Nothing

@@ -293,6 +293,7 @@ Public Class ClientPool(Of T As {Class, IBaseService, IDisposable})
             Catch soex As Net.Sockets.SocketException
                 Call xError(String.Format("Socket exception {0}", soex.Message), "Take")
                 ' specific handling for socket exception 
+                CurrentRetry += 1
                 If CurrentRetry = 2 Then
                     CurrentRetry += 10
                     ex = soex
