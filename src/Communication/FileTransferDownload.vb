@@ -68,9 +68,9 @@ Public Class FileTransferDownload
 			End If
 			If downloadFileInfo IsNot Nothing Then
 				Try
-					' The remote read offset starts at zero on every call, including retries and
-					' resumes.
-					Dim fileReadPos As Long = 0
+					' The remote read offset is the local stream's position, so retries and resumes
+					' carry on after the bytes already written.
+					Dim fileReadPos As Long = Me.LocalStream.Position
 					Do
 						Dim startTime As Date = System.DateTime.Now
 						If Me.State = FileTransferBase.FileTransferState.Aborting Then
