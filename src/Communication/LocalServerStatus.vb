@@ -141,9 +141,6 @@ Public Class LocalServerStatus
         End Using
     End Sub
 
-    ''' <summary>
-    ''' Not part of IServerAPI, so callers holding only the interface cannot reach it.
-    ''' </summary>
     Public Sub LogInfo(Message As String) Implements IServerAPI.LogInfo
         Using chan = CreateChannel()
             chan.LogInfo(Message)

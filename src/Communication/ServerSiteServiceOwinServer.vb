@@ -58,7 +58,7 @@ Public Class ServerSiteServiceOwinServer
         ' Disposal runs once, and disposedValue is set even when disposing is False.
         If Not Me.disposedValue Then
             If disposing Then
-                Me.Server.Dispose()
+                Me.Server?.Dispose()
             End If
         End If
         Me.disposedValue = True
