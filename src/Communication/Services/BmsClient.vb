@@ -106,7 +106,7 @@ Public Class BmsClient
         Dim AttachedSale = Session.GetNestedObject(Of Sale)(Sale)
         If AttachedSale.PRITETROClientLink IsNot Nothing AndAlso AttachedSale.PRITETROSite <> 0 Then
             Dim Setting = AttachedSale.ISession.Query(Of Expand.Data.Objects.Setting).FirstOrDefault
-            Dim Vendor = Sale.Session.GetObjectByKey(Of Vendor)(Setting.TBSVendor)
+            Dim Vendor = AttachedSale.Session.GetObjectByKey(Of Vendor)(Setting.TBSVendor)
             If Vendor IsNot Nothing Then
                 'delete material parts and recreate
                 AttachedSale.Materials.Filter = New BinaryOperator(Material.Fields.Vendor.ID, New OperandValue(Vendor.ID), BinaryOperatorType.Equal)
