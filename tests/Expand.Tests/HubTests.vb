@@ -6,9 +6,18 @@ Imports Microsoft.AspNet.SignalR.Client
 Imports Xunit
 
 ''' <summary>
+''' Starting a site points the statics (SystemHub.SessionProvider, DataModule, SmtpHelper) at its
+''' database, so the tests that start sites run alone.
+''' </summary>
+<CollectionDefinition("SiteStart", DisableParallelization:=True)>
+Public Class SiteStartCollection
+End Class
+
+''' <summary>
 ''' The site's SignalR hub (SystemHub) as a client reaches it: after Server.AutoStart, over HTTP on
 ''' the site's HttpTransport, with the session token of a signed-in user in the "Session-Token" header.
 ''' </summary>
+<Collection("SiteStart")>
 Public Class HubTests
 
     ''' <summary>Signs the user in as the BMS service does (AuthHelper) and returns its session token.</summary>
@@ -41,12 +50,12 @@ Public Class HubTests
     Public Sub SignedInUserConnectsAndSeesTheOthers()
         Using t As New TestSite
             t.Server.AutoStart()
-            Dim aliceHub As IHubProxy = Nothing, bobHub As IHubProxy = Nothing
-            Using alice = Connect(t, SignIn(t, "alice"), aliceHub), bob = Connect(t, SignIn(t, "bob"), bobHub)
-                Assert.Equal(ConnectionState.Connected, alice.State)
-                Dim users = aliceHub.Invoke(Of List(Of ConnectedUserModel))("GetConnectedUsers").Result
-                Assert.Equal({"bob"}, users.Select(Function(u) u.Username.ToLower()))
-                Assert.Equal("bob Test", users(0).Fullname)
+            Dim annHub As IHubProxy = Nothing, benHub As IHubProxy = Nothing
+            Using ann = Connect(t, SignIn(t, "ann"), annHub), ben = Connect(t, SignIn(t, "ben"), benHub)
+                Assert.Equal(ConnectionState.Connected, ann.State)
+                Dim users = annHub.Invoke(Of List(Of ConnectedUserModel))("GetConnectedUsers").Result
+                Assert.Equal({"ben"}, users.Select(Function(u) u.Username.ToLower()))
+                Assert.Equal("ben Test", users(0).Fullname)
             End Using
         End Using
     End Sub
@@ -86,7 +95,7 @@ Public Class HubTests
     Public Sub ConnectionWithoutAKnownSessionTokenIsRefused(token As String)
         Using t As New TestSite
             t.Server.AutoStart()
-            SignIn(t, "alice")
+            SignIn(t, "carl")
             Dim proxy As IHubProxy = Nothing
             Dim ex = Assert.ThrowsAny(Of AggregateException)(Sub() Connect(t, token, proxy))
             Assert.Contains("401", Assert.IsType(Of HttpClientException)(ex.InnerException).Message)
