@@ -48,6 +48,7 @@ Public Module AuthenticationTokenModule
             Not DataModule.GetSiteSetting Is Nothing Then
 
             Dim fEmailMessage As New EmailMessage
+            fEmailMessage.From = New EmailAddress(DataModule.GetSiteSetting.Email.DefaultSenderEmailAddress)
             fEmailMessage.To.Add(New EmailAddress(User.Fullname, User.EmailAddress))
             fEmailMessage.Subject = $"BMS Auth Token is {fNewToken}, this is valid for 15 minutes"
             fEmailMessage.Body = "This Auth Token is only valid for 15 minutes and is used for 2 factor authentication with BMS."
