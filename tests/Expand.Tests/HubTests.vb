@@ -40,6 +40,12 @@ Public Class HubTests
         Return connection
     End Function
 
+    Private Shared Function Take(Of T)(items As Concurrent.BlockingCollection(Of T)) As T
+        Dim item As T = Nothing
+        Assert.True(items.TryTake(item, 10000), "nothing arrived")
+        Return item
+    End Function
+
     Private Shared Function StoredChat(t As TestSite, sentTo As String) As ChatMessage
         Using session = t.NewSession()
             Return session.FindObject(Of ChatMessage)(New DevExpress.Data.Filtering.OperandProperty("SentTo") = sentTo)
@@ -47,15 +53,23 @@ Public Class HubTests
     End Function
 
     <Fact>
-    Public Sub SignedInUserConnectsAndSeesTheOthers()
+    Public Sub SignedInUserConnectsAndSeesTheOthersComeAndGo()
         Using t As New TestSite
             t.Server.AutoStart()
             Dim annHub As IHubProxy = Nothing, benHub As IHubProxy = Nothing
-            Using ann = Connect(t, SignIn(t, "ann"), annHub), ben = Connect(t, SignIn(t, "ben"), benHub)
+            Dim events As New Concurrent.BlockingCollection(Of String)
+            Using ann = Connect(t, SignIn(t, "ann"), annHub)
                 Assert.Equal(ConnectionState.Connected, ann.State)
-                Dim users = annHub.Invoke(Of List(Of ConnectedUserModel))("GetConnectedUsers").Result
-                Assert.Equal({"ben"}, users.Select(Function(u) u.Username.ToLower()))
-                Assert.Equal("ben Test", users(0).Fullname)
+                annHub.On(Of ConnectedUserModel)("UserConnected", Sub(u) events.Add("+" & u.Username))
+                annHub.On(Of ConnectedUserModel)("UserDisconnected", Sub(u) events.Add("-" & u.Username))
+                Using ben = Connect(t, SignIn(t, "ben"), benHub)
+                    Assert.Equal("+ben", Take(events))
+                    Dim users = annHub.Invoke(Of List(Of ConnectedUserModel))("GetConnectedUsers").Result
+                    Assert.Equal({"ben"}, users.Select(Function(u) u.Username))
+                    Assert.Equal("ben Test", users(0).Fullname)
+                End Using
+                Assert.Equal("-ben", Take(events))
+                Assert.Empty(annHub.Invoke(Of List(Of ConnectedUserModel))("GetConnectedUsers").Result)
             End Using
         End Using
     End Sub
@@ -72,18 +86,63 @@ Public Class HubTests
 
                 Dim received As New Concurrent.BlockingCollection(Of ChatMessageModel)
                 Using bob = Connect(t, bobToken, bobHub, AddressOf received.Add)
-                    Dim offline As ChatMessageModel = Nothing
-                    Assert.True(received.TryTake(offline, 10000))
+                    Dim offline = Take(received)
                     Assert.Equal("while away", offline.Message)
                     Assert.Equal("alice", offline.From)
                     Assert.True(StoredChat(t, "bob").IsDelivered)
 
                     ' Now bob is online: the message goes to him at once.
                     Assert.True(aliceHub.Invoke(Of Boolean)("SendMessage", New ChatMessageModel With {.From = "alice", .ToUser = "bob", .Message = "live"}).Result)
-                    Dim live As ChatMessageModel = Nothing
-                    Assert.True(received.TryTake(live, 10000))
-                    Assert.Equal("live", live.Message)
+                    Assert.Equal("live", Take(received).Message)
                 End Using
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub GroupChatReachesTheMembersUntilTheyLeave()
+        Using t As New TestSite
+            t.Server.AutoStart()
+            Dim id = Guid.NewGuid
+            Dim annHub As IHubProxy = Nothing, benHub As IHubProxy = Nothing
+            Dim annGot As New Concurrent.BlockingCollection(Of String), benGot As New Concurrent.BlockingCollection(Of String)
+            Using ann = Connect(t, SignIn(t, "gina"), annHub, Sub(m) annGot.Add(m.Message)),
+                  ben = Connect(t, SignIn(t, "hugo"), benHub, Sub(m) benGot.Add(m.Message))
+                annHub.On(Of Guid, ConnectedUserModel)("GroupChatUserJoined", Sub(g, u) annGot.Add("joined " & u.Username))
+                annHub.On(Of Guid, ConnectedUserModel)("GroupChatUserLeft", Sub(g, u) annGot.Add("left " & u.Username))
+                benHub.On(Of Guid, List(Of ConnectedUserModel))("GroupChatStarted", Sub(g, users) benGot.Add(String.Join(",", users.Select(Function(u) u.Username))))
+
+                Assert.True(annHub.Invoke(Of Boolean)("GroupChatStart", id).Result)
+                Assert.True(annHub.Invoke(Of Boolean)("GroupChatJoin", id, "hugo").Result)
+                Assert.Equal("gina,hugo", Take(benGot))
+                Assert.Equal("joined hugo", Take(annGot))
+
+                Assert.True(annHub.Invoke(Of Boolean)("SendMessage", New ChatMessageModel With {.From = "gina", .ToGroup = id, .Message = "to all"}).Result)
+                Assert.Equal("to all", Take(annGot))
+                Assert.Equal("to all", Take(benGot))
+
+                Assert.True(benHub.Invoke(Of Boolean)("GroupChatLeave", id).Result)
+                Assert.Equal("left hugo", Take(annGot))
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ShutdownAndNotificationsReachTheirRecipients()
+        Using t As New TestSite
+            t.Server.AutoStart()
+            Dim annHub As IHubProxy = Nothing, benHub As IHubProxy = Nothing
+            Dim annGot As New Concurrent.BlockingCollection(Of String), benGot As New Concurrent.BlockingCollection(Of String)
+            Using ann = Connect(t, SignIn(t, "ivan"), annHub), ben = Connect(t, SignIn(t, "jack"), benHub)
+                benHub.On(Of String, String)("ForceShutdown", Sub(admin, message) benGot.Add($"{admin}: {message}"))
+                annHub.On(Of String)("LookupDataChanged", Sub(dataType) annGot.Add(dataType))
+                benHub.On(Of String)("LookupDataChanged", Sub(dataType) benGot.Add(dataType))
+
+                annHub.Invoke("ForceShutdown", New List(Of String) From {"jack"}, "maintenance").Wait()
+                Assert.Equal("ivan: maintenance", Take(benGot))
+                annHub.Invoke("NotifyLookupDataModified", "Dealer").Wait()
+                Assert.Equal("Dealer", Take(annGot))
+                Assert.Equal("Dealer", Take(benGot))
             End Using
         End Using
     End Sub
