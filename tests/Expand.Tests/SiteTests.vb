@@ -36,6 +36,9 @@ Public Class SiteTests
     Public Sub SiteStopsAndStartsAgainByItsGuid()
         Using t As New TestSite
             t.Server.AutoStart()
+            ' A second start of a running site does nothing.
+            Assert.True(t.Server.Start(t.SiteGuid))
+            Assert.Equal(ServerSiteStatusEnum.OK, t.Server.GetServerSiteStatus(t.SiteGuid).StatusCode)
             Assert.True(t.Server.Stop(t.SiteGuid))
             Dim status = Assert.Single(t.Server.GetServerSiteStatusAll())
             Assert.Equal(t.SiteGuid, status.SiteGuid)
