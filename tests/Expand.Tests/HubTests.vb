@@ -75,6 +75,27 @@ Public Class HubTests
     End Sub
 
     <Fact>
+    Public Sub UserWithTwoClientsStaysConnectedUntilTheLastCloses()
+        Using t As New TestSite
+            t.Server.AutoStart()
+            Dim kimToken = SignIn(t, "kim")
+            Dim leeHub As IHubProxy = Nothing, kimHub As IHubProxy = Nothing
+            Dim left As New Concurrent.BlockingCollection(Of String)
+            Using lee = Connect(t, SignIn(t, "lee"), leeHub)
+                leeHub.On(Of ConnectedUserModel)("UserDisconnected", Sub(u) left.Add(u.Username))
+                Dim second = Connect(t, kimToken, kimHub)
+                Using first = Connect(t, kimToken, kimHub)
+                End Using
+                Assert.Equal("kim", Take(left))
+                Assert.Equal({"kim"}, leeHub.Invoke(Of List(Of ConnectedUserModel))("GetConnectedUsers").Result.Select(Function(u) u.Username))
+                second.Dispose()
+                Assert.Equal("kim", Take(left))
+                Assert.Empty(leeHub.Invoke(Of List(Of ConnectedUserModel))("GetConnectedUsers").Result)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub ChatToAnOfflineUserIsStoredAndDeliveredWhenHeConnects()
         Using t As New TestSite
             t.Server.AutoStart()
