@@ -255,11 +255,12 @@ Public Class SmtpHelper
 
             totalSent = 0
             totalSize = 0
-            ' Only the single-argument progress count adds up into BytesSent.
+            ' MailKit reports the bytes sent so far (with the total when it knows it), so the last
+            ' report is the size of the message.
             Await smtp.SendAsync(message, cancellationToken:=Nothing, progress:=New SmtpProgressHandler(
-                Sub(sent As Long) bytesSent += sent,
+                Sub(sent As Long) bytesSent = sent,
                 Sub(sent As Long, total As Long)
-                    totalSent += sent
+                    bytesSent = sent
                     totalSize = total
                 End Sub))
 

@@ -5,8 +5,8 @@ Public Module EmailExtensionModule
 
     <System.Runtime.CompilerServices.Extension>
     Public Sub SetMessageData(EmailMessageItem As EmailMessageItem, EmailMessage As EmailMessage)
-        Dim fJSON As New System.Web.Script.Serialization.JavaScriptSerializer
-        EmailMessageItem.EmailMessageData = fJSON.Serialize(EmailMessage)
+        ' Json.NET, as JavaScriptSerializer cannot fill KeyValuePair (CustomFields came back empty).
+        EmailMessageItem.EmailMessageData = Newtonsoft.Json.JsonConvert.SerializeObject(EmailMessage)
     End Sub
 
     <System.Runtime.CompilerServices.Extension>
@@ -15,8 +15,7 @@ Public Module EmailExtensionModule
         If String.IsNullOrEmpty(EmailMessageItem.EmailMessageData) Then
             retval = New EmailMessage()
         Else
-            Dim fJSON As New System.Web.Script.Serialization.JavaScriptSerializer
-            retval = fJSON.Deserialize(Of EmailMessage)(EmailMessageItem.EmailMessageData)
+            retval = Newtonsoft.Json.JsonConvert.DeserializeObject(Of EmailMessage)(EmailMessageItem.EmailMessageData)
         End If
         Return retval
     End Function
