@@ -157,7 +157,7 @@ Public Class EmailTests
     ''' as processed with an error; nothing is thrown.
     ''' </summary>
     <Theory>
-    <InlineData("bms", "")>
+    <InlineData("bms", "SocketException")>
     <InlineData("", "Invalid or Missing Email Settings")>
     Public Sub FailedSendIsRecordedOnTheRow(username As String, message As String)
         Using t As New TestSite
@@ -171,7 +171,6 @@ Public Class EmailTests
             Dim item = Row(t, id)
             Assert.True(item.IsProcessed And item.IsError)
             Assert.False(item.IsSuccess)
-            Assert.False(String.IsNullOrEmpty(item.ErrorMessage))
             Assert.Contains(message, item.ErrorMessage)
         End Using
     End Sub
