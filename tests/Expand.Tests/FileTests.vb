@@ -2,6 +2,9 @@ Imports System.IO
 Imports System.IO.Compression
 Imports System.ServiceModel
 Imports System.Text
+Imports Expand.Communication
+Imports Expand.Communication.Services
+Imports Expand.Core
 Imports Expand.Extensions
 Imports Expand.Pritetro
 Imports Xunit
@@ -15,7 +18,7 @@ Public Class FileTests
         Return Path.Combine(t.Folder, "storage")
     End Function
 
-    Private Shared Function Upload(t As TestSite, relativePath As String, content As Byte(), Optional hash As String = Nothing) As Expand.Communication.Services.FileUploadEndResult
+    Private Shared Function Upload(t As TestSite, relativePath As String, content As Byte(), Optional hash As String = Nothing) As FileUploadEndResult
         Dim token = t.Bms.UploadFileBegin()
         Dim half = content.Length \ 2
         t.Bms.UploadFileChunk(token, 0, content.Take(half).ToArray())
@@ -129,6 +132,89 @@ Public Class FileTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' What BmsClient does for the transfer classes over its WCF channel, done in process: the
+    ''' calls they make go to the site's BmsService with the file info's relative path.
+    ''' </summary>
+    Private Class InProcessFileClient
+        Implements IBmsClientIo
+        Private ReadOnly Bms As BmsService
+
+        Public Sub New(bms As BmsService)
+            Me.Bms = bms
+        End Sub
+        Public Function UploadFileBegin(Optional RetryCount As Integer = 0) As Guid Implements IBmsClientIo.UploadFileBegin
+            Return Bms.UploadFileBegin()
+        End Function
+        Public Function UploadFileChunk(key As Guid, offset As Long, data() As Byte, Optional RetryCount As Integer = 0) As Boolean Implements IBmsClientIo.UploadFileChunk
+            Return Bms.UploadFileChunk(key, offset, data)
+        End Function
+        Public Function UploadFileEnd(key As Guid, info As IFileInfo, hash As String, Optional RetryCount As Integer = 0) As FileUploadEndResult Implements IBmsClientIo.UploadFileEnd
+            Return Bms.UploadFileEndV2(key, info.GetRelativePath, hash)
+        End Function
+        Public Sub UploadFileCancel(key As Guid, Optional RetryCount As Integer = 0) Implements IBmsClientIo.UploadFileCancel
+            Bms.UploadFileCancel(key)
+        End Sub
+        Public Function GetFileInfo(info As IFileInfo, Optional RetryCount As Integer = 0) As FolderFileInfo Implements IBmsClientIo.GetFileInfo
+            Return Bms.GetFileInfo(info.GetRelativePath)
+        End Function
+        Public Function DownloadFileChunk(info As IFileInfo, offset As Long, bufferSize As Integer, Optional RetryCount As Integer = 0) As Byte() Implements IBmsClientIo.DownloadFileChunk
+            Return Bms.DownloadFileChunk(info.GetRelativePath, offset, bufferSize)
+        End Function
+        ' Not used by the transfer classes.
+        Public Function CopyFile(a As String, b As String, Optional RetryCount As Integer = 0) As Boolean Implements IBmsClientIo.CopyFile
+            Throw New NotSupportedException
+        End Function
+        Public Function DeleteFile(a As String, Optional RetryCount As Integer = 0) As Boolean Implements IBmsClientIo.DeleteFile
+            Throw New NotSupportedException
+        End Function
+        Public Function FileExists(info As IFileInfo, Optional RetryCount As Integer = 0) As Boolean Implements IBmsClientIo.FileExists
+            Throw New NotSupportedException
+        End Function
+        Public Function FileList(a As String, Optional RetryCount As Integer = 0) As FolderFileInfo() Implements IBmsClientIo.FileList
+            Throw New NotSupportedException
+        End Function
+        Public Function GetFilePath(a As String, Optional RetryCount As Integer = 0) As String Implements IBmsClientIo.GetFilePath
+            Throw New NotSupportedException
+        End Function
+        Public Function DownloadFileBegin(a As String, Optional RetryCount As Integer = 0) As DownloadFileInfo Implements IBmsClientIo.DownloadFileBegin
+            Throw New NotSupportedException
+        End Function
+        Public Function DownloadFileEnd(token As Guid, Optional RetryCount As Integer = 0) As Boolean Implements IBmsClientIo.DownloadFileEnd
+            Throw New NotSupportedException
+        End Function
+    End Class
+
+    <Fact>
+    Public Sub ClientTransfersUploadAndDownloadThroughTheFileStore()
+        Using t As New TestSite
+            Dim client As New InProcessFileClient(t.Bms)
+            Dim content = Enumerable.Range(0, 50000).Select(Function(i) CByte(i Mod 253)).ToArray()
+            Dim target As New UserFileInfo("ann", "notes.bin")
+            Dim up As New FileTransferUpload(client, New MemoryStream(content), target)
+            up.PerformUpload()
+            Assert.Equal(FileTransferBase.FileTransferState.Success, up.State)
+            Assert.Equal(content, File.ReadAllBytes(Path.Combine(Storage(t), "users", "ann", "notes.bin")))
+
+            Dim second As New UserFileInfo("ann", "notes.bin")
+            Dim again As New FileTransferUpload(client, New MemoryStream(New Byte() {1, 2, 3}), second)
+            again.PerformUpload()
+            Assert.StartsWith("notes(", second.RemoteFileName)
+
+            Dim received As Stream = New MemoryStream
+            Dim down As New FileTransferDownload(client, received, target)
+            down.PerformDownload()
+            Assert.Equal(FileTransferBase.FileTransferState.Success, down.State)
+            Assert.Equal(content, CType(received, MemoryStream).ToArray())
+
+            Dim nowhere As Stream = New MemoryStream
+            Dim missing As New FileTransferDownload(client, nowhere, New UserFileInfo("ann", "none.bin"))
+            missing.PerformDownload()
+            Assert.Equal(FileTransferBase.FileTransferState.Failed, missing.State)
+            Assert.IsType(Of Expand.Communication.Exceptions.RemoteFileMissingException)(missing.TransferException)
+        End Using
+    End Sub
+
 #Region "PRITETRO"
     Private Shared Function NewDatabase(t As TestSite, name As String) As String
         Dim folder = Path.Combine(Storage(t), name)
@@ -147,7 +233,7 @@ Public Class FileTests
             Assert.Equal(2, t.Bms.UpdateClient("shop", New Client With {.Name = "Bolt Works"}))
             Assert.Equal(1, t.Bms.UpdateClient("shop", New Client With {.ID = 1, .Name = "ACME Holdings", .Phone = "555"}))
 
-            Dim reread As New Expand.Communication.Services.BmsService(t.Service)
+            Dim reread As New BmsService(t.Service)
             Assert.Equal({"ACME Holdings"}, reread.GetClients("shop", "acme").Select(Function(c) c.Name))
             Assert.Equal(2, reread.GetClients("shop", "").Length)
             Assert.Equal("555", reread.GetClient("shop", 1).Phone)
@@ -161,7 +247,7 @@ Public Class FileTests
             NewDatabase(t, "shop")
             Assert.Empty(t.Bms.GetLookups("shop").Vendors)
             Assert.True(t.Bms.SetVendor("shop", {4, 7}))
-            Assert.Equal({4, 7}, New Expand.Communication.Services.BmsService(t.Service).GetLookups("shop").Vendors)
+            Assert.Equal({4, 7}, New BmsService(t.Service).GetLookups("shop").Vendors)
         End Using
     End Sub
 
