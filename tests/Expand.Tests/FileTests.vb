@@ -42,7 +42,7 @@ Public Class FileTests
     End Sub
 
     <Fact>
-    Public Sub UploadWithAWrongHashOrUnknownTokenIsRefused()
+    Public Sub UploadWithAWrongHashOrACancelledTokenIsRefused()
         Using t As New TestSite
             Dim corrupt = Upload(t, "bad.txt", Encoding.UTF8.GetBytes("content"), hash:=New String("0"c, 32))
             Assert.False(corrupt.Successful)
@@ -50,7 +50,11 @@ Public Class FileTests
             Assert.False(t.Bms.FileExists("bad.txt"))
             Assert.Empty(Directory.GetFiles(t.Site.TempPath))
 
-            Dim unknown = t.Bms.UploadFileEndV2(Guid.NewGuid(), "bad.txt", "x")
+            Dim cancelled = t.Bms.UploadFileBegin()
+            t.Bms.UploadFileChunk(cancelled, 0, {1, 2, 3})
+            t.Bms.UploadFileCancel(cancelled)
+            Assert.Empty(Directory.GetFiles(t.Site.TempPath))
+            Dim unknown = t.Bms.UploadFileEndV2(cancelled, "bad.txt", New MemoryStream(New Byte() {1, 2, 3}).ToMD5Hash())
             Assert.False(unknown.Successful)
             Assert.Contains("upload token not found", unknown.ErrorMessage)
         End Using
