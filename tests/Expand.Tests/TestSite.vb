@@ -82,9 +82,12 @@ Public Class TestSite
         Return port
     End Function
 
+    ''' <summary>
+    ''' The status API host stays open (its pipe name is this test's own): closing a named-pipe
+    ''' host takes a minute on Mono.
+    ''' </summary>
     Public Sub Dispose() Implements IDisposable.Dispose
         Server.StopAll()
         Service.Dispose()
-        Server.Dispose()
     End Sub
 End Class
