@@ -1,6 +1,9 @@
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
+Imports System.Reflection
+Imports System.Security.Principal
+Imports System.ServiceModel
 Imports System.Xml.Serialization
 Imports Expand.Communication
 Imports Expand.Communication.Services
@@ -73,6 +76,31 @@ Public Class TestSite
             Return user.ID
         End Using
     End Function
+
+    ''' <summary>
+    ''' Makes BmsService see the caller signed in as this user, with the name RemoteObjectBase sends, until disposed.
+    ''' Mono's WCF keeps ServiceSecurityContext.Current in a static nothing sets, so it is set here by reflection (process-wide).
+    ''' </summary>
+    Public Function AsUser(userId As Integer, username As String) As IDisposable
+        Dim field = GetType(ServiceSecurityContext).GetField("current", BindingFlags.NonPublic Or BindingFlags.Static)
+        Dim previous = field.GetValue(Nothing)
+        Dim context As New ServiceSecurityContext(New ObjectModel.ReadOnlyCollection(Of IdentityModel.Policy.IAuthorizationPolicy)(New List(Of IdentityModel.Policy.IAuthorizationPolicy)))
+        GetType(ServiceSecurityContext).GetField("primary_identity", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(context,
+            New GenericIdentity($"{Expand.Core.GetVersionNumber(Of BmsClient)()}|HW-{username}|1|{userId}|{username}|"))
+        field.SetValue(Nothing, context)
+        Return New Restore(Sub() field.SetValue(Nothing, previous))
+    End Function
+
+    Private Class Restore
+        Implements IDisposable
+        Private ReadOnly Undo As Action
+        Public Sub New(undo As Action)
+            Me.Undo = undo
+        End Sub
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Undo()
+        End Sub
+    End Class
 
     Public Shared Function FreePort() As Integer
         Dim listener As New TcpListener(IPAddress.Loopback, 0)

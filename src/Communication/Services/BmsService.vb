@@ -49,6 +49,7 @@ Namespace Communication.Services
         Public Function ResetMainUserInfo(userId As Integer) As String Implements IBmsService.ResetMainUserInfo
             DemandBmsUser()
             Try
+                Dim layer = DataLayer ' makes UserManager when this is the first call
                 UserManager.RemoveUser(userId)
 
                 Return JsonConvert.SerializeObject(UserManager.GetUser(userId))
