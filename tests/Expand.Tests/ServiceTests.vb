@@ -122,6 +122,9 @@ Public Class ServiceTests
                 Dim waiting = t.Bms.GetAwaitingUsers(SaleType, saleId).Users
                 Assert.Equal({"ann", "bob"}, waiting.Select(Function(u) u.Username).OrderBy(Function(n) n))
                 Assert.Equal({"ann"}, t.Bms.ClearAwaitingUser(SaleType, saleId, False).Users.Select(Function(u) u.Username))
+                t.Bms.SetAwaitingUser(SaleType, saleId, "back")
+                t.Bms.SetObjectLock(SaleType, saleId, True) ' taking the lock ends the wait
+                Assert.Equal({"ann"}, t.Bms.GetAwaitingUsers(SaleType, saleId).Users.Select(Function(u) u.Username))
             End Using
             Using t.AsUser(ann, "ann")
                 Assert.Empty(t.Bms.ClearAwaitingUser(SaleType, saleId, True).Users)
@@ -294,30 +297,46 @@ Public Class ServiceTests
     End Sub
 
     ''' <summary>
-    ''' The announcement goes (Bcc) to active users of active dealers in its visibility; users who
-    ''' ignore announcements get the important ones only. A second broadcast is refused.
-    ''' (The message carries the PDF, which netDumbster drops under Mono: the queued row is checked.)
+    ''' The announcement goes (Bcc) to active users of active dealers in its visibility, narrowed by
+    ''' its filter (user, dealer, group, category, manufacturer); users who ignore announcements get
+    ''' the important ones only. A second broadcast is refused. (The message carries the PDF, which
+    ''' netDumbster drops under Mono: the queued row is checked.)
     ''' </summary>
     <Theory>
-    <InlineData(False, "ann")>
-    <InlineData(True, "ann,carl")>
-    Public Sub AnnouncementIsBroadcastToTheUsersItTargets(important As Boolean, expected As String)
+    <InlineData("", False, "ann,eve")>
+    <InlineData("", True, "ann,carl,eve")>
+    <InlineData("U:eve", False, "eve")>
+    <InlineData("D:acme", True, "ann,carl")>
+    <InlineData("DG:group", False, "ann")>
+    <InlineData("DC:category", False, "eve")>
+    <InlineData("DV:maker", False, "ann")>
+    Public Sub AnnouncementIsBroadcastToTheUsersItTargets(filter As String, important As Boolean, expected As String)
         Using t = StartedSite()
-            Dim ids = {"ann", "bob", "carl", "dan"}.Select(Function(n) t.AddUser(n, Pw, email:=n & "@example.com")).ToArray
+            Dim names = {"ann", "bob", "carl", "dan", "eve", "fay"}
+            Dim refs = names.ToDictionary(Function(n) n, Function(n) t.AddUser(n, Pw, email:=n & "@example.com"))
             Dim announcementId = Create(t, Function(s)
-                                               Dim setting As New Setting(s) With {.AnnouncementText = "Read this."}
-                                               Dim dealer As New Dealer(s) With {.Status = New DealerStatus(s) With {.IsActive = True}}
-                                               Dim users = ids.Select(Function(i) s.GetObjectByKey(Of User)(i)).ToArray
-                                               For Each u In users
-                                                   u.Dealer = dealer : u.IsSalesPerson = True
+                                               Dim u = names.ToDictionary(Function(n) n, Function(n) s.GetObjectByKey(Of User)(refs(n)))
+                                               Dim active As New DealerStatus(s) With {.IsActive = True}
+                                               Dim acme As New Dealer(s) With {.Status = active}, beta As New Dealer(s) With {.Status = active, .Category = New DealerCategory(s)}
+                                               Dim membership As New DealerGroupMembership(s) With {.Dealer = acme, .DealerGroup = New DealerGroup(s)}
+                                               Dim vendor As New DealerVendor(s) With {.Dealer = acme, .Manufacturer = New Manufacturer(s)}
+                                               For Each user In u.Values
+                                                   user.Dealer = acme : user.IsSalesPerson = True
                                                Next
-                                               users(1).IsSalesPerson = False : users(1).IsAccountsOfficer = True
-                                               users(2).IgnoreBroadcastAnnouncements = True
-                                               users(3).Inactive = True
-                                               Return New Announcement(s) With {.Title = "News", .Text = "Body", .AnnouncedBy = users(0),
-                                                   .IsImportant = important, .UserVisibility = AnnouncementUserVisibilityEnum.SalesPerson}
+                                               u("bob").IsSalesPerson = False : u("bob").IsAccountsOfficer = True
+                                               u("carl").IgnoreBroadcastAnnouncements = True
+                                               u("dan").Inactive = True
+                                               u("eve").Dealer = beta
+                                               u("fay").Dealer = New Dealer(s) With {.Status = New DealerStatus(s)}
+                                               s.CommitChanges()
+                                               refs("acme") = acme.ID : refs("group") = membership.DealerGroup.ID
+                                               refs("category") = beta.Category.ID : refs("maker") = vendor.Manufacturer.ID
+                                               Dim setting As New Setting(s) With {.AnnouncementText = "Read this."}
+                                               Return New Announcement(s) With {.Title = "News", .AnnouncedBy = u("ann"), .IsImportant = important,
+                                                   .UserVisibility = AnnouncementUserVisibilityEnum.SalesPerson,
+                                                   .FilterData = If(filter = "", "", filter.Split(":"c)(0) & ":" & refs(filter.Split(":"c)(1)))}
                                            End Function)
-            Using t.AsUser(ids(0), "ann")
+            Using t.AsUser(refs("ann"), "ann")
                 Assert.Equal(BroadcastResultEnum.SubmittedToEmailQueue, t.Bms.BroadcastAnnouncementViaEmail(announcementId))
                 Assert.Equal(BroadcastResultEnum.AlreadyBroadcast, t.Bms.BroadcastAnnouncementViaEmail(announcementId))
             End Using
