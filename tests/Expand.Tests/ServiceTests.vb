@@ -233,10 +233,10 @@ Public Class ServiceTests
             End Using
 
             Assert.True(WaitFor(Function()
-                                    Using s = t.NewSession()
-                                        Return s.GetObjectByKey(Of SupplierCommissionInvoice)(invoiceId).ImportSucceeded
-                                    End Using
-                                End Function))
+                Using s = t.NewSession()
+                    Return s.GetObjectByKey(Of SupplierCommissionInvoice)(invoiceId).ImportSucceeded
+                End Using
+            End Function))
             Using s = t.NewSession()
                 Dim invoice = s.GetObjectByKey(Of SupplierCommissionInvoice)(invoiceId)
                 Assert.False(invoice.ImportInProgress)
@@ -261,20 +261,20 @@ Public Class ServiceTests
             Dim manager = t.AddUser("max", Pw, email:="max@example.com")
             Dim partnerAccounts = t.AddUser("paula", Pw, email:="paula@example.com")
             Dim saleId = Create(t, Function(s)
-                                       Dim support As New Dealer(s) With {.TradingName = "Support"}
-                                       s.GetObjectByKey(Of User)(manager).Dealer = support
-                                       s.GetObjectByKey(Of User)(partnerAccounts).Dealer = support
-                                       s.GetObjectByKey(Of User)(partnerAccounts).IsAccountsOfficer = True
-                                       Dim acme As New Dealer(s) With {.TradingName = "Acme", .AccountManager = s.GetObjectByKey(Of User)(manager)}
-                                       s.GetObjectByKey(Of User)(principal).Dealer = acme
-                                       s.GetObjectByKey(Of User)(principal).IsDealerPrincipal = True
-                                       s.GetObjectByKey(Of User)(coordinator).Dealer = acme
-                                       s.GetObjectByKey(Of User)(coordinator).IsSalesCoordinator = True
-                                       Dim won As New SaleStatus(s) With {.Title = "Won"}
-                                       Dim notification As New SaleStatusNotification(s) With {.SaleStatus = won, .ToDealerPrincipal = True,
-                                           .ToPartnerSupportManager = True, .SetReminder = True, .ReminderDays = 3, .Message = "Sale {SaleId} of {Dealer} is {Status}"}
-                                       Return New Sale(s) With {.Dealer = acme, .Status = won}
-                                   End Function)
+                Dim support As New Dealer(s) With {.TradingName = "Support"}
+                s.GetObjectByKey(Of User)(manager).Dealer = support
+                s.GetObjectByKey(Of User)(partnerAccounts).Dealer = support
+                s.GetObjectByKey(Of User)(partnerAccounts).IsAccountsOfficer = True
+                Dim acme As New Dealer(s) With {.TradingName = "Acme", .AccountManager = s.GetObjectByKey(Of User)(manager)}
+                s.GetObjectByKey(Of User)(principal).Dealer = acme
+                s.GetObjectByKey(Of User)(principal).IsDealerPrincipal = True
+                s.GetObjectByKey(Of User)(coordinator).Dealer = acme
+                s.GetObjectByKey(Of User)(coordinator).IsSalesCoordinator = True
+                Dim won As New SaleStatus(s) With {.Title = "Won"}
+                Dim notification As New SaleStatusNotification(s) With {.SaleStatus = won, .ToDealerPrincipal = True,
+                    .ToPartnerSupportManager = True, .SetReminder = True, .ReminderDays = 3, .Message = "Sale {SaleId} of {Dealer} is {Status}"}
+                Return New Sale(s) With {.Dealer = acme, .Status = won}
+            End Function)
 
             Using t.AsUser(ann, "ann")
                 t.Bms.ProcessSaleStatusChange(saleId, 0)
@@ -284,9 +284,9 @@ Public Class ServiceTests
                 Dim notes = s.GetObjectByKey(Of Sale)(saleId).Notes
                 Assert.Equal({principal, manager}, notes.Select(Function(n) n.ReminderFor.ID).OrderBy(Function(i) i))
                 Assert.All(notes, Sub(n)
-                                      Assert.Equal($"Sale {saleId} of Acme is Won", n.Notes)
-                                      Assert.Equal(Now.AddDays(3).Date, n.ReminderDue.Value.Date)
-                                  End Sub)
+                    Assert.Equal($"Sale {saleId} of Acme is Won", n.Notes)
+                    Assert.Equal(Now.AddDays(3).Date, n.ReminderDue.Value.Date)
+                End Sub)
             End Using
             Assert.True(WaitFor(Function() smtp.ReceivedEmailCount > 0))
             Dim mail = MimeKit.MimeMessage.Load(New MemoryStream(Text.Encoding.UTF8.GetBytes(smtp.ReceivedEmail.Single().Data)))
@@ -315,27 +315,27 @@ Public Class ServiceTests
             Dim names = {"ann", "bob", "carl", "dan", "eve", "fay"}
             Dim refs = names.ToDictionary(Function(n) n, Function(n) t.AddUser(n, Pw, email:=n & "@example.com"))
             Dim announcementId = Create(t, Function(s)
-                                               Dim u = names.ToDictionary(Function(n) n, Function(n) s.GetObjectByKey(Of User)(refs(n)))
-                                               Dim active As New DealerStatus(s) With {.IsActive = True}
-                                               Dim acme As New Dealer(s) With {.Status = active}, beta As New Dealer(s) With {.Status = active, .Category = New DealerCategory(s)}
-                                               Dim membership As New DealerGroupMembership(s) With {.Dealer = acme, .DealerGroup = New DealerGroup(s)}
-                                               Dim vendor As New DealerVendor(s) With {.Dealer = acme, .Manufacturer = New Manufacturer(s)}
-                                               For Each user In u.Values
-                                                   user.Dealer = acme : user.IsSalesPerson = True
-                                               Next
-                                               u("bob").IsSalesPerson = False : u("bob").IsAccountsOfficer = True
-                                               u("carl").IgnoreBroadcastAnnouncements = True
-                                               u("dan").Inactive = True
-                                               u("eve").Dealer = beta
-                                               u("fay").Dealer = New Dealer(s) With {.Status = New DealerStatus(s)}
-                                               s.CommitChanges()
-                                               refs("acme") = acme.ID : refs("group") = membership.DealerGroup.ID
-                                               refs("category") = beta.Category.ID : refs("maker") = vendor.Manufacturer.ID
-                                               Dim setting As New Setting(s) With {.AnnouncementText = "Read this."}
-                                               Return New Announcement(s) With {.Title = "News", .AnnouncedBy = u("ann"), .IsImportant = important,
-                                                   .UserVisibility = AnnouncementUserVisibilityEnum.SalesPerson,
-                                                   .FilterData = If(filter = "", "", filter.Split(":"c)(0) & ":" & refs(filter.Split(":"c)(1)))}
-                                           End Function)
+                Dim u = names.ToDictionary(Function(n) n, Function(n) s.GetObjectByKey(Of User)(refs(n)))
+                Dim active As New DealerStatus(s) With {.IsActive = True}
+                Dim acme As New Dealer(s) With {.Status = active}, beta As New Dealer(s) With {.Status = active, .Category = New DealerCategory(s)}
+                Dim membership As New DealerGroupMembership(s) With {.Dealer = acme, .DealerGroup = New DealerGroup(s)}
+                Dim vendor As New DealerVendor(s) With {.Dealer = acme, .Manufacturer = New Manufacturer(s)}
+                For Each user In u.Values
+                    user.Dealer = acme : user.IsSalesPerson = True
+                Next
+                u("bob").IsSalesPerson = False : u("bob").IsAccountsOfficer = True
+                u("carl").IgnoreBroadcastAnnouncements = True
+                u("dan").Inactive = True
+                u("eve").Dealer = beta
+                u("fay").Dealer = New Dealer(s) With {.Status = New DealerStatus(s)}
+                s.CommitChanges()
+                refs("acme") = acme.ID : refs("group") = membership.DealerGroup.ID
+                refs("category") = beta.Category.ID : refs("maker") = vendor.Manufacturer.ID
+                Dim setting As New Setting(s) With {.AnnouncementText = "Read this."}
+                Return New Announcement(s) With {.Title = "News", .AnnouncedBy = u("ann"), .IsImportant = important,
+                    .UserVisibility = AnnouncementUserVisibilityEnum.SalesPerson,
+                    .FilterData = If(filter = "", "", filter.Split(":"c)(0) & ":" & refs(filter.Split(":"c)(1)))}
+            End Function)
             Using t.AsUser(refs("ann"), "ann")
                 Assert.Equal(BroadcastResultEnum.SubmittedToEmailQueue, t.Bms.BroadcastAnnouncementViaEmail(announcementId))
                 Assert.Equal(BroadcastResultEnum.AlreadyBroadcast, t.Bms.BroadcastAnnouncementViaEmail(announcementId))
@@ -356,11 +356,11 @@ Public Class ServiceTests
             t.AddUser("bob", Pw)
             Edit(Of User)(t, t.AddUser("old", Pw), Sub(u) u.Inactive = True)
             Create(t, Function(s)
-                          Dim active As New DealerStatus(s) With {.IsActive = True}
-                          Dim closed As New Dealer(s) With {.Status = New DealerStatus(s)}
-                          Dim other As New Dealer(s) With {.Status = active}
-                          Return New Dealer(s) With {.Status = active}
-                      End Function)
+                Dim active As New DealerStatus(s) With {.IsActive = True}
+                Dim closed As New Dealer(s) With {.Status = New DealerStatus(s)}
+                Dim other As New Dealer(s) With {.Status = active}
+                Return New Dealer(s) With {.Status = active}
+            End Function)
             Using s = t.NewSession()
                 AuthHelper.AuthenticateUser(s, "ann", Pw, "HW-ANN", 0)
             End Using
