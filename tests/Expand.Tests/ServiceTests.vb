@@ -162,6 +162,24 @@ Public Class ServiceTests
         End Using
     End Sub
 
+    ''' <summary>SelectDataV3 stops once 50,000 values are selected; ProcessedUpUntil says how far it answered.</summary>
+    <Fact>
+    Public Sub SelectDataV3StopsAfterFiftyThousandValues()
+        Using t = StartedSite()
+            Dim ann = t.AddUser("ann", Pw)
+            Using t.AsUser(ann, "ann")
+                t.Bms.ExecuteNonQuery("CREATE TABLE tblWide (ID INTEGER PRIMARY KEY, Name TEXT)")
+                t.Bms.ExecuteNonQuery("WITH RECURSIVE n(i) AS (SELECT 1 UNION ALL SELECT i + 1 FROM n WHERE i < 25001) INSERT INTO tblWide SELECT i, 'x' FROM n")
+                Dim wide As New SelectStatement(New DBTable("tblWide") With {.PrimaryKey = New DBPrimaryKey("ID")}, "N0")
+                wide.Operands.Add(New QueryOperand("ID", "N0"))
+                wide.Operands.Add(New QueryOperand("Name", "N0"))
+                Dim answer = t.Bms.SelectDataV3(New ExpandSelectStatementV3(wide, 0), New ExpandSelectStatementV3(UserSelect(t), 1))
+                Assert.Equal(0, answer.ProcessedUpUntil)
+                Assert.Equal(25001, answer.ResultSet.Single().Rows.Length)
+            End Using
+        End Using
+    End Sub
+
     <Fact>
     Public Sub ModifyDataLegacyInsertReturnsTheNewKey()
         Using t = StartedSite()
@@ -261,15 +279,16 @@ Public Class ServiceTests
             Dim manager = t.AddUser("max", Pw, email:="max@example.com")
             Dim partnerAccounts = t.AddUser("paula", Pw, email:="paula@example.com")
             Dim saleId = Create(t, Function(s)
+                Dim u As Func(Of Integer, User) = Function(id) s.GetObjectByKey(Of User)(id)
                 Dim support As New Dealer(s) With {.TradingName = "Support"}
-                s.GetObjectByKey(Of User)(manager).Dealer = support
-                s.GetObjectByKey(Of User)(partnerAccounts).Dealer = support
-                s.GetObjectByKey(Of User)(partnerAccounts).IsAccountsOfficer = True
-                Dim acme As New Dealer(s) With {.TradingName = "Acme", .AccountManager = s.GetObjectByKey(Of User)(manager)}
-                s.GetObjectByKey(Of User)(principal).Dealer = acme
-                s.GetObjectByKey(Of User)(principal).IsDealerPrincipal = True
-                s.GetObjectByKey(Of User)(coordinator).Dealer = acme
-                s.GetObjectByKey(Of User)(coordinator).IsSalesCoordinator = True
+                u(manager).Dealer = support
+                u(partnerAccounts).Dealer = support
+                u(partnerAccounts).IsAccountsOfficer = True
+                Dim acme As New Dealer(s) With {.TradingName = "Acme", .AccountManager = u(manager)}
+                u(principal).Dealer = acme
+                u(principal).IsDealerPrincipal = True
+                u(coordinator).Dealer = acme
+                u(coordinator).IsSalesCoordinator = True
                 Dim won As New SaleStatus(s) With {.Title = "Won"}
                 Dim notification As New SaleStatusNotification(s) With {.SaleStatus = won, .ToDealerPrincipal = True,
                     .ToPartnerSupportManager = True, .SetReminder = True, .ReminderDays = 3, .Message = "Sale {SaleId} of {Dealer} is {Status}"}
@@ -372,6 +391,10 @@ Public Class ServiceTests
         End Using
     End Sub
 
+    Private Shared Function Fullname(json As String) As String
+        Return JObject.Parse(json)("Fullname").ToString
+    End Function
+
     ''' <summary>GetMainUserInfo keeps a user's info until ResetMainUserInfo reloads it (also as the first call).</summary>
     <Fact>
     Public Sub MainUserInfoIsCachedUntilReset()
@@ -379,12 +402,12 @@ Public Class ServiceTests
             Dim ann = t.AddUser("ann", Pw)
             Create(t, Function(s) New Setting(s))
             Using t.AsUser(ann, "ann")
-                Assert.Equal("ann Test", JObject.Parse(t.Bms.ResetMainUserInfo(ann))("Fullname").ToString)
-                Assert.Equal("ann Test", JObject.Parse(t.Bms.GetMainUserInfo(ann))("Fullname").ToString)
+                Assert.Equal("ann Test", Fullname(t.Bms.ResetMainUserInfo(ann)))
+                Assert.Equal("ann Test", Fullname(t.Bms.GetMainUserInfo(ann)))
                 Edit(Of User)(t, ann, Sub(u) u.Fullname = "Ann Renamed")
-                Assert.Equal("ann Test", JObject.Parse(t.Bms.GetMainUserInfo(ann))("Fullname").ToString)
-                Assert.Equal("Ann Renamed", JObject.Parse(t.Bms.ResetMainUserInfo(ann))("Fullname").ToString)
-                Assert.Equal("Ann Renamed", JObject.Parse(t.Bms.GetMainUserInfo(ann))("Fullname").ToString)
+                Assert.Equal("ann Test", Fullname(t.Bms.GetMainUserInfo(ann)))
+                Assert.Equal("Ann Renamed", Fullname(t.Bms.ResetMainUserInfo(ann)))
+                Assert.Equal("Ann Renamed", Fullname(t.Bms.GetMainUserInfo(ann)))
             End Using
         End Using
     End Sub
