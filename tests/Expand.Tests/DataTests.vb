@@ -120,12 +120,11 @@ Public Class DataTests
     End Sub
 
     ''' <summary>
-    ''' What SelectData(Compress, bytes) carries: the statements one way, the SelectedData back.
+    ''' What SelectData(Compress:=False, bytes) carries: the statements one way, the SelectedData
+    ''' back (ServiceTests covers the compressed form through the service).
     ''' </summary>
-    <Theory>
-    <InlineData(True)>
-    <InlineData(False)>
-    Public Sub SerialisedSelectStatementsRunAsSent(compress As Boolean)
+    <Fact>
+    Public Sub SerialisedSelectStatementsRunAsSent()
         Using t As New TestSite
             t.AddUser("ann", "Secret#123")
             t.AddUser("bob", "Secret#123")
@@ -133,38 +132,11 @@ Public Class DataTests
             statement.Condition = New BinaryOperator(New QueryOperand("Username", "N0"), New OperandValue("bob"), BinaryOperatorType.Equal)
             Dim sent As New List(Of SelectStatement) From {statement}
 
-            Dim received As List(Of SelectStatement)
-            If compress Then
-                received = CompressedSerialiser.Decompress(Of List(Of SelectStatement))(CompressedSerialiser.Compress(sent))
-            Else
-                received = CompressedSerialiser.Deserialise(Of List(Of SelectStatement))(CompressedSerialiser.Serialise(Of List(Of SelectStatement))(sent))
-            End If
+            Dim received = CompressedSerialiser.Deserialise(Of List(Of SelectStatement))(CompressedSerialiser.Serialise(Of List(Of SelectStatement))(sent))
             Assert.Equal(statement.ToString(), received.Single().ToString())
 
-            Dim answer = CompressedSerialiser.Decompress(Of SelectedData)(CompressedSerialiser.Compress(t.Service.Datastore.SelectData(received.ToArray())))
+            Dim answer = CompressedSerialiser.Deserialise(Of SelectedData)(CompressedSerialiser.Serialise(Of SelectedData)(t.Service.Datastore.SelectData(received.ToArray())))
             Assert.Equal("bob", answer.ResultSet(0).Rows.Single().Values(1))
         End Using
     End Sub
-
-    ''' <summary>
-    ''' What ModifyData(Compress, bytes) carries: an insert one way, the new key back.
-    ''' </summary>
-    <Fact>
-    Public Sub CompressedInsertStoresTheRowAndReturnsItsKey()
-        Using t As New TestSite
-            t.AddUser("ann", "Secret#123")
-            Dim insert As New InsertStatement(UserSelect(t).Table, "N0") With {
-                .IdentityColumn = "ID", .IdentityColumnType = DBColumnType.Int32, .IdentityParameter = New ParameterValue(1)}
-            insert.Operands.Add(New QueryOperand("Username", "N0"))
-            insert.Parameters.Add(New OperandValue("zoe"))
-
-            Dim received = CompressedSerialiser.Decompress(Of List(Of ModificationStatement))(CompressedSerialiser.Compress(New List(Of ModificationStatement) From {insert}))
-            Dim answer = CompressedSerialiser.Decompress(Of ModificationResult)(CompressedSerialiser.Compress(t.Service.Datastore.ModifyData(received.ToArray())))
-            Dim newId = CInt(answer.Identities.Single().Value)
-            Using session = t.NewSession()
-                Assert.Equal("zoe", session.GetObjectByKey(Of User)(newId).Username)
-            End Using
-        End Using
-    End Sub
-
 End Class
