@@ -8,7 +8,7 @@
 ' - SelectStatement(table, "N0"): Operands are QueryOperand(column, alias) items (or other
 '   expressions, QuerySubQueryContainer for aggregates); each result row's Values are in Operands order.
 '   Reference paths are JoinNode items in SubNodes (aliases "N1", "N2", ...; a JoinNode may have its own
-'   SubNodes), each with Condition (e.g. N0.Dealer = N1.ID) and Type (LeftOuter = LEFT JOIN, Inner = JOIN).
+'   SubNodes), each with Condition (e.g. N0.Dealer = N1.ID) (LEFT JOIN).
 '   Condition/GroupCondition/SortProperties/GroupProperties use statement-level criteria: QueryOperand,
 '   OperandValue/ParameterValue, QuerySubQueryContainer and the operators of DevExpress.Data.Filtering.
 '   An OperandProperty there stands for a column of the statement's own node (its Alias).
@@ -45,7 +45,6 @@ Namespace DevExpress.Xpo.DB
     Public Enum AutoCreateOption
         DatabaseAndSchema
         SchemaOnly
-        None
         SchemaAlreadyExists
     End Enum
 
@@ -225,7 +224,6 @@ Namespace DevExpress.Xpo.DB
 #Region "Statements"
 
     Public Enum JoinType
-        Inner
         LeftOuter
     End Enum
 
@@ -273,7 +271,7 @@ Namespace DevExpress.Xpo.DB
         End Sub
 
         Public Sub New(table As DBTable, [alias] As String)
-            MyBase.New(table, [alias], JoinType.Inner)
+            MyBase.New(table, [alias], JoinType.LeftOuter)
         End Sub
     End Class
 

@@ -143,15 +143,6 @@ Namespace DevExpress.Data.Filtering
         Less
         LessOrEqual
         GreaterOrEqual
-        [Like]
-        BitwiseAnd
-        BitwiseOr
-        BitwiseXor
-        Divide
-        Modulo
-        Multiply
-        Plus
-        Minus
     End Enum
 
     <Serializable>
@@ -220,9 +211,6 @@ Namespace DevExpress.Data.Filtering
     End Class
 
     Public Enum UnaryOperatorType
-        BitwiseNot
-        Plus
-        Minus
         [Not]
         IsNull
     End Enum
@@ -328,26 +316,8 @@ Namespace DevExpress.Data.Filtering
     End Class
 
     Public Enum FunctionOperatorType
-        None
-        Iif
-        IsNull
-        IsNullOrEmpty
-        Trim
-        Len
-        Substring
-        Upper
         Lower
-        Concat
         Contains
-        StartsWith
-        EndsWith
-        Replace
-        ToStr
-        Abs
-        Round
-        Now
-        Today
-        GetDate
     End Enum
 
     <Serializable>
@@ -466,12 +436,6 @@ Namespace DevExpress.Data.Filtering
 
     Public Enum Aggregate
         Exists
-        Count
-        Max
-        Min
-        Avg
-        Sum
-        [Single]
     End Enum
 
     ''' <summary>An aggregate over a collection property: [CollectionProperty][Condition].AggregateType(AggregatedExpression).</summary>

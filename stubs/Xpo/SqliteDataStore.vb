@@ -452,7 +452,7 @@ Namespace DevExpress.Xpo.DB
 
             Private Sub AppendJoins(sb As StringBuilder, node As JoinNode)
                 For Each subNode In node.SubNodes
-                    sb.Append(If(subNode.Type = JoinType.Inner, " INNER JOIN ", " LEFT JOIN "))
+                    sb.Append(" LEFT JOIN ")
                     sb.Append(Quote(subNode.Table.Name)).Append(" ").Append(Quote(subNode.Alias))
                     sb.Append(" ON ").Append(If(subNode.Condition Is Nothing, "1=1", Expr(subNode.Condition)))
                     AppendJoins(sb, subNode)
@@ -482,16 +482,7 @@ Namespace DevExpress.Xpo.DB
                 If TypeOf op Is OperandProperty Then Return ColumnTypeIn(tables, rootAlias, CType(op, OperandProperty).PropertyName)
                 If TypeOf op Is QuerySubQueryContainer Then
                     Dim sq = CType(op, QuerySubQueryContainer)
-                    Select Case sq.AggregateType
-                        Case Aggregate.Exists : Return DBColumnType.Boolean
-                        Case Aggregate.Count : Return DBColumnType.Int32
-                        Case Aggregate.Avg : Return DBColumnType.Unknown
-                    End Select
-                    If sq.AggregateProperty Is Nothing Then Return DBColumnType.Unknown
-                    If sq.Node Is Nothing Then Return OperandType(sq.AggregateProperty, rootAlias, tables)
-                    Dim inner As New Dictionary(Of String, DBTable)(tables, StringComparer.Ordinal)
-                    CollectTables(sq.Node, inner)
-                    Return OperandType(sq.AggregateProperty, sq.Node.Alias, inner)
+                    Return DBColumnType.Boolean
                 End If
                 If TypeOf op Is OperandValue Then
                     Dim v = CType(op, OperandValue).Value
@@ -579,15 +570,6 @@ Namespace DevExpress.Xpo.DB
                         Case BinaryOperatorType.Less : Return "(" & left & " < " & right & ")"
                         Case BinaryOperatorType.GreaterOrEqual : Return "(" & left & " >= " & right & ")"
                         Case BinaryOperatorType.LessOrEqual : Return "(" & left & " <= " & right & ")"
-                        Case BinaryOperatorType.Like : Return "(" & left & " LIKE " & right & ")"
-                        Case BinaryOperatorType.BitwiseAnd : Return "(" & left & " & " & right & ")"
-                        Case BinaryOperatorType.BitwiseOr : Return "(" & left & " | " & right & ")"
-                        Case BinaryOperatorType.BitwiseXor : Return "((" & left & " | " & right & ") - (" & left & " & " & right & "))"
-                        Case BinaryOperatorType.Divide : Return "(" & left & " / " & right & ")"
-                        Case BinaryOperatorType.Modulo : Return "(" & left & " % " & right & ")"
-                        Case BinaryOperatorType.Multiply : Return "(" & left & " * " & right & ")"
-                        Case BinaryOperatorType.Plus : Return "(" & left & " + " & right & ")"
-                        Case BinaryOperatorType.Minus : Return "(" & left & " - " & right & ")"
                     End Select
                 End If
 
@@ -604,9 +586,6 @@ Namespace DevExpress.Xpo.DB
                     Select Case u.OperatorType
                         Case UnaryOperatorType.Not : Return "(NOT " & operand & ")"
                         Case UnaryOperatorType.IsNull : Return "(" & operand & " IS NULL)"
-                        Case UnaryOperatorType.Minus : Return "(-" & operand & ")"
-                        Case UnaryOperatorType.Plus : Return "(+" & operand & ")"
-                        Case UnaryOperatorType.BitwiseNot : Return "(~" & operand & ")"
                     End Select
                 End If
 
@@ -635,44 +614,8 @@ Namespace DevExpress.Xpo.DB
             Private Function FunctionExpr(f As FunctionOperator) As String
                 Dim args = f.Operands.Select(Function(o) Expr(o)).ToList()
                 Select Case f.OperatorType
-                    Case FunctionOperatorType.Iif
-                        ' Iif(c1, v1, c2, v2, ..., else)
-                        Dim sb As New StringBuilder("(CASE")
-                        Dim i = 0
-                        While i + 1 < args.Count
-                            sb.Append(" WHEN ").Append(args(i)).Append(" THEN ").Append(args(i + 1))
-                            i += 2
-                        End While
-                        If i < args.Count Then sb.Append(" ELSE ").Append(args(i))
-                        sb.Append(" END)")
-                        Return sb.ToString()
-                    Case FunctionOperatorType.IsNull
-                        If args.Count = 1 Then Return "(" & args(0) & " IS NULL)"
-                        Return "coalesce(" & String.Join(", ", args) & ")"
-                    Case FunctionOperatorType.IsNullOrEmpty
-                        Return "(" & args(0) & " IS NULL OR " & args(0) & " = '')"
-                    Case FunctionOperatorType.Trim : Return "trim(" & args(0) & ")"
-                    Case FunctionOperatorType.Len : Return "length(" & args(0) & ")"
-                    Case FunctionOperatorType.Substring
-                        ' 0-based start, as in .NET
-                        If args.Count = 2 Then Return "substr(" & args(0) & ", " & args(1) & " + 1)"
-                        Return "substr(" & args(0) & ", " & args(1) & " + 1, " & args(2) & ")"
-                    Case FunctionOperatorType.Upper : Return "upper(" & args(0) & ")"
                     Case FunctionOperatorType.Lower : Return "lower(" & args(0) & ")"
-                    Case FunctionOperatorType.Concat : Return "(" & String.Join(" || ", args) & ")"
                     Case FunctionOperatorType.Contains : Return "(" & args(0) & " LIKE '%' || " & LikeEscaped(args(1)) & " || '%' ESCAPE '\')"
-                    Case FunctionOperatorType.StartsWith : Return "(" & args(0) & " LIKE " & LikeEscaped(args(1)) & " || '%' ESCAPE '\')"
-                    Case FunctionOperatorType.EndsWith : Return "(" & args(0) & " LIKE '%' || " & LikeEscaped(args(1)) & " ESCAPE '\')"
-                    Case FunctionOperatorType.Replace : Return "replace(" & args(0) & ", " & args(1) & ", " & args(2) & ")"
-                    Case FunctionOperatorType.ToStr : Return "CAST(" & args(0) & " AS TEXT)"
-                    Case FunctionOperatorType.Abs : Return "abs(" & args(0) & ")"
-                    Case FunctionOperatorType.Round
-                        If args.Count = 1 Then Return "round(" & args(0) & ")"
-                        Return "round(" & args(0) & ", " & args(1) & ")"
-                    Case FunctionOperatorType.Now, FunctionOperatorType.GetDate
-                        Return Param(Date.Now)
-                    Case FunctionOperatorType.Today
-                        Return Param(Date.Today)
                 End Select
                 Throw New NotSupportedException("Function not supported by the SQLite store: " & f.OperatorType.ToString())
             End Function
@@ -686,39 +629,19 @@ Namespace DevExpress.Xpo.DB
                 If sq.Node Is Nothing Then
                     ' Aggregate over the current group of the outer statement.
                     Dim arg = If(sq.AggregateProperty Is Nothing, "*", Expr(sq.AggregateProperty))
-                    Select Case sq.AggregateType
-                        Case Aggregate.Exists : Return "(count(" & arg & ") > 0)"
-                        Case Aggregate.Count : Return "count(" & arg & ")"
-                        Case Aggregate.Max, Aggregate.Single : Return "max(" & arg & ")"
-                        Case Aggregate.Min : Return "min(" & arg & ")"
-                        Case Aggregate.Avg : Return "avg(" & arg & ")"
-                        Case Aggregate.Sum : Return "sum(" & arg & ")"
-                    End Select
+                    Return "(count(" & arg & ") > 0)"
                 End If
                 Dim node = sq.Node
                 fAliases.Push(node.Alias)
                 Dim saveAlias = fModificationAlias
                 ' Inside the sub-query its own alias is a real alias; the outer statement's columns keep their form.
                 If fModificationAlias = node.Alias Then fModificationAlias = Nothing
-                Dim what As String
-                Dim argText = If(sq.AggregateProperty Is Nothing, "*", Expr(sq.AggregateProperty))
-                Select Case sq.AggregateType
-                    Case Aggregate.Exists : what = "1"
-                    Case Aggregate.Count : what = "count(" & argText & ")"
-                    Case Aggregate.Max : what = "max(" & argText & ")"
-                    Case Aggregate.Min : what = "min(" & argText & ")"
-                    Case Aggregate.Avg : what = "avg(" & argText & ")"
-                    Case Aggregate.Sum : what = "sum(" & argText & ")"
-                    Case Else : what = argText
-                End Select
-                Dim sb As New StringBuilder("SELECT ")
-                sb.Append(what).Append(" FROM ").Append(FromClause(node))
+                Dim sb As New StringBuilder("SELECT 1 FROM ")
+                sb.Append(FromClause(node))
                 If node.Condition IsNot Nothing Then sb.Append(" WHERE ").Append(Expr(node.Condition))
-                If sq.AggregateType = Aggregate.Single Then sb.Append(" LIMIT 1")
                 fModificationAlias = saveAlias
                 fAliases.Pop()
-                If sq.AggregateType = Aggregate.Exists Then Return "EXISTS(" & sb.ToString() & ")"
-                Return "(" & sb.ToString() & ")"
+                Return "EXISTS(" & sb.ToString() & ")"
             End Function
         End Class
     End Class

@@ -288,9 +288,6 @@ Namespace DevExpress.Xpo
                 Select Case u.OperatorType
                     Case UnaryOperatorType.Not : Return Not Fit(u.Operand, obj)
                     Case UnaryOperatorType.IsNull : Return Evaluate(u.Operand, obj) Is Nothing
-                    Case UnaryOperatorType.Minus : Return -Evaluate(u.Operand, obj)
-                    Case UnaryOperatorType.Plus : Return Evaluate(u.Operand, obj)
-                    Case Else : Return Not Evaluate(u.Operand, obj)
                 End Select
             End If
             If TypeOf op Is InOperator Then
@@ -312,45 +309,9 @@ Namespace DevExpress.Xpo
                 Dim a = CType(op, AggregateOperand)
                 Dim items As IEnumerable = Nothing
                 If a.CollectionProperty IsNot Nothing Then items = TryCast(GetPathValue(obj, a.CollectionProperty.PropertyName), IEnumerable)
-                Return AggregateValues(a.AggregateType, If(items, New Object() {}).Cast(Of Object)(), a.Condition, a.AggregatedExpression)
+                Return If(items, New Object() {}).Cast(Of Object)().Any(Function(o) Fit(a.Condition, o))
             End If
             Throw New NotSupportedException("Criteria not supported over objects: " & op.ToString())
-        End Function
-
-        ''' <summary>An aggregate over the items that fit the condition.</summary>
-        Public Shared Function AggregateValues(type As DevExpress.Data.Filtering.Aggregate, source As IEnumerable(Of Object), condition As CriteriaOperator, expression As CriteriaOperator) As Object
-            Dim items = source.Where(Function(o) Fit(condition, o)).ToList()
-            Select Case type
-                Case DevExpress.Data.Filtering.Aggregate.Exists : Return items.Count > 0
-                Case DevExpress.Data.Filtering.Aggregate.Count : Return items.Count
-            End Select
-            Dim values = items.Select(Function(o) Evaluate(expression, o)).Where(Function(v) v IsNot Nothing).ToList()
-            Select Case type
-                Case DevExpress.Data.Filtering.Aggregate.Single
-                    Return If(items.Count = 0, Nothing, If(expression Is Nothing, items(0), Evaluate(expression, items(0))))
-                Case DevExpress.Data.Filtering.Aggregate.Sum
-                    Dim total As Object = 0
-                    For Each v In values
-                        total = total + v
-                    Next
-                    Return total
-                Case DevExpress.Data.Filtering.Aggregate.Avg
-                    If values.Count = 0 Then Return Nothing
-                    Dim total As Object = 0
-                    For Each v In values
-                        total = total + v
-                    Next
-                    Return total / values.Count
-                Case DevExpress.Data.Filtering.Aggregate.Min, DevExpress.Data.Filtering.Aggregate.Max
-                    If values.Count = 0 Then Return Nothing
-                    Dim best = values(0)
-                    For Each v In values
-                        Dim c = CompareValues(v, best)
-                        If (type = DevExpress.Data.Filtering.Aggregate.Min AndAlso c < 0) OrElse (type = DevExpress.Data.Filtering.Aggregate.Max AndAlso c > 0) Then best = v
-                    Next
-                    Return best
-            End Select
-            Return Nothing
         End Function
 
         Private Shared Function EvaluateBinary(type As BinaryOperatorType, left As Object, right As Object) As Object
@@ -361,21 +322,6 @@ Namespace DevExpress.Xpo
                 Case BinaryOperatorType.Less : Return left IsNot Nothing AndAlso right IsNot Nothing AndAlso CompareValues(left, right) < 0
                 Case BinaryOperatorType.GreaterOrEqual : Return left IsNot Nothing AndAlso right IsNot Nothing AndAlso CompareValues(left, right) >= 0
                 Case BinaryOperatorType.LessOrEqual : Return left IsNot Nothing AndAlso right IsNot Nothing AndAlso CompareValues(left, right) <= 0
-                Case BinaryOperatorType.Like
-                    If left Is Nothing OrElse right Is Nothing Then Return False
-                    Dim pattern = "^" & System.Text.RegularExpressions.Regex.Escape(CStr(right)).Replace("%", ".*").Replace("_", ".") & "$"
-                    Return System.Text.RegularExpressions.Regex.IsMatch(CStr(left), pattern, System.Text.RegularExpressions.RegexOptions.IgnoreCase Or System.Text.RegularExpressions.RegexOptions.Singleline)
-            End Select
-            If left Is Nothing OrElse right Is Nothing Then Return Nothing
-            Select Case type
-                Case BinaryOperatorType.Plus : Return left + right
-                Case BinaryOperatorType.Minus : Return left - right
-                Case BinaryOperatorType.Multiply : Return left * right
-                Case BinaryOperatorType.Divide : Return left / right
-                Case BinaryOperatorType.Modulo : Return left Mod right
-                Case BinaryOperatorType.BitwiseAnd : Return left And right
-                Case BinaryOperatorType.BitwiseOr : Return left Or right
-                Case BinaryOperatorType.BitwiseXor : Return left Xor right
             End Select
             Return Nothing
         End Function
@@ -389,40 +335,9 @@ Namespace DevExpress.Xpo
             Dim args = f.Operands.Select(Function(o) Evaluate(o, obj)).ToList()
             Select Case f.OperatorType
                 Case FunctionOperatorType.Lower : Return Str(args(0))?.ToLowerInvariant()
-                Case FunctionOperatorType.Upper : Return Str(args(0))?.ToUpperInvariant()
-                Case FunctionOperatorType.Trim : Return Str(args(0))?.Trim()
-                Case FunctionOperatorType.Len : Return If(args(0) Is Nothing, Nothing, CObj(Str(args(0)).Length))
-                Case FunctionOperatorType.ToStr : Return Str(args(0))
                 Case FunctionOperatorType.Contains
                     If args(0) Is Nothing OrElse args(1) Is Nothing Then Return False
                     Return Str(args(0)).IndexOf(Str(args(1)), StringComparison.OrdinalIgnoreCase) >= 0
-                Case FunctionOperatorType.StartsWith
-                    If args(0) Is Nothing OrElse args(1) Is Nothing Then Return False
-                    Return Str(args(0)).StartsWith(Str(args(1)), StringComparison.OrdinalIgnoreCase)
-                Case FunctionOperatorType.EndsWith
-                    If args(0) Is Nothing OrElse args(1) Is Nothing Then Return False
-                    Return Str(args(0)).EndsWith(Str(args(1)), StringComparison.OrdinalIgnoreCase)
-                Case FunctionOperatorType.Concat : Return String.Concat(args.Select(Function(a) Str(a)))
-                Case FunctionOperatorType.Replace
-                    If args(0) Is Nothing Then Return Nothing
-                    Return Str(args(0)).Replace(Str(args(1)), Str(args(2)))
-                Case FunctionOperatorType.Substring
-                    If args(0) Is Nothing Then Return Nothing
-                    If args.Count > 2 Then Return Str(args(0)).Substring(CInt(args(1)), CInt(args(2)))
-                    Return Str(args(0)).Substring(CInt(args(1)))
-                Case FunctionOperatorType.IsNull
-                    If args.Count = 1 Then Return args(0) Is Nothing
-                    Return If(args(0), args(1))
-                Case FunctionOperatorType.IsNullOrEmpty : Return String.IsNullOrEmpty(Str(args(0)))
-                Case FunctionOperatorType.Iif
-                    For i = 0 To args.Count - 2 Step 2
-                        If ToBool(args(i)) Then Return args(i + 1)
-                    Next
-                    Return args(args.Count - 1)
-                Case FunctionOperatorType.Abs : Return If(args(0) Is Nothing, Nothing, Math.Abs(args(0)))
-                Case FunctionOperatorType.Round : Return If(args(0) Is Nothing, Nothing, Math.Round(CDec(args(0)), If(args.Count > 1, CInt(args(1)), 0)))
-                Case FunctionOperatorType.Now, FunctionOperatorType.GetDate : Return Date.Now
-                Case FunctionOperatorType.Today : Return Date.Today
             End Select
             Throw New NotSupportedException("Function not supported over objects: " & f.OperatorType.ToString())
         End Function

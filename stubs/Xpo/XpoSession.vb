@@ -375,19 +375,10 @@ Namespace DevExpress.Xpo
         End Function
 
         ''' <summary>
-        ''' An aggregate (AggregateOperand without collection: Count, Sum, Max, ...) over the objects of T
-        ''' matching criteria, or the expression's value for the first of them.
+        ''' The expression's value for the first of the objects of T matching criteria.
         ''' </summary>
         Public Function Evaluate(Of T)(expression As CriteriaOperator, criteria As CriteriaOperator) As Object
-            Return Evaluate(GetClassInfo(GetType(T)), expression, criteria)
-        End Function
-
-        Public Function Evaluate(classInfo As XPClassInfo, expression As CriteriaOperator, criteria As CriteriaOperator) As Object
-            Dim objs = GetObjectsInternal(classInfo, criteria, False)
-            Dim agg = TryCast(expression, AggregateOperand)
-            If agg IsNot Nothing AndAlso agg.CollectionProperty Is Nothing Then
-                Return XpoEvaluator.AggregateValues(agg.AggregateType, objs.Cast(Of Object)(), agg.Condition, agg.AggregatedExpression)
-            End If
+            Dim objs = GetObjectsInternal(GetClassInfo(GetType(T)), criteria, False)
             If objs.Count = 0 Then Return Nothing
             Return XpoEvaluator.Evaluate(expression, objs(0))
         End Function
