@@ -16,10 +16,6 @@ Namespace DevExpress.Data.Filtering
             Return Combine(GroupOperatorType.And, operands)
         End Function
 
-        Public Shared Function [Or](ParamArray operands As CriteriaOperator()) As CriteriaOperator
-            Return Combine(GroupOperatorType.Or, operands)
-        End Function
-
         Private Shared Function Combine(type As GroupOperatorType, operands As IEnumerable(Of CriteriaOperator)) As CriteriaOperator
             Dim list As New List(Of CriteriaOperator)
             If operands IsNot Nothing Then
@@ -40,32 +36,8 @@ Namespace DevExpress.Data.Filtering
             Return New BinaryOperator(left, right, BinaryOperatorType.NotEqual)
         End Operator
 
-        Public Shared Operator >(left As CriteriaOperator, right As CriteriaOperator) As BinaryOperator
-            Return New BinaryOperator(left, right, BinaryOperatorType.Greater)
-        End Operator
-
-        Public Shared Operator <(left As CriteriaOperator, right As CriteriaOperator) As BinaryOperator
-            Return New BinaryOperator(left, right, BinaryOperatorType.Less)
-        End Operator
-
-        Public Shared Operator >=(left As CriteriaOperator, right As CriteriaOperator) As BinaryOperator
-            Return New BinaryOperator(left, right, BinaryOperatorType.GreaterOrEqual)
-        End Operator
-
-        Public Shared Operator <=(left As CriteriaOperator, right As CriteriaOperator) As BinaryOperator
-            Return New BinaryOperator(left, right, BinaryOperatorType.LessOrEqual)
-        End Operator
-
         Public Shared Operator And(left As CriteriaOperator, right As CriteriaOperator) As CriteriaOperator
             Return Combine(GroupOperatorType.And, {left, right})
-        End Operator
-
-        Public Shared Operator Or(left As CriteriaOperator, right As CriteriaOperator) As CriteriaOperator
-            Return Combine(GroupOperatorType.Or, {left, right})
-        End Operator
-
-        Public Shared Operator Not(operand As CriteriaOperator) As CriteriaOperator
-            Return New NotOperator(operand)
         End Operator
 
         Public Shared Widening Operator CType(value As Boolean) As CriteriaOperator
@@ -127,10 +99,6 @@ Namespace DevExpress.Data.Filtering
         Public Sub New()
         End Sub
 
-        Public Sub New(items As IEnumerable(Of CriteriaOperator))
-            MyBase.New(items)
-        End Sub
-
         Public Overrides Function ToString() As String
             Return CriteriaOperator.ListText(Me)
         End Function
@@ -160,14 +128,6 @@ Namespace DevExpress.Data.Filtering
             Me.LeftOperand = leftOperand
             Me.RightOperand = rightOperand
             Me.OperatorType = type
-        End Sub
-
-        Public Sub New(propertyName As String, value As Object, type As BinaryOperatorType)
-            Me.New(New OperandProperty(propertyName), New OperandValue(value), type)
-        End Sub
-
-        Public Sub New(propertyName As String, value As Object)
-            Me.New(propertyName, value, BinaryOperatorType.Equal)
         End Sub
 
         Public Overrides Function ToString() As String
@@ -242,10 +202,6 @@ Namespace DevExpress.Data.Filtering
         Public Sub New()
             OperatorType = UnaryOperatorType.Not
         End Sub
-
-        Public Sub New(operand As CriteriaOperator)
-            MyBase.New(UnaryOperatorType.Not, operand)
-        End Sub
     End Class
 
     ''' <summary>Operand Is Null.</summary>
@@ -255,14 +211,6 @@ Namespace DevExpress.Data.Filtering
 
         Public Sub New()
             OperatorType = UnaryOperatorType.IsNull
-        End Sub
-
-        Public Sub New(operand As CriteriaOperator)
-            MyBase.New(UnaryOperatorType.IsNull, operand)
-        End Sub
-
-        Public Sub New(propertyName As String)
-            Me.New(New OperandProperty(propertyName))
         End Sub
     End Class
 
@@ -388,31 +336,6 @@ Namespace DevExpress.Data.Filtering
             Me.Value = value
         End Sub
 
-        Public Shared Overloads Widening Operator CType(value As Boolean) As OperandValue
-            Return New OperandValue(value)
-        End Operator
-        Public Shared Overloads Widening Operator CType(value As Integer) As OperandValue
-            Return New OperandValue(value)
-        End Operator
-        Public Shared Overloads Widening Operator CType(value As Long) As OperandValue
-            Return New OperandValue(value)
-        End Operator
-        Public Shared Overloads Widening Operator CType(value As String) As OperandValue
-            Return New OperandValue(value)
-        End Operator
-        Public Shared Overloads Widening Operator CType(value As Guid) As OperandValue
-            Return New OperandValue(value)
-        End Operator
-        Public Shared Overloads Widening Operator CType(value As Date) As OperandValue
-            Return New OperandValue(value)
-        End Operator
-        Public Shared Overloads Widening Operator CType(value As Decimal) As OperandValue
-            Return New OperandValue(value)
-        End Operator
-        Public Shared Overloads Widening Operator CType(value As Double) As OperandValue
-            Return New OperandValue(value)
-        End Operator
-
         Public Overrides Function ToString() As String
             If Value Is Nothing Then Return "null"
             If TypeOf Value Is String Then Return "'" & CStr(Value).Replace("'", "''") & "'"
@@ -427,10 +350,6 @@ Namespace DevExpress.Data.Filtering
         Inherits OperandValue
 
         Public Sub New()
-        End Sub
-
-        Public Sub New(value As Object)
-            MyBase.New(value)
         End Sub
     End Class
 
@@ -474,10 +393,6 @@ Namespace DevExpress.Data.Filtering
 
         Public Sub New(collectionProperty As OperandProperty, condition As CriteriaOperator)
             MyBase.New(collectionProperty, Nothing, Aggregate.Exists, condition)
-        End Sub
-
-        Public Sub New(collectionProperty As String, condition As CriteriaOperator)
-            Me.New(New OperandProperty(collectionProperty), condition)
         End Sub
     End Class
 
