@@ -18,9 +18,5 @@ Namespace Core
         Public ReadOnly Property MethodName As String
         Public ReadOnly Property File As String
         Public ReadOnly Property LineNumber As Integer
-
-        Public Overrides Function ToString() As String
-            Return $"{Message} ({MethodName} in {File}:{LineNumber}){If(Exception Is Nothing, "", " - " & Exception.ToString)}"
-        End Function
     End Class
 End Namespace

@@ -6,9 +6,7 @@ Namespace Pritetro
     Public Class Client
         Public Property ID As Integer
         Public Property Name As String
-        Public Property Address As String
         Public Property Phone As String
-        Public Property Email As String
     End Class
 
     ''' <summary>
@@ -18,7 +16,6 @@ Namespace Pritetro
         Public Property ID As Integer
         Public Property ClientID As Integer
         Public Property Reference As String
-        Public Property OrderDate As Date
     End Class
 
     ''' <summary>

@@ -10,9 +10,5 @@ Namespace Core.Licensing
     <XmlRoot("License")>
     Public Class License
         <DataMember> Public Property SiteCode As String
-        <DataMember> Public Property LicensedTo As String
-        <DataMember> Public Property MaxUsers As Integer
-        <DataMember> Public Property MaxDealers As Integer
-        <DataMember> Public Property ValidUntil As Date
     End Class
 End Namespace

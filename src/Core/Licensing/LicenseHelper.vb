@@ -9,9 +9,7 @@ Namespace Core.Licensing
 
         ''' <summary>
         ''' Reads a licence document: the UTF-8 XML that XmlSerializer writes for License, e.g.
-        ''' &lt;License&gt;&lt;SiteCode&gt;...&lt;/SiteCode&gt;&lt;LicensedTo&gt;...&lt;/LicensedTo&gt;
-        ''' &lt;MaxUsers&gt;10&lt;/MaxUsers&gt;&lt;MaxDealers&gt;5&lt;/MaxDealers&gt;
-        ''' &lt;ValidUntil&gt;2027-12-31T00:00:00&lt;/ValidUntil&gt;&lt;/License&gt;.
+        ''' &lt;License&gt;&lt;SiteCode&gt;...&lt;/SiteCode&gt;&lt;/License&gt;.
         ''' No data or data that cannot be read gives Nothing.
         ''' </summary>
         Public Shared Function GetLicenseObject(Data As Byte()) As License

@@ -16,12 +16,6 @@ Namespace Core.Setting
         Public Property Service As New XmlServerWindowsServiceSetting Implements IServerSettingStore.Service
         Public Property Sites As New List(Of XmlServerSiteSetting) Implements IServerSettingStore.Sites
 
-        Public ReadOnly Property FilePath As String
-            Get
-                Return fFilePath
-            End Get
-        End Property
-
         Public Shared Function Load(Path As String) As XmlServerSettingStore
             Dim Store As XmlServerSettingStore
             Using Reader As New StreamReader(Path)

@@ -9,11 +9,8 @@ Namespace Data.Importer
     ''' </summary>
     Public Class ImportLogTelstraInvoice
         Public Property FileName As String
-        Public Property LineNumber As Integer
-        Public Property SaleId As Integer
         Public Property Amount As Decimal
         Public Property Description As String
-        Public Property Matched As Boolean
         Public Property Message As String
     End Class
 
@@ -86,7 +83,7 @@ Namespace Data.Importer
                         Continue For
                     End If
                     Try
-                        ImportLine(file, lineNumber, saleId, fields)
+                        ImportLine(file, saleId, fields)
                     Catch ex As Exception
                         RaiseEvent ExceptionOccurred(Me, New ImportExceptionEventArgs($"{Path.GetFileName(file)} line {lineNumber}: {ex.Message}", ex))
                     End Try
@@ -95,9 +92,9 @@ Namespace Data.Importer
             If commitChanges Then fSession.CommitChanges()
         End Sub
 
-        Private Sub ImportLine(file As String, lineNumber As Integer, saleId As Integer, fields As String())
+        Private Sub ImportLine(file As String, saleId As Integer, fields As String())
             Dim log As New ImportLogTelstraInvoice With {
-                .FileName = Path.GetFileName(file), .LineNumber = lineNumber, .SaleId = saleId,
+                .FileName = Path.GetFileName(file),
                 .Amount = If(fields.Length > 1, Decimal.Parse(fields(1).Trim, CultureInfo.InvariantCulture), 0D),
                 .Description = If(fields.Length > 2, String.Join(",", fields.Skip(2)).Trim, "")}
             Dim sale = fSession.GetObjectByKey(Of Sale)(saleId)
@@ -107,7 +104,6 @@ Namespace Data.Importer
                 Dim note As New Note(fSession) With {.Sale = sale,
                     .Notes = $"Telstra invoice {log.FileName}: {log.Amount.ToString("c", CultureInfo.CurrentCulture)} {log.Description}".Trim}
                 note.Save()
-                log.Matched = True
                 log.Message = "Recorded on sale " & saleId
             End If
             RaiseEvent ProgressUpdate(Me, New ImportProgressEventArgs(log.Message, log))
