@@ -12,8 +12,6 @@ Namespace DevExpress.Xpo.DB
         Public Property Result As T
         ''' <summary>Nothing when the call succeeded.</summary>
         Public Property ErrorMessage As String
-        ''' <summary>Type name of the exception on the service side, when the call failed.</summary>
-        Public Property ErrorType As String
 
         Public Sub New()
         End Sub
@@ -24,7 +22,6 @@ Namespace DevExpress.Xpo.DB
 
         Public Sub New(ex As Exception)
             ErrorMessage = ex.Message
-            ErrorType = ex.GetType().FullName
         End Sub
 
         Public ReadOnly Property HasError As Boolean

@@ -11,25 +11,10 @@ Namespace DevExpress.Xpo
     Public Class SortProperty
         Public Property PropertyName As String
         Public Property Direction As SortingDirection
-
-        Public Sub New()
-        End Sub
-
-        Public Sub New(propertyName As String, direction As SortingDirection)
-            Me.PropertyName = propertyName
-            Me.Direction = direction
-        End Sub
     End Class
 
     Public Class SortingCollection
         Inherits List(Of SortProperty)
-
-        Public Sub New()
-        End Sub
-
-        Public Sub New(ParamArray sortProperties As SortProperty())
-            MyBase.New(sortProperties)
-        End Sub
     End Class
 
     ''' <summary>
@@ -56,10 +41,6 @@ Namespace DevExpress.Xpo
             fCriteria = criteria
         End Sub
 
-        Public Sub New(session As Session)
-            Me.New(session, CType(Nothing, CriteriaOperator))
-        End Sub
-
         ''' <summary>The association collection of collectionMember on owner.</summary>
         Friend Sub New(owner As PersistentBase, collectionMember As XPMemberInfo)
             fSession = owner.Session
@@ -68,20 +49,8 @@ Namespace DevExpress.Xpo
             fReference = fItemInfo.FindMember(collectionMember.AssociationReferenceName)
         End Sub
 
-        Public ReadOnly Property Session As Session
-            Get
-                Return fSession
-            End Get
-        End Property
-
         ''' <summary>Narrows what the collection shows (Nothing: everything).</summary>
         Public Property Filter As CriteriaOperator
-
-        Public ReadOnly Property Criteria As CriteriaOperator
-            Get
-                Return fCriteria
-            End Get
-        End Property
 
         Public Property Sorting As SortingCollection
 
@@ -179,12 +148,6 @@ Namespace DevExpress.Xpo
 
         Public Sub CopyTo(array() As T, arrayIndex As Integer) Implements ICollection(Of T).CopyTo
             GetItems().CopyTo(array, arrayIndex)
-        End Sub
-
-        ''' <summary>Loads again from the store on next use (query collection).</summary>
-        Public Sub Reload()
-            fItems = Nothing
-            fOwnerLoaded = False
         End Sub
 
         Public Function GetEnumerator() As IEnumerator(Of T) Implements IEnumerable(Of T).GetEnumerator

@@ -12,7 +12,6 @@ Namespace DevExpress.Xpo
     Public Interface IDataLayer
         Inherits IDisposable
         ReadOnly Property Dictionary As XPDictionary
-        ReadOnly Property ConnectionProvider As IDataStore
         Function SelectData(ParamArray selects As SelectStatement()) As SelectedData
         Function ModifyData(ParamArray dmlStatements As ModificationStatement()) As ModificationResult
         Sub UpdateSchema()
@@ -38,20 +37,6 @@ Namespace DevExpress.Xpo
                 Return fDictionary
             End Get
         End Property
-
-        ''' <summary>The store the layer works on.</summary>
-        Public ReadOnly Property ConnectionProvider As IDataStore Implements IDataLayer.ConnectionProvider
-            Get
-                Return fStore
-            End Get
-        End Property
-
-        Public ReadOnly Property IsDisposed As Boolean
-            Get
-                Return fDisposed
-            End Get
-        End Property
-        Private fDisposed As Boolean
 
         ''' <summary>Creates the tables (and missing columns) of all persistent classes of the assemblies.</summary>
         Public Sub UpdateSchema() Implements IDataLayer.UpdateSchema
@@ -87,7 +72,6 @@ Namespace DevExpress.Xpo
 
         ''' <summary>Ends the layer; the store belongs to whoever made it and stays open.</summary>
         Public Sub Dispose() Implements IDisposable.Dispose
-            fDisposed = True
         End Sub
     End Class
 

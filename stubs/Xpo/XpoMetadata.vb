@@ -47,7 +47,6 @@ Namespace DevExpress.Xpo.Metadata
         Private ReadOnly fClassType As Type
         Private ReadOnly fTableName As String
         Private ReadOnly fMembers As New List(Of XPMemberInfo)
-        Private ReadOnly fCollections As New List(Of XPMemberInfo)
         Private ReadOnly fAllMembers As New Dictionary(Of String, XPMemberInfo)(StringComparer.OrdinalIgnoreCase)
         Private fKey As XPMemberInfo
         Private fTable As DBTable
@@ -70,7 +69,6 @@ Namespace DevExpress.Xpo.Metadata
                         Dim m As New XPMemberInfo(Me, p)
                         m.AssociationReferenceName = assoc.ReferencePropertyName
                         m.IsCollection = True
-                        fCollections.Add(m)
                         fAllMembers(p.Name) = m
                         Continue For
                     End If
@@ -136,13 +134,6 @@ Namespace DevExpress.Xpo.Metadata
             End Get
         End Property
 
-        ''' <summary>The association collections.</summary>
-        Public ReadOnly Property CollectionProperties As IList(Of XPMemberInfo)
-            Get
-                Return fCollections
-            End Get
-        End Property
-
         ''' <summary>A stored member or collection of that name, or Nothing.</summary>
         Public Function FindMember(name As String) As XPMemberInfo
             Dim m As XPMemberInfo = Nothing
@@ -187,12 +178,6 @@ Namespace DevExpress.Xpo.Metadata
             fOwner = owner
             fProperty = p
         End Sub
-
-        Public ReadOnly Property Owner As XPClassInfo
-            Get
-                Return fOwner
-            End Get
-        End Property
 
         Public ReadOnly Property Name As String
             Get

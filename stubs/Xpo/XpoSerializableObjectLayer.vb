@@ -49,10 +49,6 @@ Namespace DevExpress.Xpo
 
         Public Sub New()
         End Sub
-
-        Public Sub New(result As T)
-            Me.Result = result
-        End Sub
     End Class
 
     Public Interface ISerializableObjectLayer

@@ -45,14 +45,6 @@ Namespace DevExpress.Xpo
             End Get
         End Property
 
-        Private fDisposed As Boolean
-
-        Public ReadOnly Property IsDisposed As Boolean
-            Get
-                Return fDisposed
-            End Get
-        End Property
-
         ''' <summary>A UnitOfWork writes at CommitChanges; a plain Session writes Save/Delete at once.</summary>
         Protected Overridable ReadOnly Property WritesAtCommit As Boolean
             Get
@@ -369,11 +361,6 @@ Namespace DevExpress.Xpo
             Return LoadObjectByKey(classInfo, key)
         End Function
 
-        ''' <summary>The objects of the class matching criteria (all when Nothing).</summary>
-        Public Function GetObjects(classInfo As XPClassInfo, criteria As CriteriaOperator) As ICollection
-            Return GetObjectsInternal(classInfo, criteria, False)
-        End Function
-
         ''' <summary>
         ''' The expression's value for the first of the objects of T matching criteria.
         ''' </summary>
@@ -571,7 +558,6 @@ Namespace DevExpress.Xpo
         End Sub
 
         Protected Overridable Sub Dispose(disposing As Boolean)
-            fDisposed = True
             fObjects.Clear()
             fByKey.Clear()
             fNewObjects.Clear()
@@ -626,11 +612,6 @@ Namespace DevExpress.Xpo
         ''' <summary>The object of the parent session as an object of this unit.</summary>
         Public Function GetNestedObject(Of T)(obj As T) As T
             Return CType(CObj(GetNestedCopy(CType(CObj(obj), PersistentBase))), T)
-        End Function
-
-        ''' <summary>This unit's object as the parent session's object.</summary>
-        Public Function GetParentObject(Of T)(obj As T) As T
-            Return CType(CObj(ToParent(CType(CObj(obj), PersistentBase))), T)
         End Function
 
         Private Function GetNestedCopy(parentObj As PersistentBase) As PersistentBase

@@ -27,20 +27,10 @@ Namespace DevExpress.Xpo
             End If
         End Sub
 
-        Public Sub New(session As Session, objType As Type)
-            Me.New(session, objType, String.Empty, Nothing)
-        End Sub
-
         Public Sub AddProperty(expression As CriteriaOperator)
             fProperties.Add(expression)
             fRecords = Nothing
         End Sub
-
-        Public ReadOnly Property Properties As IList(Of CriteriaOperator)
-            Get
-                Return fProperties
-            End Get
-        End Property
 
         Public Property Criteria As CriteriaOperator
             Get
@@ -66,12 +56,6 @@ Namespace DevExpress.Xpo
         Public ReadOnly Property Count As Integer
             Get
                 Return GetRecords().Count
-            End Get
-        End Property
-
-        Default Public ReadOnly Property Item(index As Integer) As ViewRecord
-            Get
-                Return GetRecords()(index)
             End Get
         End Property
 
