@@ -7,7 +7,6 @@ Namespace Helpers
         ''' The text of the value's Description attribute, or the value's name when it has none.
         ''' </summary>
         Public Shared Function GetEnumDescription(Value As [Enum]) As String
-            If Value Is Nothing Then Return String.Empty
             Dim fField = Value.GetType.GetField(Value.ToString)
             If fField IsNot Nothing Then
                 Dim fAttribute = CType(Attribute.GetCustomAttribute(fField, GetType(DescriptionAttribute)), DescriptionAttribute)

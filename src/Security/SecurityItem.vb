@@ -7,10 +7,7 @@ Namespace Security
 
         Private ReadOnly fRule As Func(Of UserSecurityInfo, Boolean)
 
-        Public ReadOnly Property Name As String
-
-        Public Sub New(Name As String, Rule As Func(Of UserSecurityInfo, Boolean))
-            Me.Name = Name
+        Public Sub New(Rule As Func(Of UserSecurityInfo, Boolean))
             fRule = Rule
         End Sub
 
@@ -27,10 +24,6 @@ Namespace Security
         ''' </summary>
         Public Function Value(User As UserSecurityInfo) As Integer
             Return If(Allowed(User), 1, 0)
-        End Function
-
-        Public Overrides Function ToString() As String
-            Return Name
         End Function
 
     End Class

@@ -49,6 +49,6 @@ Namespace Security
     ''' allowed to super users only.
     ''' </summary>
     Public Class UserSecurityItems
-        Public ReadOnly Property Admin As New SecurityItem("User.Admin", Function(info) info.IsSuperUser)
+        Public ReadOnly Property Admin As New SecurityItem(Function(info) info.IsSuperUser)
     End Class
 End Namespace

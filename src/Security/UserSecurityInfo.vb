@@ -18,10 +18,6 @@ Namespace Security
         Public Property Mobile As String
         Public Property IsSuperUser As Boolean
 
-        Public Sub New()
-
-        End Sub
-
         Public Sub New(User As User)
             Id = User.ID
             Username = User.Username

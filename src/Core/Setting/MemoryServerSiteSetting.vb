@@ -6,9 +6,6 @@ Namespace Core.Setting
     Public Class MemoryServerSiteSetting
         Inherits XmlServerSiteSetting
 
-        Public Sub New()
-        End Sub
-
         Public Sub New(Source As XmlServerSiteSetting)
             Guid = Source.Guid
             SiteCode = Source.SiteCode
