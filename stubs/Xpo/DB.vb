@@ -26,8 +26,8 @@
 '   IdentityParameter a distinct Integer Tag.
 ' - UpdateStatement(table, "N0"): Operands/Parameters as Insert (the columns to set), Condition on the row
 '   (QueryOperand(key, "N0") = value). DeleteStatement(table, "N0"): Condition.
-' - Values: Boolean, Integer/Long/Short/Byte, enums (stored as their number), Decimal, Double/Single,
-'   String/Char, Date, Guid (stored as text), Byte(). Statements that go over WCF (BmsClient) are read by
+' - Values: Boolean, Integer/Long, enums (stored as their number), Decimal,
+'   String, Date, Guid (stored as text). Statements that go over WCF (BmsClient) are read by
 '   the DataContractSerializer, which does not know the program's enum types: put an enum value into a
 '   statement as its number (Convert.ChangeType(v, [Enum].GetUnderlyingType(t))). Read back as the column's .NET type
 '   (QueryOperand.ColumnType, else the column of the node's DBTable, else SQLite's own type:
@@ -65,23 +65,12 @@ Namespace DevExpress.Xpo.DB
     Public Enum DBColumnType
         Unknown
         [Boolean]
-        [Byte]
-        [SByte]
-        [Char]
         [Decimal]
-        [Double]
-        [Single]
         Int32
-        UInt32
-        Int16
-        UInt16
         Int64
-        UInt64
         [String]
         DateTime
         Guid
-        TimeSpan
-        ByteArray
     End Enum
 
     <Serializable>
@@ -110,23 +99,12 @@ Namespace DevExpress.Xpo.DB
             Dim inner = Nullable.GetUnderlyingType(type)
             If inner IsNot Nothing Then type = inner
             If type.IsEnum Then type = [Enum].GetUnderlyingType(type)
-            If type Is GetType(Byte()) Then Return DBColumnType.ByteArray
             If type Is GetType(Guid) Then Return DBColumnType.Guid
-            If type Is GetType(TimeSpan) Then Return DBColumnType.TimeSpan
             Select Case Type.GetTypeCode(type)
                 Case TypeCode.Boolean : Return DBColumnType.Boolean
-                Case TypeCode.Byte : Return DBColumnType.Byte
-                Case TypeCode.SByte : Return DBColumnType.SByte
-                Case TypeCode.Char : Return DBColumnType.Char
                 Case TypeCode.Decimal : Return DBColumnType.Decimal
-                Case TypeCode.Double : Return DBColumnType.Double
-                Case TypeCode.Single : Return DBColumnType.Single
                 Case TypeCode.Int32 : Return DBColumnType.Int32
-                Case TypeCode.UInt32 : Return DBColumnType.UInt32
-                Case TypeCode.Int16 : Return DBColumnType.Int16
-                Case TypeCode.UInt16 : Return DBColumnType.UInt16
                 Case TypeCode.Int64 : Return DBColumnType.Int64
-                Case TypeCode.UInt64 : Return DBColumnType.UInt64
                 Case TypeCode.String : Return DBColumnType.String
                 Case TypeCode.DateTime : Return DBColumnType.DateTime
             End Select
@@ -166,10 +144,6 @@ Namespace DevExpress.Xpo.DB
         Public Sub New(ParamArray columns As String())
             MyBase.New(columns)
         End Sub
-
-        Public Sub New(columns As IEnumerable(Of String))
-            MyBase.New(columns)
-        End Sub
     End Class
 
     <Serializable>
@@ -177,15 +151,6 @@ Namespace DevExpress.Xpo.DB
         Inherits DBTableMultiColumnGadget
 
         Public Property IsUnique As Boolean
-
-        Public Sub New()
-        End Sub
-
-        Public Sub New(name As String, columns As IEnumerable(Of String), isUnique As Boolean)
-            MyBase.New(columns)
-            Me.Name = name
-            Me.IsUnique = isUnique
-        End Sub
     End Class
 
     <Serializable>
@@ -420,10 +385,6 @@ Namespace DevExpress.Xpo.DB
             Me.ColumnType = columnType
         End Sub
 
-        Public Sub New(column As DBColumn, nodeAlias As String)
-            Me.New(column.Name, nodeAlias, column.ColumnType)
-        End Sub
-
         Public Overrides Function ToString() As String
             Return NodeAlias & ".{" & ColumnName & "}"
         End Function
@@ -479,11 +440,6 @@ Namespace DevExpress.Xpo.DB
 
         Public Sub New(tag As Integer)
             Me.Tag = tag
-        End Sub
-
-        Public Sub New(tag As Integer, value As Object)
-            Me.Tag = tag
-            Me.Value = value
         End Sub
 
         ''' <summary>The value in its transport form; here the same as Value.</summary>
@@ -585,10 +541,6 @@ Namespace DevExpress.Xpo.DB
 
         Public Sub New(identities As ParameterValue())
             If identities IsNot Nothing Then fIdentities = identities
-        End Sub
-
-        Public Sub New(identities As IEnumerable(Of ParameterValue))
-            If identities IsNot Nothing Then fIdentities = identities.ToArray()
         End Sub
 
         Public Property Identities As ParameterValue()

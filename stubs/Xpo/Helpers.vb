@@ -17,8 +17,6 @@ Namespace DevExpress.Xpo.Helpers
         Public Const Command_ExecuteQuerySQL As String = "DevExpress.Xpo.Helpers.CommandChannelHelper.ExecuteQuerySQL"
         ''' <summary>Runs SQL, returns the first column of the first row (Nothing when there is none).</summary>
         Public Const Command_ExecuteScalarSQL As String = "DevExpress.Xpo.Helpers.CommandChannelHelper.ExecuteScalarSQL"
-        ''' <summary>Runs a stored procedure; stores without them refuse it.</summary>
-        Public Const Command_ExecuteStoredProcedure As String = "DevExpress.Xpo.Helpers.CommandChannelHelper.ExecuteStoredProcedure"
 
         Private Sub New()
         End Sub

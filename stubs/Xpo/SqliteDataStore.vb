@@ -3,9 +3,9 @@
 ' statement contract at the top of DB.vb. Every value goes into the SQL as a parameter. One connection,
 ' used under a lock; each ModifyData call runs in one transaction.
 '
-' Storage: Boolean and whole numbers (and enums) as INTEGER, Decimal as NUMERIC, Double/Single as REAL,
-' String/Char as TEXT, Date as TEXT "yyyy-MM-dd HH:mm:ss.FFFFFFF", Guid as TEXT ("D" form),
-' TimeSpan as TEXT, Byte() as BLOB. Values read back are converted to the column's .NET type.
+' Storage: Boolean and whole numbers (and enums) as INTEGER, Decimal as NUMERIC, String as TEXT,
+' Date as TEXT "yyyy-MM-dd HH:mm:ss.FFFFFFF", Guid as TEXT ("D" form). Values read back are converted
+' to the column's .NET type.
 Imports System.Globalization
 Imports System.Text
 Imports DevExpress.Data.Filtering
@@ -197,15 +197,10 @@ Namespace DevExpress.Xpo.DB
 
         Private Shared Function SqlType(type As DBColumnType) As String
             Select Case type
-                Case DBColumnType.Boolean, DBColumnType.Byte, DBColumnType.SByte, DBColumnType.Int16, DBColumnType.UInt16,
-                     DBColumnType.Int32, DBColumnType.UInt32, DBColumnType.Int64, DBColumnType.UInt64
+                Case DBColumnType.Boolean, DBColumnType.Int32, DBColumnType.Int64
                     Return "INTEGER"
                 Case DBColumnType.Decimal
                     Return "NUMERIC"
-                Case DBColumnType.Double, DBColumnType.Single
-                    Return "REAL"
-                Case DBColumnType.ByteArray
-                    Return "BLOB"
                 Case DBColumnType.Unknown
                     Return ""
                 Case Else
@@ -281,8 +276,6 @@ Namespace DevExpress.Xpo.DB
                             Return FromDb(cmd.ExecuteScalar(), DBColumnType.Unknown)
                         End Using
                     End SyncLock
-                Case CommandChannelHelper.Command_ExecuteStoredProcedure
-                    Throw New NotSupportedException("SQLite has no stored procedures")
                 Case Else
                     Throw New NotSupportedException("Invalid CommandChannel operation: " & command)
             End Select
@@ -303,10 +296,6 @@ Namespace DevExpress.Xpo.DB
             If value.GetType().IsEnum Then Return Convert.ToInt64(value, CultureInfo.InvariantCulture)
             If TypeOf value Is Guid Then Return CType(value, Guid).ToString("D")
             If TypeOf value Is Date Then Return CDate(value).ToString(DateFormat, CultureInfo.InvariantCulture)
-            If TypeOf value Is Char Then Return CStr(value)
-            If TypeOf value Is TimeSpan Then Return CType(value, TimeSpan).ToString("c", CultureInfo.InvariantCulture)
-            If TypeOf value Is Single Then Return CDbl(CSng(value))
-            If TypeOf value Is UInt64 Then Return CLng(CULng(value))
             Return value
         End Function
 
@@ -321,33 +310,15 @@ Namespace DevExpress.Xpo.DB
                         Return s = "1" OrElse String.Equals(s, "True", StringComparison.OrdinalIgnoreCase)
                     End If
                     Return Convert.ToInt64(value, inv) <> 0
-                Case DBColumnType.Byte : Return Convert.ToByte(value, inv)
-                Case DBColumnType.SByte : Return Convert.ToSByte(value, inv)
-                Case DBColumnType.Int16 : Return Convert.ToInt16(value, inv)
-                Case DBColumnType.UInt16 : Return Convert.ToUInt16(value, inv)
                 Case DBColumnType.Int32 : Return Convert.ToInt32(value, inv)
-                Case DBColumnType.UInt32 : Return Convert.ToUInt32(value, inv)
                 Case DBColumnType.Int64 : Return Convert.ToInt64(value, inv)
-                Case DBColumnType.UInt64 : Return Convert.ToUInt64(value, inv)
                 Case DBColumnType.Decimal : Return Convert.ToDecimal(value, inv)
-                Case DBColumnType.Double : Return Convert.ToDouble(value, inv)
-                Case DBColumnType.Single : Return Convert.ToSingle(value, inv)
-                Case DBColumnType.Char
-                    Dim s = Convert.ToString(value, inv)
-                    Return If(s.Length > 0, s(0), ChrW(0))
                 Case DBColumnType.String : Return Convert.ToString(value, inv)
                 Case DBColumnType.DateTime
                     If TypeOf value Is String Then Return Date.Parse(CStr(value), inv, DateTimeStyles.None)
                     Return Convert.ToDateTime(value, inv)
                 Case DBColumnType.Guid
-                    If TypeOf value Is Byte() Then Return New Guid(CType(value, Byte()))
                     Return New Guid(Convert.ToString(value, inv))
-                Case DBColumnType.TimeSpan
-                    If TypeOf value Is String Then Return TimeSpan.Parse(CStr(value), inv)
-                    Return TimeSpan.FromTicks(Convert.ToInt64(value, inv))
-                Case DBColumnType.ByteArray
-                    If TypeOf value Is String Then Return Encoding.UTF8.GetBytes(CStr(value))
-                    Return value
             End Select
             Return value
         End Function

@@ -138,8 +138,6 @@ Namespace DevExpress.Xpo
                     same = current Is old
                 ElseIf current Is Nothing OrElse old Is Nothing Then
                     same = current Is Nothing AndAlso old Is Nothing
-                ElseIf TypeOf current Is Byte() AndAlso TypeOf old Is Byte() Then
-                    same = CType(current, Byte()).SequenceEqual(CType(old, Byte()))
                 Else
                     same = current.Equals(old)
                 End If
@@ -165,14 +163,7 @@ Namespace DevExpress.Xpo
                 If TypeOf value Is String Then Return [Enum].Parse(t, CStr(value))
                 Return [Enum].ToObject(t, Convert.ChangeType(value, [Enum].GetUnderlyingType(t), CultureInfo.InvariantCulture))
             End If
-            If t Is GetType(Guid) Then
-                If TypeOf value Is Byte() Then Return New Guid(CType(value, Byte()))
-                Return New Guid(Convert.ToString(value, CultureInfo.InvariantCulture))
-            End If
-            If t Is GetType(TimeSpan) Then
-                If TypeOf value Is String Then Return TimeSpan.Parse(CStr(value), CultureInfo.InvariantCulture)
-                Return New TimeSpan(Convert.ToInt64(value, CultureInfo.InvariantCulture))
-            End If
+            If t Is GetType(Guid) Then Return New Guid(Convert.ToString(value, CultureInfo.InvariantCulture))
             If t Is GetType(Date) AndAlso TypeOf value Is String Then
                 Return Date.Parse(CStr(value), CultureInfo.InvariantCulture, DateTimeStyles.RoundtripKind)
             End If
@@ -334,15 +325,7 @@ Namespace DevExpress.Xpo
         End Function
 
         Public Function FindObject(Of T)(behavior As PersistentCriteriaEvaluationBehavior, criteria As CriteriaOperator) As T
-            Return CType(FindObject(behavior, GetClassInfo(GetType(T)), criteria), T)
-        End Function
-
-        Public Function FindObject(classInfo As XPClassInfo, criteria As CriteriaOperator) As Object
-            Return FindObject(PersistentCriteriaEvaluationBehavior.BeforeTransaction, classInfo, criteria)
-        End Function
-
-        Public Function FindObject(behavior As PersistentCriteriaEvaluationBehavior, classInfo As XPClassInfo, criteria As CriteriaOperator) As Object
-            Return GetObjectsInternal(classInfo, criteria, behavior = PersistentCriteriaEvaluationBehavior.InTransaction, 1).FirstOrDefault()
+            Return CType(CObj(GetObjectsInternal(GetClassInfo(GetType(T)), criteria, behavior = PersistentCriteriaEvaluationBehavior.InTransaction, 1).FirstOrDefault()), T)
         End Function
 
         Public Function GetObjectByKey(Of T)(key As Object) As T

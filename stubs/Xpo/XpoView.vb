@@ -53,12 +53,6 @@ Namespace DevExpress.Xpo
             Return fRecords
         End Function
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return GetRecords().Count
-            End Get
-        End Property
-
         Public Function GetEnumerator() As IEnumerator(Of ViewRecord) Implements IEnumerable(Of ViewRecord).GetEnumerator
             Return GetRecords().GetEnumerator()
         End Function
