@@ -13,7 +13,6 @@ Namespace Extensions
         ''' </summary>
         <Extension>
         Public Function ToFullMessage(ex As Exception) As String
-            If ex Is Nothing Then Return String.Empty
             Dim fAggregate = TryCast(ex, AggregateException)
             If fAggregate IsNot Nothing AndAlso fAggregate.InnerExceptions.Count > 1 Then
                 Return ex.ToSummaryMessage & " ---> [" & String.Join(" | ", fAggregate.InnerExceptions.Select(Function(inner) inner.ToFullMessage)) & "]"
@@ -29,7 +28,6 @@ Namespace Extensions
         ''' </summary>
         <Extension>
         Public Function ToSummaryMessage(ex As Exception) As String
-            If ex Is Nothing Then Return String.Empty
             Return ex.GetType.Name & ": " & ex.Message
         End Function
 

@@ -44,17 +44,11 @@ Namespace Logging
             fReport.Append(Date.Now.ToString("yyyy-MM-dd HH:mm:ss.fff"))
             If fAppType.HasValue Then fReport.Append(" [").Append(fAppType.Value.ToString).Append("]")
             fReport.Append(" Error report: ")
-            If ex IsNot Nothing Then
-                fReport.AppendLine(ex.ToFullMessage)
-                If ex.StackTrace IsNot Nothing Then fReport.AppendLine(ex.StackTrace)
-            Else
-                fReport.AppendLine("(no exception)")
-            End If
-            If Objects IsNot Nothing Then
-                For Each fItem In Objects
-                    fReport.Append("  ").Append(fItem.Key).Append(" = ").AppendLine(Describe(fItem.Value))
-                Next
-            End If
+            fReport.AppendLine(ex.ToFullMessage)
+            If ex.StackTrace IsNot Nothing Then fReport.AppendLine(ex.StackTrace)
+            For Each fItem In Objects
+                fReport.Append("  ").Append(fItem.Key).Append(" = ").AppendLine(Describe(fItem.Value))
+            Next
             Trace.WriteLine(fReport.ToString.TrimEnd, "Error")
         End Sub
 

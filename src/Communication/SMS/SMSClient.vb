@@ -17,20 +17,18 @@ Public Class SMSClient
     Public Shared Function SendSMS(ByVal session As Session, ByVal mobile As String, ByVal message As String, ByVal displayMessage As String) As SMSStatusEnum
         Dim status = SMSStatusEnum.Failed
         Dim setting = DataModule.GetSiteSetting()
-        If setting IsNot Nothing Then
-            Try
-                Using client As New WebClient()
-                    Dim answer = System.Text.Encoding.UTF8.GetString(client.UploadValues(setting.SmsGatewayUrl, New NameValueCollection From {{"to", mobile}, {"message", message}}))
-                    Select Case answer.Trim().ToUpperInvariant()
-                        Case "ACCEPTED" : status = SMSStatusEnum.Accepted
-                        Case "UNDELIVERED" : status = SMSStatusEnum.UnDelivered
-                        Case "INVALID_NUMBER" : status = SMSStatusEnum.InvalidMobileNumber
-                    End Select
-                End Using
-            Catch ex As WebException
-                xInfo($"SMS gateway error: {ex.Message}")
-            End Try
-        End If
+        Try
+            Using client As New WebClient()
+                Dim answer = System.Text.Encoding.UTF8.GetString(client.UploadValues(setting.SmsGatewayUrl, New NameValueCollection From {{"to", mobile}, {"message", message}}))
+                Select Case answer.Trim().ToUpperInvariant()
+                    Case "ACCEPTED" : status = SMSStatusEnum.Accepted
+                    Case "UNDELIVERED" : status = SMSStatusEnum.UnDelivered
+                    Case "INVALID_NUMBER" : status = SMSStatusEnum.InvalidMobileNumber
+                End Select
+            End Using
+        Catch ex As WebException
+            xInfo($"SMS gateway error: {ex.Message}")
+        End Try
         xInfo($"SMS to {mobile}: {displayMessage} - {status}")
         Return status
     End Function

@@ -30,7 +30,6 @@ Namespace Security.Authentication
         ''' A user without a stored hash has no valid password.
         ''' </summary>
         Public Function ValidateUserPassword(User As User, Password As String) As Boolean
-            If User Is Nothing OrElse String.IsNullOrEmpty(User.PasswordHash) OrElse Password Is Nothing Then Return False
             Return User.PasswordHash = HashPassword(User.GUID, Password)
         End Function
 
