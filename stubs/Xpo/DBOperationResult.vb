@@ -16,10 +16,6 @@ Namespace DevExpress.Xpo.DB
         Public Sub New()
         End Sub
 
-        Public Sub New(result As T)
-            Me.Result = result
-        End Sub
-
         Public Sub New(ex As Exception)
             ErrorMessage = ex.Message
         End Sub

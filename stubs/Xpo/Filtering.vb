@@ -107,10 +107,6 @@ Namespace DevExpress.Data.Filtering
     Public Enum BinaryOperatorType
         Equal
         NotEqual
-        Greater
-        Less
-        LessOrEqual
-        GreaterOrEqual
     End Enum
 
     <Serializable>

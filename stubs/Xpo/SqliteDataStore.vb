@@ -537,10 +537,6 @@ Namespace DevExpress.Xpo.DB
                     Select Case b.OperatorType
                         Case BinaryOperatorType.Equal : Return "(" & left & " = " & right & ")"
                         Case BinaryOperatorType.NotEqual : Return "(" & left & " <> " & right & ")"
-                        Case BinaryOperatorType.Greater : Return "(" & left & " > " & right & ")"
-                        Case BinaryOperatorType.Less : Return "(" & left & " < " & right & ")"
-                        Case BinaryOperatorType.GreaterOrEqual : Return "(" & left & " >= " & right & ")"
-                        Case BinaryOperatorType.LessOrEqual : Return "(" & left & " <= " & right & ")"
                     End Select
                 End If
 

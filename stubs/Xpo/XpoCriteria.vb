@@ -318,10 +318,6 @@ Namespace DevExpress.Xpo
             Select Case type
                 Case BinaryOperatorType.Equal : Return ValuesEqual(left, right)
                 Case BinaryOperatorType.NotEqual : Return Not ValuesEqual(left, right)
-                Case BinaryOperatorType.Greater : Return left IsNot Nothing AndAlso right IsNot Nothing AndAlso CompareValues(left, right) > 0
-                Case BinaryOperatorType.Less : Return left IsNot Nothing AndAlso right IsNot Nothing AndAlso CompareValues(left, right) < 0
-                Case BinaryOperatorType.GreaterOrEqual : Return left IsNot Nothing AndAlso right IsNot Nothing AndAlso CompareValues(left, right) >= 0
-                Case BinaryOperatorType.LessOrEqual : Return left IsNot Nothing AndAlso right IsNot Nothing AndAlso CompareValues(left, right) <= 0
             End Select
             Return Nothing
         End Function

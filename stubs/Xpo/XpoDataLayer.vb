@@ -11,7 +11,6 @@ Namespace DevExpress.Xpo
 
     Public Interface IDataLayer
         Inherits IDisposable
-        ReadOnly Property Dictionary As XPDictionary
         Function SelectData(ParamArray selects As SelectStatement()) As SelectedData
         Function ModifyData(ParamArray dmlStatements As ModificationStatement()) As ModificationResult
         Sub UpdateSchema()
@@ -31,12 +30,6 @@ Namespace DevExpress.Xpo
             fStore = store
             fAssemblies = If(assemblies, New Assembly() {})
         End Sub
-
-        Public ReadOnly Property Dictionary As XPDictionary Implements IDataLayer.Dictionary
-            Get
-                Return fDictionary
-            End Get
-        End Property
 
         ''' <summary>Creates the tables (and missing columns) of all persistent classes of the assemblies.</summary>
         Public Sub UpdateSchema() Implements IDataLayer.UpdateSchema

@@ -39,12 +39,6 @@ Namespace DevExpress.Xpo
             End Get
         End Property
 
-        Public ReadOnly Property Dictionary As XPDictionary
-            Get
-                Return fDictionary
-            End Get
-        End Property
-
         ''' <summary>A UnitOfWork writes at CommitChanges; a plain Session writes Save/Delete at once.</summary>
         Protected Overridable ReadOnly Property WritesAtCommit As Boolean
             Get
