@@ -46,22 +46,7 @@ Namespace DevExpress.Data.Filtering
         Public Shared Widening Operator CType(value As Integer) As CriteriaOperator
             Return New OperandValue(value)
         End Operator
-        Public Shared Widening Operator CType(value As Long) As CriteriaOperator
-            Return New OperandValue(value)
-        End Operator
         Public Shared Widening Operator CType(value As String) As CriteriaOperator
-            Return New OperandValue(value)
-        End Operator
-        Public Shared Widening Operator CType(value As Guid) As CriteriaOperator
-            Return New OperandValue(value)
-        End Operator
-        Public Shared Widening Operator CType(value As Date) As CriteriaOperator
-            Return New OperandValue(value)
-        End Operator
-        Public Shared Widening Operator CType(value As Decimal) As CriteriaOperator
-            Return New OperandValue(value)
-        End Operator
-        Public Shared Widening Operator CType(value As Double) As CriteriaOperator
             Return New OperandValue(value)
         End Operator
 
