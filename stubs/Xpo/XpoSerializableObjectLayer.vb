@@ -3,7 +3,7 @@
 ' src/Communication/SerializableObjectLayerProxy.vb. A full object layer over object stubs would
 ' outgrow all its callers, so this is a plain stand-in: it declares just the types and members those
 ' two files use (the WCF contract and the interfaces they implement, the stub and result classes as
-' plain serializable data, SerializableObjectLayer holding its unit of work).
+' plain serializable data, SerializableObjectLayer built over its unit of work, which nothing reads back).
 ' ISerializableObjectLayerEx names the (dictionary, objects, property) overload LoadDelayedProperty,
 ' as the first-commit client's Implements clause does.
 Imports System.ServiceModel
@@ -75,12 +75,7 @@ Namespace DevExpress.Xpo
 
     ''' <summary>The object layer over a unit of work that a SerializableObjectLayerProxyBase serves.</summary>
     Public Class SerializableObjectLayer
-        Private ReadOnly fSession As UnitOfWork
-        Private ReadOnly fThroughCommitMode As Boolean
-
         Public Sub New(session As UnitOfWork, throughCommitMode As Boolean)
-            fSession = session
-            fThroughCommitMode = throughCommitMode
         End Sub
     End Class
 
