@@ -1114,7 +1114,7 @@ Public Class BmsClient
 
     ''' <summary>
     ''' Sends the statements in batches of 50, so 120 statements go as 50, 50 and 20. Before each
-    ''' batch, any ParameterValue whose Tag is the same object as an identity returned by an earlier
+    ''' batch, any ParameterValue whose Tag equals the Tag of an identity returned by an earlier
     ''' batch gets that identity's value. Later inserts can then refer to keys the server generated
     ''' in earlier batches.
     ''' </summary>
@@ -1135,7 +1135,7 @@ Public Class BmsClient
                     For Each dmlStatement In skiped
                         For Each dr In dmlStatement.Parameters
                             If TypeOf dr Is ParameterValue Then
-                                Dim results = currentResults.Identities.Where(Function(p) p.Tag Is CType(dr, ParameterValue).Tag).FirstOrDefault
+                                Dim results = currentResults.Identities.Where(Function(p) Object.Equals(p.Tag, CType(dr, ParameterValue).Tag)).FirstOrDefault
                                 If results IsNot Nothing Then
                                     CType(dr, ParameterValue).Value = results.Value
                                     CType(dr, ParameterValue).XmlValue = results.XmlValue
