@@ -63,7 +63,7 @@ Public MustInherit Class FileTransferBase
 	Private fState As FileTransferBase.FileTransferState = FileTransferBase.FileTransferState.Ready
 
 	Public Sub Abort()
-		Me.State = FileTransferBase.FileTransferState.Aborted
+		Me.State = FileTransferBase.FileTransferState.Aborting
 	End Sub
 #Region "Progress Properties"
 	Public ReadOnly Property PercentComplete As Double

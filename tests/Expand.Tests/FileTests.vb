@@ -113,7 +113,9 @@ Public Class FileTests
             File.WriteAllText(Path.Combine(Storage(t), "a.txt"), "a")
             Assert.True(t.Bms.CopyFile("a.txt", "copies/b.txt"))
             Assert.Equal("a", File.ReadAllText(Path.Combine(Storage(t), "copies", "b.txt")))
-            Assert.False(t.Bms.CopyFile("a.txt", "copies/b.txt")) ' the target exists
+            File.WriteAllText(Path.Combine(Storage(t), "a.txt"), "new")
+            Assert.True(t.Bms.CopyFile("a.txt", "copies/b.txt")) ' overwrites the target
+            Assert.Equal("new", File.ReadAllText(Path.Combine(Storage(t), "copies", "b.txt")))
             Assert.True(t.Bms.DeleteFile("a.txt"))
             Assert.False(t.Bms.FileExists("a.txt"))
             Assert.True(t.Bms.FileExists("copies/b.txt"))
@@ -143,6 +145,7 @@ Public Class FileTests
     Private Class InProcessFileClient
         Implements IBmsClientIo
         Private ReadOnly Bms As BmsService
+        Public AfterChunk As Action
 
         Public Sub New(bms As BmsService)
             Me.Bms = bms
@@ -151,7 +154,9 @@ Public Class FileTests
             Return Bms.UploadFileBegin()
         End Function
         Public Function UploadFileChunk(key As Guid, offset As Long, data() As Byte, Optional RetryCount As Integer = 0) As Boolean Implements IBmsClientIo.UploadFileChunk
-            Return Bms.UploadFileChunk(key, offset, data)
+            Dim stored = Bms.UploadFileChunk(key, offset, data)
+            AfterChunk?.Invoke()
+            Return stored
         End Function
         Public Function UploadFileEnd(key As Guid, info As IFileInfo, hash As String, Optional RetryCount As Integer = 0) As FileUploadEndResult Implements IBmsClientIo.UploadFileEnd
             Return Bms.UploadFileEndV2(key, info.GetRelativePath, hash)
@@ -216,6 +221,19 @@ Public Class FileTests
             missing.PerformDownload()
             Assert.Equal(FileTransferBase.FileTransferState.Failed, missing.State)
             Assert.IsType(Of Expand.Communication.Exceptions.RemoteFileMissingException)(missing.TransferException)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ClientUploadAbortedMidwayIsCancelledOnTheServer()
+        Using t As New TestSite
+            Dim client As New InProcessFileClient(t.Bms)
+            Dim up As New FileTransferUpload(client, New MemoryStream(New Byte(49999) {}), New UserFileInfo("ann", "big.bin"))
+            client.AfterChunk = AddressOf up.Abort
+            up.PerformUpload()
+            Assert.Equal(FileTransferBase.FileTransferState.Aborted, up.State)
+            Assert.False(File.Exists(Path.Combine(Storage(t), "users", "ann", "big.bin")))
+            Assert.Empty(Directory.GetFiles(t.Site.TempPath))
         End Using
     End Sub
 

@@ -206,7 +206,7 @@ Namespace Communication.Services
         End Function
         Public Function CopyFile(ByVal fromStorageRelativePath As String, ByVal toStorageRelativePath As String) As Boolean Implements IBmsService.CopyFile
             Try
-                If File.Exists(GetFilePath(fromStorageRelativePath)) = True Then File.Copy(GetFilePath(fromStorageRelativePath), GetFilePath(toStorageRelativePath))
+                If File.Exists(GetFilePath(fromStorageRelativePath)) = True Then File.Copy(GetFilePath(fromStorageRelativePath), GetFilePath(toStorageRelativePath), True)
                 Return True
             Catch ex As Exception
                 Try
