@@ -164,6 +164,14 @@ Public Class HubTests
                 annHub.Invoke("NotifyLookupDataModified", "Dealer").Wait()
                 Assert.Equal("Dealer", Take(annGot))
                 Assert.Equal("Dealer", Take(benGot))
+
+                annHub.On(Of SystemMessageModel)("SystemMessage", Sub(m) annGot.Add("system: " & m.Message))
+                benHub.On(Of SystemMessageModel)("SystemMessage", Sub(m) benGot.Add("system: " & m.Message))
+                annHub.Invoke("SendSystemMessage", New List(Of String) From {"jack"}, New SystemMessageModel With {.Message = "to jack"}).Wait()
+                Assert.Equal("system: to jack", Take(benGot))
+                annHub.Invoke("SendSystemMessageAllUsers", New SystemMessageModel With {.Message = "Server restarts at 18:00"}).Wait()
+                Assert.Equal("system: Server restarts at 18:00", Take(annGot))
+                Assert.Equal("system: Server restarts at 18:00", Take(benGot))
             End Using
         End Using
     End Sub
