@@ -20,10 +20,12 @@ End Class
 <Collection("SiteStart")>
 Public Class HubTests
 
-    ''' <summary>Signs the user in as the BMS service does (AuthHelper) and returns its session token.</summary>
-    Private Shared Function SignIn(t As TestSite, username As String) As String
+    ''' <summary>Signs the user (a super user when asked) in as the BMS service does (AuthHelper) and returns its session token.</summary>
+    Private Shared Function SignIn(t As TestSite, username As String, Optional superUser As Boolean = False) As String
         Dim userId = t.AddUser(username, "pw-" & username, "hw-" & username)
         Using uow = t.NewSession()
+            uow.GetObjectByKey(Of User)(userId).IsSuperUser = superUser
+            uow.CommitChanges()
             Dim result = AuthHelper.AuthenticateUser(uow, username, "pw-" & username, "hw-" & username, 0)
             Assert.Equal(AuthenticateUserResult.AuthenticateUserStatusEnum.Success, result.Result)
             Return uow.FindObject(Of UserSession)(UserSession.Fields.UserId = userId).GUID.ToString()
@@ -154,7 +156,7 @@ Public Class HubTests
             t.Server.AutoStart()
             Dim annHub As IHubProxy = Nothing, benHub As IHubProxy = Nothing
             Dim annGot As New Concurrent.BlockingCollection(Of String), benGot As New Concurrent.BlockingCollection(Of String)
-            Using ann = Connect(t, SignIn(t, "ivan"), annHub), ben = Connect(t, SignIn(t, "jack"), benHub)
+            Using ann = Connect(t, SignIn(t, "ivan", superUser:=True), annHub), ben = Connect(t, SignIn(t, "jack"), benHub)
                 benHub.On(Of String, String)("ForceShutdown", Sub(admin, message) benGot.Add($"{admin}: {message}"))
                 annHub.On(Of String)("LookupDataChanged", Sub(dataType) annGot.Add(dataType))
                 benHub.On(Of String)("LookupDataChanged", Sub(dataType) benGot.Add(dataType))
@@ -172,6 +174,14 @@ Public Class HubTests
                 annHub.Invoke("SendSystemMessageAllUsers", New SystemMessageModel With {.Message = "Server restarts at 18:00"}).Wait()
                 Assert.Equal("system: Server restarts at 18:00", Take(annGot))
                 Assert.Equal("system: Server restarts at 18:00", Take(benGot))
+
+                ' Shutdowns, system messages and role changes are for administrators only.
+                Dim refused = {benHub.Invoke("ForceShutdown", New List(Of String) From {"ivan"}, "bye"), benHub.Invoke("ForceSystemWideShutdown", "bye"),
+                    benHub.Invoke("SendSystemMessageAllUsers", New SystemMessageModel With {.Message = "bye"}),
+                    benHub.Invoke("NotifySecurityRolesModified", New List(Of Integer) From {1})}
+                For Each refusal In refused
+                    Assert.Contains("administrator", Assert.ThrowsAny(Of AggregateException)(Sub() refusal.Wait()).InnerException.Message)
+                Next
             End Using
         End Using
     End Sub

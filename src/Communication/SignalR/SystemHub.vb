@@ -248,6 +248,7 @@ Namespace Communication.SignalR
         End Function
 
         Public Async Function ForceShutdown(users As IList(Of String), message As String) As Task Implements ISystemServerHub.ForceShutdown
+            If Not SecuritySystem.Structure.User.Admin.Allowed(CurrentUser.User) Then Throw New HubException("Only an administrator may do this")
 
             For Each user In users
                 If CurrentUsers.ContainsKey(user) Then
@@ -257,6 +258,7 @@ Namespace Communication.SignalR
         End Function
 
         Public Async Function ForceSystemWideShutdown(message As String) As Task Implements ISystemServerHub.ForceSystemWideShutdown
+            If Not SecuritySystem.Structure.User.Admin.Allowed(CurrentUser.User) Then Throw New HubException("Only an administrator may do this")
             Await Clients.Others.ForceShutdown(CurrentUser.Name, message)
         End Function
 
@@ -265,10 +267,12 @@ Namespace Communication.SignalR
         End Function
 
         Public Async Function NotifySecurityRolesModified(rolesId As IList(Of Integer)) As Task Implements ISystemServerHub.NotifySecurityRolesModified
+            If Not SecuritySystem.Structure.User.Admin.Allowed(CurrentUser.User) Then Throw New HubException("Only an administrator may do this")
             Await Clients.All.SecurityRolesModified(rolesId)
         End Function
 
         Public Async Function SendSystemMessage(users As IList(Of String), message As SystemMessageModel) As Task Implements ISystemServerHub.SendSystemMessage
+            If Not SecuritySystem.Structure.User.Admin.Allowed(CurrentUser.User) Then Throw New HubException("Only an administrator may do this")
             For Each user In users
                 If CurrentUsers.ContainsKey(user) Then
 
@@ -281,6 +285,7 @@ Namespace Communication.SignalR
 
 
         Public Async Function SendSystemMessageAllUsers(message As SystemMessageModel) As Task Implements ISystemServerHub.SendSystemMessageAllUsers
+            If Not SecuritySystem.Structure.User.Admin.Allowed(CurrentUser.User) Then Throw New HubException("Only an administrator may do this")
             Await Clients.All.SystemMessage(message)
         End Function
 
