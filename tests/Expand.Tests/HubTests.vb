@@ -117,6 +117,9 @@ Public Class HubTests
                     ' Now bob is online: the message goes to him at once.
                     Assert.True(aliceHub.Invoke(Of Boolean)("SendMessage", New ChatMessageModel With {.From = "alice", .ToUser = "bob", .Message = "live"}).Result)
                     Assert.Equal("live", Take(received).Message)
+                    ' The sender is the caller, whatever From the client fills in.
+                    Assert.True(aliceHub.Invoke(Of Boolean)("SendMessage", New ChatMessageModel With {.From = "carol", .ToUser = "bob", .Message = "forged"}).Result)
+                    Assert.Equal("alice", Take(received).From)
                 End Using
             End Using
         End Using

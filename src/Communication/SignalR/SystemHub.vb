@@ -331,6 +331,7 @@ Namespace Communication.SignalR
                     uow.CommitChanges()
                 End Using
 
+                message.From = CurrentUser.User.Username
                 Await Clients.Clients(connectionsId).ChatMessage(message)
                 Return True
             Else
