@@ -106,6 +106,7 @@ Public Class HubTests
             Using alice = Connect(t, aliceToken, aliceHub)
                 Assert.False(aliceHub.Invoke(Of Boolean)("SendMessage", New ChatMessageModel With {.ToUser = "bob", .Message = "while away"}).Result)
                 Assert.False(StoredChat(t, "bob").IsDelivered)
+                Assert.False(aliceHub.Invoke(Of Boolean)("SendMessage", New ChatMessageModel With {.ToUser = "bobby", .Message = "not for bob"}).Result)
 
                 Dim received As New Concurrent.BlockingCollection(Of ChatMessageModel)
                 Using bob = Connect(t, bobToken, bobHub, AddressOf received.Add)
@@ -120,6 +121,7 @@ Public Class HubTests
                     ' The sender is the caller, whatever From the client fills in.
                     Assert.True(aliceHub.Invoke(Of Boolean)("SendMessage", New ChatMessageModel With {.From = "carol", .ToUser = "bob", .Message = "forged"}).Result)
                     Assert.Equal("alice", Take(received).From)
+                    Assert.False(StoredChat(t, "bobby").IsDelivered)
                 End Using
             End Using
         End Using

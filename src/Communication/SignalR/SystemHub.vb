@@ -188,7 +188,7 @@ Namespace Communication.SignalR
         Public Async Function CheckOfflineMessages(ByVal user As ConnectedUser) As Threading.Tasks.Task
             Using uow As ExpandSession = SessionProvider.CreateSession(-1)
                 'Find offline Messages Of User
-                Dim filterOp As CriteriaOperator = New FunctionOperator(FunctionOperatorType.Contains, New OperandProperty("SentTo"), New OperandValue(user.Username))
+                Dim filterOp As CriteriaOperator = New BinaryOperator(New FunctionOperator(FunctionOperatorType.Lower, New OperandProperty("SentTo")), New OperandValue(user.Username), BinaryOperatorType.Equal)
                 filterOp = CriteriaOperator.And(filterOp, New BinaryOperator(New OperandProperty("IsDelivered"), New OperandValue(False), BinaryOperatorType.Equal))
                 Dim offlineMessages As XPCollection(Of ChatMessage) = uow.GetCollection(Of ChatMessage)(filterOp, False, Nothing, False, False)
                 Dim userConnections As New List(Of String)
