@@ -128,6 +128,22 @@ Public Class HubTests
     End Sub
 
     <Fact>
+    Public Sub UserWithCapitalsIsReachedByTheNameTheHubLists()
+        Using t As New TestSite
+            t.Server.AutoStart()
+            Dim doraHub As IHubProxy = Nothing, eveHub As IHubProxy = Nothing
+            Dim received As New Concurrent.BlockingCollection(Of ChatMessageModel)
+            Using dora = Connect(t, SignIn(t, "Dora", superUser:=True), doraHub, AddressOf received.Add), eve = Connect(t, SignIn(t, "eve"), eveHub)
+                Assert.Equal({"eve"}, doraHub.Invoke(Of List(Of ConnectedUserModel))("GetConnectedUsers").Result.Select(Function(u) u.Username))
+                Dim listed = Assert.Single(eveHub.Invoke(Of List(Of ConnectedUserModel))("GetConnectedUsers").Result).Username
+                Assert.Equal("Dora", listed)
+                Assert.True(eveHub.Invoke(Of Boolean)("SendMessage", New ChatMessageModel With {.ToUser = listed, .Message = "hi"}).Result)
+                Assert.Equal("hi", Take(received).Message)
+            End Using
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub GroupChatReachesTheMembersUntilTheyLeave()
         Using t As New TestSite
             t.Server.AutoStart()

@@ -30,7 +30,7 @@ Namespace Communication.SignalR
         Public Shared ReadOnly Property CurrentUsers As Generic.Dictionary(Of String, ConnectedUser)
             Get
                 If fCurrentUsers Is Nothing Then
-                    fCurrentUsers = New Generic.Dictionary(Of String, ConnectedUser)
+                    fCurrentUsers = New Generic.Dictionary(Of String, ConnectedUser)(StringComparer.OrdinalIgnoreCase)
                 End If
                 Return fCurrentUsers
             End Get
@@ -157,7 +157,7 @@ Namespace Communication.SignalR
 
         Private Function GetSystemConnectedUsers() As IList(Of ConnectedUserModel)
             Return (From u As ConnectedUser In CurrentUsers.Values _
-                    Select model = u.ToModel() Where model.Username <> CurrentUser.Username).ToList()
+                    Select model = u.ToModel() Where model.Username.ToLower() <> CurrentUser.Username).ToList()
         End Function
 
         Public Overrides Async Function OnConnected() As Threading.Tasks.Task
