@@ -26,21 +26,21 @@ Namespace Communication.SignalR
         Inherits Hub(Of ISystemClientHub)
         Implements ISystemServerHub
 
-        Private Shared fCurrentUsers As Generic.Dictionary(Of String, ConnectedUser)
-        Public Shared ReadOnly Property CurrentUsers As Generic.Dictionary(Of String, ConnectedUser)
+        Private Shared fCurrentUsers As ConcurrentDictionary(Of String, ConnectedUser)
+        Public Shared ReadOnly Property CurrentUsers As ConcurrentDictionary(Of String, ConnectedUser)
             Get
                 If fCurrentUsers Is Nothing Then
-                    fCurrentUsers = New Generic.Dictionary(Of String, ConnectedUser)(StringComparer.OrdinalIgnoreCase)
+                    fCurrentUsers = New ConcurrentDictionary(Of String, ConnectedUser)(StringComparer.OrdinalIgnoreCase)
                 End If
                 Return fCurrentUsers
             End Get
         End Property
 
-        Private Shared fCurrentGroups As Generic.Dictionary(Of Guid, Generic.List(Of ConnectedUser))
-        Public Shared ReadOnly Property CurrentGroups As Generic.Dictionary(Of Guid, Generic.List(Of ConnectedUser))
+        Private Shared fCurrentGroups As ConcurrentDictionary(Of Guid, Generic.List(Of ConnectedUser))
+        Public Shared ReadOnly Property CurrentGroups As ConcurrentDictionary(Of Guid, Generic.List(Of ConnectedUser))
             Get
                 If fCurrentGroups Is Nothing Then
-                    fCurrentGroups = New Generic.Dictionary(Of Guid, Generic.List(Of ConnectedUser))
+                    fCurrentGroups = New ConcurrentDictionary(Of Guid, Generic.List(Of ConnectedUser))
                 End If
                 Return fCurrentGroups
             End Get
@@ -60,7 +60,7 @@ Namespace Communication.SignalR
         Public Shared Sub RegisterConnection(ByVal user As ConnectedUser, ByVal connectionId As String)
 
             If Not CurrentUsers.ContainsKey(user.Username) Then
-                CurrentUsers.Add(user.Username, user)
+                CurrentUsers.TryAdd(user.Username, user)
             End If
             If Not user.Connections.Contains(connectionId) Then
                 user.Connections.Add(connectionId)
@@ -79,7 +79,7 @@ Namespace Communication.SignalR
             If user.Connections.Count = 0 Then
 
                 If CurrentUsers.ContainsKey(user.Username) Then
-                    CurrentUsers.Remove(user.Username)
+                    CurrentUsers.TryRemove(user.Username, Nothing)
                 End If
 
                 user.Dispose()
@@ -353,7 +353,7 @@ Namespace Communication.SignalR
 
             If Not CurrentGroups.ContainsKey(id) Then
 
-                CurrentGroups.Add(id, New Generic.List(Of ConnectedUser))
+                CurrentGroups.TryAdd(id, New Generic.List(Of ConnectedUser))
                 CurrentGroups(id).Add(CurrentUser)
                 Await Groups.Add(Context.ConnectionId, id.ToString())
                 Return True
@@ -403,7 +403,7 @@ Namespace Communication.SignalR
                 End If
 
                 If CurrentGroups(id).Count = 0 Then
-                    CurrentGroups.Remove(id)
+                    CurrentGroups.TryRemove(id, Nothing)
                 End If
 
             End If
