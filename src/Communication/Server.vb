@@ -248,7 +248,7 @@ Public Class Server
                     fSites.Add(New ServerSite(Me, SiteSetting.Guid))
                     ' Only new sites may start here; existing sites keep their running state and
                     ' just have their licence refreshed.
-                    If SiteSetting.AutoStart Then Me.GetSite(SiteSetting.Guid).Start()
+                    If SiteSetting.AutoStart Then Me.Start(Me.GetSite(SiteSetting.Guid))
                 Else
                     Me.GetSite(SiteSetting.Guid).RefreshLicense()
                 End If

@@ -100,6 +100,35 @@ Public Class SiteTests
     End Sub
 
     <Fact>
+    Public Sub ReloadSettingsGoesOnPastAnAddedSiteThatFailsToStart()
+        Using t As New TestSite
+            Dim errors As New List(Of String)
+            AddHandler t.Server.ErrorOccurred, Sub(sender, e) errors.Add(e.Message)
+            Dim failing As New XmlServerSiteSetting With {
+                .Guid = Guid.NewGuid, .SiteCode = "FAILING", .AutoStart = True,
+                .ConnectionString = "Data Source=" & Path.Combine(t.Folder, "failing.db"), .DataStoragePath = t.Folder,
+                .HttpTransport = New XmlTransportSetting With {.Address = "127.0.0.1", .Port = TestSite.FreePort()}}
+            Dim added As New XmlServerSiteSetting With {
+                .Guid = Guid.NewGuid, .SiteCode = "ADDED", .AutoStart = True,
+                .ConnectionString = "Data Source=" & Path.Combine(t.Folder, "added.db"), .DataStoragePath = t.Folder,
+                .HttpTransport = New XmlTransportSetting With {.Address = "127.0.0.1", .Port = TestSite.FreePort()}}
+            t.Store.Sites.Add(failing)
+            t.Store.Sites.Add(added)
+            t.Store.Save()
+            Dim blocker As New TcpListener(IPAddress.Loopback, failing.HttpTransport.Port)
+            blocker.Start()
+            Try
+                t.Server.ReloadSettings()
+            Finally
+                blocker.Stop()
+            End Try
+            Assert.Equal(ServerSiteStatusEnum.Failed, t.Server.GetServerSiteStatus(failing.Guid).StatusCode)
+            Assert.Contains(errors, Function(m) m.StartsWith("Error on site open command"))
+            Assert.True(t.Server.GetServerSiteStatus(added.Guid).IsOnline)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub NoLicenceIsReportedAndExpandCentralRefusesUpdates()
         Using t As New TestSite
             Dim errors As New List(Of String)
