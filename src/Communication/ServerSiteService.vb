@@ -35,13 +35,19 @@ Public Class ServerSiteService
     End Sub
 
     ''' <summary>
-    ''' Only the OWIN server is disposed here, and any error from it is swallowed.
+    ''' The OWIN server is disposed and the WCF host closed here, and any error from them is swallowed.
     ''' </summary>
     Protected Overridable Sub Dispose(disposing As Boolean)
         If disposing Then
 
             Try
                 Me.OwinService.Dispose()
+            Catch ex As Exception
+
+            End Try
+
+            Try
+                Me.BmsService?.Close()
             Catch ex As Exception
 
             End Try
