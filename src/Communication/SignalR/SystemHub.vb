@@ -181,7 +181,7 @@ Namespace Communication.SignalR
                 info.Add("Hub.Request", Context.Request)
                 info.Add("Hub.User", Context.User)
                 BmsErrorReport.ReportWithObjects(ex, info.ToArray())
-                xInfo(String.Format("Connection Error {0} - {1}", CurrentUser.Username, ex.Message))
+                xInfo(String.Format("Connection Error {0} - {1}", CurrentUser?.Username, ex.Message))
             End Try
         End Function
 
