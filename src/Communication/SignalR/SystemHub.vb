@@ -26,21 +26,21 @@ Namespace Communication.SignalR
         Inherits Hub(Of ISystemClientHub)
         Implements ISystemServerHub
 
-        Private Shared fCurrentUsers As Generic.Dictionary(Of String, ConnectedUser)
-        Public Shared ReadOnly Property CurrentUsers As Generic.Dictionary(Of String, ConnectedUser)
+        Private Shared fCurrentUsers As ConcurrentDictionary(Of String, ConnectedUser)
+        Public Shared ReadOnly Property CurrentUsers As ConcurrentDictionary(Of String, ConnectedUser)
             Get
                 If fCurrentUsers Is Nothing Then
-                    fCurrentUsers = New Generic.Dictionary(Of String, ConnectedUser)
+                    fCurrentUsers = New ConcurrentDictionary(Of String, ConnectedUser)(StringComparer.OrdinalIgnoreCase)
                 End If
                 Return fCurrentUsers
             End Get
         End Property
 
-        Private Shared fCurrentGroups As Generic.Dictionary(Of Guid, Generic.List(Of ConnectedUser))
-        Public Shared ReadOnly Property CurrentGroups As Generic.Dictionary(Of Guid, Generic.List(Of ConnectedUser))
+        Private Shared fCurrentGroups As ConcurrentDictionary(Of Guid, Generic.List(Of ConnectedUser))
+        Public Shared ReadOnly Property CurrentGroups As ConcurrentDictionary(Of Guid, Generic.List(Of ConnectedUser))
             Get
                 If fCurrentGroups Is Nothing Then
-                    fCurrentGroups = New Generic.Dictionary(Of Guid, Generic.List(Of ConnectedUser))
+                    fCurrentGroups = New ConcurrentDictionary(Of Guid, Generic.List(Of ConnectedUser))
                 End If
                 Return fCurrentGroups
             End Get
@@ -60,7 +60,7 @@ Namespace Communication.SignalR
         Public Shared Sub RegisterConnection(ByVal user As ConnectedUser, ByVal connectionId As String)
 
             If Not CurrentUsers.ContainsKey(user.Username) Then
-                CurrentUsers.Add(user.Username, user)
+                CurrentUsers.TryAdd(user.Username, user)
             End If
             If Not user.Connections.Contains(connectionId) Then
                 user.Connections.Add(connectionId)
@@ -79,7 +79,7 @@ Namespace Communication.SignalR
             If user.Connections.Count = 0 Then
 
                 If CurrentUsers.ContainsKey(user.Username) Then
-                    CurrentUsers.Remove(user.Username)
+                    CurrentUsers.TryRemove(user.Username, Nothing)
                 End If
 
                 user.Dispose()
@@ -157,7 +157,7 @@ Namespace Communication.SignalR
 
         Private Function GetSystemConnectedUsers() As IList(Of ConnectedUserModel)
             Return (From u As ConnectedUser In CurrentUsers.Values _
-                    Select model = u.ToModel() Where model.Username <> CurrentUser.Username).ToList()
+                    Select model = u.ToModel() Where model.Username.ToLower() <> CurrentUser.Username).ToList()
         End Function
 
         Public Overrides Async Function OnConnected() As Threading.Tasks.Task
@@ -181,14 +181,14 @@ Namespace Communication.SignalR
                 info.Add("Hub.Request", Context.Request)
                 info.Add("Hub.User", Context.User)
                 BmsErrorReport.ReportWithObjects(ex, info.ToArray())
-                xInfo(String.Format("Connection Error {0} - {1}", CurrentUser.Username, ex.Message))
+                xInfo(String.Format("Connection Error {0} - {1}", CurrentUser?.Username, ex.Message))
             End Try
         End Function
 
         Public Async Function CheckOfflineMessages(ByVal user As ConnectedUser) As Threading.Tasks.Task
             Using uow As ExpandSession = SessionProvider.CreateSession(-1)
                 'Find offline Messages Of User
-                Dim filterOp As CriteriaOperator = New FunctionOperator(FunctionOperatorType.Contains, New OperandProperty("SentTo"), New OperandValue(user.Username))
+                Dim filterOp As CriteriaOperator = New BinaryOperator(New FunctionOperator(FunctionOperatorType.Lower, New OperandProperty("SentTo")), New OperandValue(user.Username), BinaryOperatorType.Equal)
                 filterOp = CriteriaOperator.And(filterOp, New BinaryOperator(New OperandProperty("IsDelivered"), New OperandValue(False), BinaryOperatorType.Equal))
                 Dim offlineMessages As XPCollection(Of ChatMessage) = uow.GetCollection(Of ChatMessage)(filterOp, False, Nothing, False, False)
                 Dim userConnections As New List(Of String)
@@ -248,6 +248,7 @@ Namespace Communication.SignalR
         End Function
 
         Public Async Function ForceShutdown(users As IList(Of String), message As String) As Task Implements ISystemServerHub.ForceShutdown
+            If Not SecuritySystem.Structure.User.Admin.Allowed(CurrentUser.User) Then Throw New HubException("Only an administrator may do this")
 
             For Each user In users
                 If CurrentUsers.ContainsKey(user) Then
@@ -257,6 +258,7 @@ Namespace Communication.SignalR
         End Function
 
         Public Async Function ForceSystemWideShutdown(message As String) As Task Implements ISystemServerHub.ForceSystemWideShutdown
+            If Not SecuritySystem.Structure.User.Admin.Allowed(CurrentUser.User) Then Throw New HubException("Only an administrator may do this")
             Await Clients.Others.ForceShutdown(CurrentUser.Name, message)
         End Function
 
@@ -265,10 +267,12 @@ Namespace Communication.SignalR
         End Function
 
         Public Async Function NotifySecurityRolesModified(rolesId As IList(Of Integer)) As Task Implements ISystemServerHub.NotifySecurityRolesModified
+            If Not SecuritySystem.Structure.User.Admin.Allowed(CurrentUser.User) Then Throw New HubException("Only an administrator may do this")
             Await Clients.All.SecurityRolesModified(rolesId)
         End Function
 
         Public Async Function SendSystemMessage(users As IList(Of String), message As SystemMessageModel) As Task Implements ISystemServerHub.SendSystemMessage
+            If Not SecuritySystem.Structure.User.Admin.Allowed(CurrentUser.User) Then Throw New HubException("Only an administrator may do this")
             For Each user In users
                 If CurrentUsers.ContainsKey(user) Then
 
@@ -281,6 +285,7 @@ Namespace Communication.SignalR
 
 
         Public Async Function SendSystemMessageAllUsers(message As SystemMessageModel) As Task Implements ISystemServerHub.SendSystemMessageAllUsers
+            If Not SecuritySystem.Structure.User.Admin.Allowed(CurrentUser.User) Then Throw New HubException("Only an administrator may do this")
             Await Clients.All.SystemMessage(message)
         End Function
 
@@ -326,6 +331,7 @@ Namespace Communication.SignalR
                     uow.CommitChanges()
                 End Using
 
+                message.From = CurrentUser.User.Username
                 Await Clients.Clients(connectionsId).ChatMessage(message)
                 Return True
             Else
@@ -347,7 +353,7 @@ Namespace Communication.SignalR
 
             If Not CurrentGroups.ContainsKey(id) Then
 
-                CurrentGroups.Add(id, New Generic.List(Of ConnectedUser))
+                CurrentGroups.TryAdd(id, New Generic.List(Of ConnectedUser))
                 CurrentGroups(id).Add(CurrentUser)
                 Await Groups.Add(Context.ConnectionId, id.ToString())
                 Return True
@@ -397,7 +403,7 @@ Namespace Communication.SignalR
                 End If
 
                 If CurrentGroups(id).Count = 0 Then
-                    CurrentGroups.Remove(id)
+                    CurrentGroups.TryRemove(id, Nothing)
                 End If
 
             End If
