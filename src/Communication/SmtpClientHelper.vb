@@ -38,14 +38,15 @@ Public Class SmtpHelper
     ''' <summary>
     ''' Stores the message as an unprocessed queue row and commits it. It returns Nothing when no
     ''' session can be created. With Dispose, the session is closed and Nothing is returned, leaving
-    ''' only the row for the queue reader.
+    ''' only the row for the queue reader. Without it the caller sends the row itself, so the row is
+    ''' stored as dequeued and no draining chain takes it.
     ''' </summary>
     Private Shared Function CreateEmailMessageItem(message As EmailMessage, Optional Dispose As Boolean = False) As Objects.EmailMessageItem
         Dim Session = DataModule.CreateSession(-1)
         If Session Is Nothing Then
             Return Nothing
         End If
-        Dim emailItem = New EmailMessageItem(Session) With {.LinkId = message.LinkId}
+        Dim emailItem = New EmailMessageItem(Session) With {.LinkId = message.LinkId, .IsDequeued = Not Dispose}
 
         ' The id is set before SetMessageData, so the stored message data and the returned Guid
         ' both match the row.

@@ -42,8 +42,8 @@ Public Class EmailTests
         End Using
     End Function
 
-    Private Shared Function WaitFor(condition As Func(Of Boolean)) As Boolean
-        Dim until = Date.Now.AddSeconds(15)
+    Private Shared Function WaitFor(condition As Func(Of Boolean), Optional seconds As Integer = 15) As Boolean
+        Dim until = Date.Now.AddSeconds(seconds)
         While Date.Now < until
             If condition() Then Return True
             Threading.Thread.Sleep(100)
@@ -149,6 +149,29 @@ Public Class EmailTests
             Assert.True(item.IsDequeued And item.IsSuccess)
             Assert.Equal(1, smtp.ReceivedEmailCount)
             Assert.Equal("Queued", Received(smtp, 0).Subject)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A direct send still in progress (its server has not greeted yet) while a queued send starts
+    ''' a draining chain: the chain sends only the queued row, not the direct one.
+    ''' </summary>
+    <Fact>
+    Public Sub QueueChainLeavesARowThatADirectSendIsSending()
+        Using t As New TestSite, smtp = StartSmtp(t.SmtpPort)
+            Dim db = t.Service.DbLayer
+            Dim silent As New Sockets.TcpListener(IPAddress.Loopback, 0)
+            silent.Start()
+            Dim direct = Settings(t)
+            direct.SmtpPort = CType(silent.LocalEndpoint, IPEndPoint).Port
+            Dim sending = Task.Run(Function() SmtpHelper.SendEmail(direct, New EmailMessage("ann@example.com", "to@example.com", "Direct", "b", 0), Direct:=True))
+            Using connection = silent.AcceptTcpClient()
+                Dim id = SmtpHelper.SendEmail(Settings(t), New EmailMessage("ann@example.com", "to@example.com", "Queued", "b", 0))
+                Assert.True(WaitFor(Function() Row(t, id).IsProcessed))
+                Assert.False(WaitFor(Function() smtp.ReceivedEmailCount > 1, 2))
+            End Using
+            silent.Stop()
+            Assert.True(Row(t, sending.Result).IsError)
         End Using
     End Sub
 
