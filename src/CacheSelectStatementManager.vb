@@ -45,7 +45,7 @@ Public Class CacheSelectStatementManager
             For Each tableName In TableNames
                 If CachedResults.ContainsKey(tableName) Then
                     SyncLock CachedResults(tableName)
-                        CachedResults(tableName) = New Hashtable
+                        CachedResults(tableName) = Hashtable.Synchronized(New Hashtable)
                     End SyncLock
                 End If
 
@@ -135,11 +135,11 @@ Public Class CacheSelectStatementManager
     '''   return cached result.
     ''' </summary>
     ''' <param name = "tableName">table name</param>
-    ''' <returns>HashTable (SelectStatementCacheResult)</returns>
+    ''' <returns>HashTable (SelectStatementCacheResult), synchronized: statements of one table are cached under different locks.</returns>
     Private Function GetTableCachedResults(tableName As String) As Hashtable
         If Not CachedResults.Contains(tableName) Then
             SyncLock CachedResults
-                If Not CachedResults.Contains(tableName) Then CachedResults.Add(tableName, New Hashtable)
+                If Not CachedResults.Contains(tableName) Then CachedResults.Add(tableName, Hashtable.Synchronized(New Hashtable))
             End SyncLock
         End If
         Return CType(CachedResults(tableName), Hashtable)

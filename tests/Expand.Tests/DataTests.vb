@@ -119,6 +119,16 @@ Public Class DataTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub CacheKeepsEveryStatementCachedAtOnceOnOneTable()
+        Using cache As New CacheSelectStatementManager
+            Dim result As New SelectStatementResult()
+            Dim statements = Enumerable.Range(1, 40000).Select(Function(i) TableSelect("tblUser", New BinaryOperator(New QueryOperand("ID", "N0"), New OperandValue(i), BinaryOperatorType.Equal))).ToList
+            Threading.Tasks.Parallel.ForEach(statements, Sub(s) cache.SetCacheResult(s, result))
+            Assert.All(statements, Sub(s) Assert.Same(result, cache.GetCacheResult(s)))
+        End Using
+    End Sub
+
     ''' <summary>
     ''' What SelectData(Compress:=False, bytes) carries: the statements one way, the SelectedData
     ''' back (ServiceTests covers the compressed form through the service).
