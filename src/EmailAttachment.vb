@@ -28,20 +28,20 @@ Public Class EmailAttachment
     End Sub
 
     ''' <summary>
-    ''' Reads from the stream's current position; CInt throws OverflowException when the length
-    ''' exceeds Integer.MaxValue.
+    ''' Reads the whole stream from its start, until all of it has come; CInt throws
+    ''' OverflowException when the length exceeds Integer.MaxValue.
     ''' </summary>
     Public Sub New(AttachmentStream As Stream, FileName As String, MimeType As String)
-        Dim ByteArray(CInt(AttachmentStream.Length) - 1) As Byte
-        AttachmentStream.Read(ByteArray, 0, AttachmentStream.Length)
+        AttachmentStream.Position = 0
+        Dim ByteArray = New BinaryReader(AttachmentStream).ReadBytes(CInt(AttachmentStream.Length))
         Me.EncodedAttachment = Convert.ToBase64String(ByteArray)
         Me.Name = FileName
         Me.MimeType = MimeType
     End Sub
 
     Public Sub New(AttachmentStream As Stream, FileName As String)
-        Dim ByteArray(CInt(AttachmentStream.Length) - 1) As Byte
-        AttachmentStream.Read(ByteArray, 0, AttachmentStream.Length)
+        AttachmentStream.Position = 0
+        Dim ByteArray = New BinaryReader(AttachmentStream).ReadBytes(CInt(AttachmentStream.Length))
         Me.EncodedAttachment = Convert.ToBase64String(ByteArray)
         Me.Name = FileName
         ' MimeKit picks the type from the file name's extension.

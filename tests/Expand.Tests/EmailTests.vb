@@ -111,6 +111,28 @@ Public Class EmailTests
     End Sub
 
     ''' <summary>
+    ''' Attachments made from a stream just written (as the announcement broadcast makes its PDF)
+    ''' keep the whole content on the row.
+    ''' </summary>
+    <Fact>
+    Public Sub AttachmentOfAStreamJustWrittenKeepsItsContent()
+        Using t As New TestSite
+            Dim db = t.Service.DbLayer
+            Dim data = Enumerable.Range(0, 300).Select(Function(i) CByte(i Mod 256)).ToArray
+            Dim mail As New EmailMessage("ann@example.com", "to@example.com", "s", "b", 0)
+            Using stream As New MemoryStream
+                stream.Write(data, 0, data.Length)
+                mail.Attachments.Add(New EmailAttachment(stream, "a.bin"))
+                mail.Attachments.Add(New EmailAttachment(stream, "b.pdf", "application/pdf"))
+            End Using
+
+            Dim id = SmtpHelper.SendEmail(Settings(t), mail, Direct:=True)
+
+            Assert.All(Row(t, id).GetEmailMessage().Attachments, Sub(a) Assert.Equal(data, a.GetAttachmentBytes()))
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' UseDefaultSenderAlways: From becomes the default address (keeping the author's name), the
     ''' author moves to Reply-To (and to Sender for the marked addresses), and a message without To
     ''' goes back to its author.
