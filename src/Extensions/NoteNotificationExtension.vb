@@ -53,13 +53,13 @@ Namespace Extensions
                 Dim Replies = (From n As Note In Note.ParentNote.Replies Order By n.CreatedOn Descending).ToList
                 For Each NoteReply As Note In Replies
                     If NoteReply IsNot Note Then
-                        sb.AppendLine(String.Format("Created {0:ddd dd-MMM-yy HH:mm} by {1}", NoteReply.CreatedOn, NoteReply.CreatedBy.DisplayName))
+                        sb.AppendLine(String.Format("Created {0:ddd dd-MMM-yy HH:mm} by {1}", NoteReply.CreatedOn, NoteReply.CreatedBy?.DisplayName))
                         sb.AppendLine(String.Format("{0}", NoteReply.Notes))
                         sb.AppendLine("-".PadRight(50, "-"))
                     End If
                 Next
 
-                sb.AppendLine(String.Format("Created {0:ddd dd-MMM-yy HH:mm} by {1}", Note.ParentNote.CreatedOn, Note.ParentNote.CreatedBy.DisplayName))
+                sb.AppendLine(String.Format("Created {0:ddd dd-MMM-yy HH:mm} by {1}", Note.ParentNote.CreatedOn, Note.ParentNote.CreatedBy?.DisplayName))
                 sb.AppendLine(String.Format("{0}", Note.ParentNote.Notes))
                 sb.AppendLine()
             End If
@@ -339,7 +339,7 @@ Namespace Extensions
                 End If
 
                 Dim NotificationDetail As New StringBuilder
-                NotificationDetail.AppendLine(String.Format("<b>Note created {0:ddd dd-MMM-yy HH:mm} by {1}</b>", Note.CreatedOn, HtmlText(Note.CreatedBy.DisplayName)))
+                NotificationDetail.AppendLine(String.Format("<b>Note created {0:ddd dd-MMM-yy HH:mm} by {1}</b>", Note.CreatedOn, HtmlText(Note.CreatedBy?.DisplayName)))
                 NotificationDetail.AppendLine()
                 NotificationDetail.AppendLine(HtmlText(Note.Notes))
                 NotificationDetail.AppendLine()
@@ -355,13 +355,13 @@ Namespace Extensions
                     Dim Replies = (From n As Note In Note.ParentNote.Replies Order By n.CreatedOn Descending).ToList
                     For Each NoteReply As Note In Replies
                         If NoteReply IsNot Note Then
-                            NotificationDetail.AppendLine(String.Format("<b>Reply created {0:ddd dd-MMM-yy HH:mm} by {1}</b>", NoteReply.CreatedOn, HtmlText(NoteReply.CreatedBy.DisplayName)))
+                            NotificationDetail.AppendLine(String.Format("<b>Reply created {0:ddd dd-MMM-yy HH:mm} by {1}</b>", NoteReply.CreatedOn, HtmlText(NoteReply.CreatedBy?.DisplayName)))
                             NotificationDetail.Append(String.Format("{0}", HtmlText(NoteReply.Notes)))
                             NotificationDetail.AppendLine("<hr/>")
                         End If
                     Next
 
-                    NotificationDetail.AppendLine(String.Format("<b>Original note created {0:ddd dd-MMM-yy HH:mm} by {1}</b>", Note.ParentNote.CreatedOn, HtmlText(Note.ParentNote.CreatedBy.DisplayName)))
+                    NotificationDetail.AppendLine(String.Format("<b>Original note created {0:ddd dd-MMM-yy HH:mm} by {1}</b>", Note.ParentNote.CreatedOn, HtmlText(Note.ParentNote.CreatedBy?.DisplayName)))
                     NotificationDetail.AppendLine(String.Format("{0}", HtmlText(Note.ParentNote.Notes)))
                     NotificationDetail.AppendLine()
                 End If
@@ -373,7 +373,7 @@ Namespace Extensions
                 Mail.CustomFields.Add(New KeyValuePair(Of String, String)("AdditionalText", HtmlText(AdditionalText).Replace(Environment.NewLine, HtmlBreak)))
 
                 Dim ReminderText As String = ""
-                If Note.ReminderFor IsNot Nothing Then
+                If Note.ReminderFor IsNot Nothing AndAlso Note.ReminderDue.HasValue Then
                     ReminderText = String.Format("A reminder {0} set for {1}", If(Note.ReminderDone, "was", "has been"), HtmlText(Note.ReminderFor?.Fullname))
                     Dim Overdue As String = ""
                     ' TimeSpan.Days drops the part day. Example: due 3 days 20 hours ago gives "3
@@ -391,8 +391,8 @@ Namespace Extensions
                     End If
 
                 End If
-                ' Stays an empty string when no reminder is set, so the field is always present
-                ' whenever a template is used.
+                ' Stays an empty string when no reminder is set (a recipient and a due date, as in
+                ' the plain-text body), so the field is always present whenever a template is used.
                 Mail.CustomFields.Add(New KeyValuePair(Of String, String)("ReminderText", ReminderText))
             End If
 

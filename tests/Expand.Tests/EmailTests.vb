@@ -276,6 +276,32 @@ Public Class EmailTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' With a note notification template set, a note of a session without a user (sent by the
+    ''' server sender, with no creator) and a note with a reminder but no due date still go out.
+    ''' </summary>
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub TemplatedNoteNotificationGoesOut(withUser As Boolean)
+        Using t As New TestSite, smtp = StartSmtp(t.SmtpPort)
+            Dim userId = t.AddUser("ann", "pw", email:="ann@example.com")
+            SmtpHelper.RegisterIMailer()
+            Using session = t.NewSession()
+                Dim setting As New Setting(session) With {.NoteNotificationTemplateId = 5}
+                session.CommitChanges()
+            End Using
+            Using session = If(withUser, t.Service.DbLayer.CreateSession(userId), New DevExpress.Xpo.UnitOfWork(t.Service.DbLayer.DataLayer))
+                Dim note As New Note(session) With {.Dealer = New Dealer(session) With {.TradingName = "Acme"}, .Notes = "Call"}
+                If withUser Then note.ReminderFor = session.GetObjectByKey(Of User)(userId)
+                session.CommitChanges()
+
+                Assert.True(note.SendNotification(New List(Of EmailAddress) From {New EmailAddress("bob@example.com")}, mailer:=EmailModule.GetMailer()))
+                Assert.Equal("5", Received(smtp, 0).Headers("X-MJ-TEMPLATEID"))
+            End Using
+        End Using
+    End Sub
+
     <Fact>
     Public Sub UserDetailsReachTheUserAndTheNoteHidesThePassword()
         Using t As New TestSite, smtp = StartSmtp(t.SmtpPort)
