@@ -67,7 +67,7 @@ Public Class SmtpHelper
         Return OnGetSettings()
     End Function
 
-    Private Shared fEmailMessageQueueLock As SemaphoreSlim
+    Private Shared fEmailMessageQueueLock As SemaphoreSlim = New SemaphoreSlim(1)
 
     ''' <summary>
     ''' Single slot, so only one caller at a time may pick and mark a queue row.
@@ -108,17 +108,23 @@ Public Class SmtpHelper
         ' The lock covers both the find and the save, so two draining chains cannot take the same
         ' row.
         EmailMessageQueueLock.Wait()
+        Dim Session As ExpandSession = Nothing
         Try
-            Dim Session = DataModule.CreateSession(-1)
+            Session = DataModule.CreateSession(-1)
             Dim fetch As EmailMessageItem = Session.FindObject(Of EmailMessageItem)(
                     (EmailMessageItem.Fields.IsProcessed = False.ToOperandValue) And
                     (EmailMessageItem.Fields.IsDequeued = False.ToOperandValue))
-            If fetch Is Nothing Then Return Nothing
+            If fetch Is Nothing Then
+                Session.Dispose()
+                Return Nothing
+            End If
             fetch.IsDequeued = True
             fetch.Save(True, False, False)
             Return fetch
         Catch ex As Exception
-            ' Any failure reads as an empty queue and ends the draining chain.
+            ' Any failure is reported and reads as an empty queue, which ends the draining chain.
+            BmsErrorReport.ReportWithObjects(ex)
+            Session?.Dispose()
             Return Nothing
         Finally
             EmailMessageQueueLock.Release()
@@ -219,6 +225,7 @@ Public Class SmtpHelper
                 emailItem.ErrorMessage = ex.ToFullMessage
                 emailItem.SetProcessed()
                 session.This.CommitChanges()
+                session.Dispose()
             End If
         End Try
     End Function
