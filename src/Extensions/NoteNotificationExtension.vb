@@ -279,6 +279,7 @@ Namespace Extensions
                     SQNote.Notes = HeadText & sb.ToString
                     ' Get session attached object
                     VSQ.Sale.Notes.Add(SQNote)
+                    If VSQ.ISession IsNot Nothing Then loadsession.Dispose()
                 Else
 
                     Throw New Exception("Server was unable to send email")
@@ -440,6 +441,7 @@ Namespace Extensions
                     If Note.Project IsNot Nothing Then Note.Project.Notes.Add(SentNote)
                     If Note.Client IsNot Nothing Then Note.Client.Notes.Add(SentNote)
                     If Note.Dealer IsNot Nothing Then Note.Dealer.Notes.Add(SentNote)
+                    If Note.ISession IsNot Nothing Then loadsession.Dispose()
 
                 Catch ex As Exception
                     ' The mail has already gone out at this point, so this message says so. A

@@ -83,6 +83,7 @@ Public Module UserNotificationExtension
 
                 fNote.Notes = fNoteText & If(String.IsNullOrEmpty(PlainPassword.Trim()), fMessage.ToString, fMessage.ToString.Replace($"    Password: {PlainPassword}", "    Password: ********"))
                 user.Notes.Add(fNote)
+                If user.ISession IsNot Nothing Then fSession.Dispose()
 
             Else
 

@@ -27,6 +27,7 @@ Public Module AuthenticationTokenModule
         fUser.TokenHash = HashPassword(fUser.GUID, fNewToken)
         fUser.TokenCreatedOn = Now
         fUser.Save(True, False, False)
+        If User.ISession IsNot Nothing Then fSession.Dispose()
 
         If Not String.IsNullOrWhiteSpace(User.Mobile) Then
 
@@ -71,6 +72,7 @@ Public Module AuthenticationTokenModule
             fSession = User.Session
         End If
         Dim fUser As User = User.FromSession(fSession)
+        If User.ISession IsNot Nothing Then fSession.Dispose()
 
         If Now.Subtract(fUser.TokenCreatedOn).TotalMinutes > 15 Then Return ValidateTokenResultEnum.ExpiredToken
 
