@@ -156,9 +156,13 @@ Namespace Extensions
             Const HtmlBreak As String = "<BR>"
 
             Mail.AddRecipients(SendTo)
-            ' The sender comes from the current user, so VSQ.ISession must be set. The note
-            ' overload instead falls back to a fixed server sender.
-            Mail.From = New EmailAddress(VSQ.ISession.GetCurrentUser.Fullname, VSQ.ISession.GetCurrentUser.EmailAddress)
+            ' The sender comes from the current user; with no ISession there is none, so the fixed
+            ' server sender of the note overload is used.
+            If VSQ.ISession Is Nothing Then
+                Mail.From = New EmailAddress("BMS Server", "support@vendor.example")
+            Else
+                Mail.From = New EmailAddress(VSQ.ISession.GetCurrentUser.Fullname, VSQ.ISession.GetCurrentUser.EmailAddress)
+            End If
 
             ' Prepare email
             If Not String.IsNullOrEmpty(Subject) Then
