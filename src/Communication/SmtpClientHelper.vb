@@ -38,14 +38,15 @@ Public Class SmtpHelper
     ''' <summary>
     ''' Stores the message as an unprocessed queue row and commits it. It returns Nothing when no
     ''' session can be created. With Dispose, the session is closed and Nothing is returned, leaving
-    ''' only the row for the queue reader.
+    ''' only the row for the queue reader. Without it the caller sends the row itself, so the row is
+    ''' stored as dequeued and no draining chain takes it.
     ''' </summary>
     Private Shared Function CreateEmailMessageItem(message As EmailMessage, Optional Dispose As Boolean = False) As Objects.EmailMessageItem
         Dim Session = DataModule.CreateSession(-1)
         If Session Is Nothing Then
             Return Nothing
         End If
-        Dim emailItem = New EmailMessageItem(Session) With {.LinkId = message.LinkId}
+        Dim emailItem = New EmailMessageItem(Session) With {.LinkId = message.LinkId, .IsDequeued = Not Dispose}
 
         ' The id is set before SetMessageData, so the stored message data and the returned Guid
         ' both match the row.
@@ -66,7 +67,7 @@ Public Class SmtpHelper
         Return OnGetSettings()
     End Function
 
-    Private Shared fEmailMessageQueueLock As SemaphoreSlim
+    Private Shared fEmailMessageQueueLock As SemaphoreSlim = New SemaphoreSlim(1)
 
     ''' <summary>
     ''' Single slot, so only one caller at a time may pick and mark a queue row.
@@ -107,17 +108,23 @@ Public Class SmtpHelper
         ' The lock covers both the find and the save, so two draining chains cannot take the same
         ' row.
         EmailMessageQueueLock.Wait()
+        Dim Session As ExpandSession = Nothing
         Try
-            Dim Session = DataModule.CreateSession(-1)
+            Session = DataModule.CreateSession(-1)
             Dim fetch As EmailMessageItem = Session.FindObject(Of EmailMessageItem)(
                     (EmailMessageItem.Fields.IsProcessed = False.ToOperandValue) And
                     (EmailMessageItem.Fields.IsDequeued = False.ToOperandValue))
-            If fetch Is Nothing Then Return Nothing
+            If fetch Is Nothing Then
+                Session.Dispose()
+                Return Nothing
+            End If
             fetch.IsDequeued = True
             fetch.Save(True, False, False)
             Return fetch
         Catch ex As Exception
-            ' Any failure reads as an empty queue and ends the draining chain.
+            ' Any failure is reported and reads as an empty queue, which ends the draining chain.
+            BmsErrorReport.ReportWithObjects(ex)
+            Session?.Dispose()
             Return Nothing
         Finally
             EmailMessageQueueLock.Release()
@@ -218,6 +225,7 @@ Public Class SmtpHelper
                 emailItem.ErrorMessage = ex.ToFullMessage
                 emailItem.SetProcessed()
                 session.This.CommitChanges()
+                session.Dispose()
             End If
         End Try
     End Function

@@ -42,8 +42,8 @@ Public Class EmailTests
         End Using
     End Function
 
-    Private Shared Function WaitFor(condition As Func(Of Boolean)) As Boolean
-        Dim until = Date.Now.AddSeconds(15)
+    Private Shared Function WaitFor(condition As Func(Of Boolean), Optional seconds As Integer = 15) As Boolean
+        Dim until = Date.Now.AddSeconds(seconds)
         While Date.Now < until
             If condition() Then Return True
             Threading.Thread.Sleep(100)
@@ -111,6 +111,28 @@ Public Class EmailTests
     End Sub
 
     ''' <summary>
+    ''' Attachments made from a stream just written (as the announcement broadcast makes its PDF)
+    ''' keep the whole content on the row.
+    ''' </summary>
+    <Fact>
+    Public Sub AttachmentOfAStreamJustWrittenKeepsItsContent()
+        Using t As New TestSite
+            Dim db = t.Service.DbLayer
+            Dim data = Enumerable.Range(0, 300).Select(Function(i) CByte(i Mod 256)).ToArray
+            Dim mail As New EmailMessage("ann@example.com", "to@example.com", "s", "b", 0)
+            Using stream As New MemoryStream
+                stream.Write(data, 0, data.Length)
+                mail.Attachments.Add(New EmailAttachment(stream, "a.bin"))
+                mail.Attachments.Add(New EmailAttachment(stream, "b.pdf", "application/pdf"))
+            End Using
+
+            Dim id = SmtpHelper.SendEmail(Settings(t), mail, Direct:=True)
+
+            Assert.All(Row(t, id).GetEmailMessage().Attachments, Sub(a) Assert.Equal(data, a.GetAttachmentBytes()))
+        End Using
+    End Sub
+
+    ''' <summary>
     ''' UseDefaultSenderAlways: From becomes the default address (keeping the author's name), the
     ''' author moves to Reply-To (and to Sender for the marked addresses), and a message without To
     ''' goes back to its author.
@@ -149,6 +171,29 @@ Public Class EmailTests
             Assert.True(item.IsDequeued And item.IsSuccess)
             Assert.Equal(1, smtp.ReceivedEmailCount)
             Assert.Equal("Queued", Received(smtp, 0).Subject)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' A direct send still in progress (its server has not greeted yet) while a queued send starts
+    ''' a draining chain: the chain sends only the queued row, not the direct one.
+    ''' </summary>
+    <Fact>
+    Public Sub QueueChainLeavesARowThatADirectSendIsSending()
+        Using t As New TestSite, smtp = StartSmtp(t.SmtpPort)
+            Dim db = t.Service.DbLayer
+            Dim silent As New Sockets.TcpListener(IPAddress.Loopback, 0)
+            silent.Start()
+            Dim direct = Settings(t)
+            direct.SmtpPort = CType(silent.LocalEndpoint, IPEndPoint).Port
+            Dim sending = Task.Run(Function() SmtpHelper.SendEmail(direct, New EmailMessage("ann@example.com", "to@example.com", "Direct", "b", 0), Direct:=True))
+            Using connection = silent.AcceptTcpClient()
+                Dim id = SmtpHelper.SendEmail(Settings(t), New EmailMessage("ann@example.com", "to@example.com", "Queued", "b", 0))
+                Assert.True(WaitFor(Function() Row(t, id).IsProcessed))
+                Assert.False(WaitFor(Function() smtp.ReceivedEmailCount > 1, 2))
+            End Using
+            silent.Stop()
+            Assert.True(Row(t, sending.Result).IsError)
         End Using
     End Sub
 
@@ -227,6 +272,32 @@ Public Class EmailTests
                 Assert.Contains("Please look", sent.TextBody)
                 Dim record = dealer.Notes.Single(Function(n) n.ParentNote Is note)
                 Assert.Equal("Bob <bob@example.com>", record.SentTo)
+            End Using
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' With a note notification template set, a note of a session without a user (sent by the
+    ''' server sender, with no creator) and a note with a reminder but no due date still go out.
+    ''' </summary>
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub TemplatedNoteNotificationGoesOut(withUser As Boolean)
+        Using t As New TestSite, smtp = StartSmtp(t.SmtpPort)
+            Dim userId = t.AddUser("ann", "pw", email:="ann@example.com")
+            SmtpHelper.RegisterIMailer()
+            Using session = t.NewSession()
+                Dim setting As New Setting(session) With {.NoteNotificationTemplateId = 5}
+                session.CommitChanges()
+            End Using
+            Using session = If(withUser, t.Service.DbLayer.CreateSession(userId), New DevExpress.Xpo.UnitOfWork(t.Service.DbLayer.DataLayer))
+                Dim note As New Note(session) With {.Dealer = New Dealer(session) With {.TradingName = "Acme"}, .Notes = "Call"}
+                If withUser Then note.ReminderFor = session.GetObjectByKey(Of User)(userId)
+                session.CommitChanges()
+
+                Assert.True(note.SendNotification(New List(Of EmailAddress) From {New EmailAddress("bob@example.com")}, mailer:=EmailModule.GetMailer()))
+                Assert.Equal("5", Received(smtp, 0).Headers("X-MJ-TEMPLATEID"))
             End Using
         End Using
     End Sub
