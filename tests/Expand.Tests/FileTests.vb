@@ -168,7 +168,9 @@ Public Class FileTests
             Return Bms.GetFileInfo(info.GetRelativePath)
         End Function
         Public Function DownloadFileChunk(info As IFileInfo, offset As Long, bufferSize As Integer, Optional RetryCount As Integer = 0) As Byte() Implements IBmsClientIo.DownloadFileChunk
-            Return Bms.DownloadFileChunk(info.GetRelativePath, offset, bufferSize)
+            Dim chunk = Bms.DownloadFileChunk(info.GetRelativePath, offset, bufferSize)
+            AfterChunk?.Invoke()
+            Return chunk
         End Function
         ' Not used by the transfer classes.
         Public Function CopyFile(a As String, b As String, Optional RetryCount As Integer = 0) As Boolean Implements IBmsClientIo.CopyFile
@@ -234,6 +236,21 @@ Public Class FileTests
             Assert.Equal(FileTransferBase.FileTransferState.Aborted, up.State)
             Assert.False(File.Exists(Path.Combine(Storage(t), "users", "ann", "big.bin")))
             Assert.Empty(Directory.GetFiles(t.Site.TempPath))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ClientDownloadAbortedMidwayStops()
+        Using t As New TestSite
+            Directory.CreateDirectory(Path.Combine(Storage(t), "users", "ann"))
+            File.WriteAllBytes(Path.Combine(Storage(t), "users", "ann", "big.bin"), New Byte(49999) {})
+            Dim client As New InProcessFileClient(t.Bms)
+            Dim received As New MemoryStream
+            Dim down As New FileTransferDownload(client, received, New UserFileInfo("ann", "big.bin"))
+            client.AfterChunk = AddressOf down.Abort
+            down.PerformDownload()
+            Assert.Equal(FileTransferBase.FileTransferState.Aborted, down.State)
+            Assert.True(received.Length < 50000)
         End Using
     End Sub
 
