@@ -31,10 +31,11 @@ Public Class FileTransferDownload
 	End Function
 	Public Overrides Sub [Resume]()
 		MyBase.Resume()
-		Me.TransferTask = New Task(New Action(Sub()
-												  Me.Download()
-											  End Sub))
-		Me.TransferTask.Start()
+		' A loop that has not yet seen the pause carries on by itself. A new one starts only after
+		' the previous one has stopped, and only if the transfer is still to go on.
+		Me.TransferTask = If(Me.TransferTask, Task.CompletedTask).ContinueWith(Sub(previous)
+																				If Me.State = FileTransferBase.FileTransferState.InProgress Then Me.Download()
+																			End Sub)
 	End Sub
 	Public Overrides Sub Start()
 		MyBase.Start()

@@ -32,8 +32,11 @@ Public Class FileTransferUpload
 	End Function
 	Public Overrides Sub [Resume]()
 		MyBase.Resume()
-		TransferTask = New Task(AddressOf Upload)
-		TransferTask.Start()
+		' A loop that has not yet seen the pause carries on by itself. A new one starts only after
+		' the previous one has stopped, and only if the transfer is still to go on.
+		TransferTask = If(TransferTask, Task.CompletedTask).ContinueWith(Sub(previous)
+																			 If State = FileTransferState.InProgress Then Upload()
+																		 End Sub)
 	End Sub
 
 	Public Overrides Sub Start()

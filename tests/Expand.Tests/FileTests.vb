@@ -254,6 +254,39 @@ Public Class FileTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' Pause and Resume on the first chunk, before the transfer's loop has looked at the state: the
+    ''' loop carries on, and no second loop may start beside it (it would ask for a chunk while the
+    ''' first still waits here).
+    ''' </summary>
+    <Fact>
+    Public Sub ClientTransferResumedBeforeThePauseTookHoldRunsOneLoop()
+        Using t As New TestSite
+            Dim content = Enumerable.Range(0, 50000).Select(Function(i) CByte(i Mod 247)).ToArray()
+            Dim client As New InProcessFileClient(t.Bms)
+            Dim runsOneLoop = Function(transfer As FileTransferBase) As Boolean
+                                  Dim first = True, overlapped = False
+                                  Dim secondLoopAsked As New Threading.ManualResetEventSlim
+                                  client.AfterChunk = Sub()
+                                                          If Not first Then secondLoopAsked.Set() : Return
+                                                          first = False
+                                                          transfer.Pause()
+                                                          transfer.Resume()
+                                                          overlapped = secondLoopAsked.Wait(3000)
+                                                      End Sub
+                                  transfer.Start()
+                                  Threading.SpinWait.SpinUntil(Function() transfer.State = FileTransferBase.FileTransferState.Success, 10000)
+                                  Return Not overlapped
+                              End Function
+
+            Assert.True(runsOneLoop(New FileTransferUpload(client, New MemoryStream(content), New UserFileInfo("ann", "notes.bin"))))
+            Assert.Equal(content, File.ReadAllBytes(Path.Combine(Storage(t), "users", "ann", "notes.bin")))
+            Dim received As New MemoryStream
+            Assert.True(runsOneLoop(New FileTransferDownload(client, received, New UserFileInfo("ann", "notes.bin"))))
+            Assert.Equal(content, received.ToArray())
+        End Using
+    End Sub
+
 #Region "PRITETRO"
     Private Shared Function NewDatabase(t As TestSite, name As String) As String
         Dim folder = Path.Combine(Storage(t), name)
