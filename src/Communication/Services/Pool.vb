@@ -162,7 +162,9 @@ Public Class ClientPool(Of T As {Class, IBaseService, IDisposable})
     ''' </summary>
     Private Sub tmrPinger_Elasped(sender As Object, e As EventArgs)
         Do While Me.AvailableItems.Count <> 0
-            If Me.AvailableItems.Peek.IdleSeconds < 90 Then Exit Do
+            SyncLock Me.ItemLock
+                If Me.AvailableItems.Count = 0 OrElse Me.AvailableItems.Peek.IdleSeconds < 90 Then Exit Do
+            End SyncLock
             Try
                 Dim channel As T = Me.Take
                 channel.Ping()
@@ -229,31 +231,33 @@ Public Class ClientPool(Of T As {Class, IBaseService, IDisposable})
 
                 Call xInfo("Locking Available Items", "Take")
                 Dim sw As Date = DateTime.Now
-                Call xInfo(String.Format("Locking Available Items Succeeded - {0}ms", DateTime.Now.Subtract(sw).TotalMilliseconds), "Take")
-                sw = Nothing
+                SyncLock Me.ItemLock
+                    Call xInfo(String.Format("Locking Available Items Succeeded - {0}ms", DateTime.Now.Subtract(sw).TotalMilliseconds), "Take")
+                    sw = Nothing
 
-                If Me.AvailableItems.Count = 0 Then
-                    Call xInfo("No Channels", "Take")
-                    item = Me.ChannelFactory.CreateChannel
-                    Call xInfo(String.Format("{0} Channel Created", Me.Id(item)), "Take")
-                Else
-                    'We have a channel available
-                    Try
-                        item = Me.AvailableItems.Dequeue?.Item
+                    If Me.AvailableItems.Count = 0 Then
+                        Call xInfo("No Channels", "Take")
+                        item = Me.ChannelFactory.CreateChannel
+                        Call xInfo(String.Format("{0} Channel Created", Me.Id(item)), "Take")
+                    Else
+                        'We have a channel available
+                        Try
+                            item = Me.AvailableItems.Dequeue?.Item
 
-                    Catch ex2 As Exception
+                        Catch ex2 As Exception
 
 
-                    End Try
-                    'Verify that it is valid for use.
-                    If Not item.ToCommObj.IsValidItem Then
-                        item.ToCommObj.CloseOrAbort()
-                        item = Nothing
+                        End Try
+                        'Verify that it is valid for use.
+                        If Not item.ToCommObj.IsValidItem Then
+                            item.ToCommObj.CloseOrAbort()
+                            item = Nothing
+                        End If
+                        'It's not valid anymore, loop again.
+                        If item Is Nothing Then Continue Do
+                        Call xInfo(String.Format("{0} Channel taken from pool", Me.Id(item)), "Take")
                     End If
-                    'It's not valid anymore, loop again.
-                    If item Is Nothing Then Continue Do
-                    Call xInfo(String.Format("{0} Channel taken from pool", Me.Id(item)), "Take")
-                End If
+                End SyncLock
 
                 If item IsNot Nothing AndAlso item.ToCommObj.State = CommunicationState.Created Then
                     Call xInfo(String.Format("{0} Channel in created state", Me.Id(item)), "Take")
@@ -319,21 +323,23 @@ Public Class ClientPool(Of T As {Class, IBaseService, IDisposable})
         ' A channel is kept only while pooling is on, the channel is valid, and fewer than
         ' MaxItems channels are idle. Otherwise it is closed and disposed and False is returned.
         ' MaxItems limits idle channels, not channels in use.
-        If Me.UsePool AndAlso commObj.IsValidItem AndAlso Me.AvailableItems.Count < Me.MaxItems Then
-            Me.AvailableItems.Enqueue(New ClientHolder(Of T)(item))
-            Call xInfo(String.Format("{0} Channel Returned", Me.Id(commObj)), "Return")
-            Return True
-        Else
-            Call xInfo(String.Format("{0} Channel Disposed", Me.Id(commObj)), "Return")
-            ' Errors while closing or disposing are ignored.
-            Try
-                commObj.CloseOrAbort
-                DirectCast(commObj, IDisposable).Dispose()
-            Catch ex As Exception
+        SyncLock Me.ItemLock
+            If Me.UsePool AndAlso commObj.IsValidItem AndAlso Me.AvailableItems.Count < Me.MaxItems Then
+                Me.AvailableItems.Enqueue(New ClientHolder(Of T)(item))
+                Call xInfo(String.Format("{0} Channel Returned", Me.Id(commObj)), "Return")
+                Return True
+            Else
+                Call xInfo(String.Format("{0} Channel Disposed", Me.Id(commObj)), "Return")
+                ' Errors while closing or disposing are ignored.
+                Try
+                    commObj.CloseOrAbort
+                    DirectCast(commObj, IDisposable).Dispose()
+                Catch ex As Exception
 
-            End Try
-            Return False
-        End If
+                End Try
+                Return False
+            End If
+        End SyncLock
     End Function
 
 
@@ -343,15 +349,17 @@ Public Class ClientPool(Of T As {Class, IBaseService, IDisposable})
     Public Sub Clear()
 
         Call xInfo("Channels to be cleared", "Clear")
-        Do While Me.AvailableItems.Count <> 0
-            Using AvailItem As ClientHolder(Of T) = Me.AvailableItems.Dequeue
-                Try
-                    AvailItem.Item.ToCommObj.CloseOrAbort(True)
-                Catch ex As Exception
+        SyncLock Me.ItemLock
+            Do While Me.AvailableItems.Count <> 0
+                Using AvailItem As ClientHolder(Of T) = Me.AvailableItems.Dequeue
+                    Try
+                        AvailItem.Item.ToCommObj.CloseOrAbort(True)
+                    Catch ex As Exception
 
-                End Try
-            End Using
-        Loop
+                    End Try
+                End Using
+            Loop
+        End SyncLock
         Call xInfo("Channels cleared", "Clear")
     End Sub
 
