@@ -56,7 +56,7 @@ Namespace Communication
             ' Create the compressed stream.
             Using outFile As New MemoryStream()
                 Using gz As New GZipStream(outFile, CompressionMode.Compress, True)
-                    Using b = New BinaryWriter(gz)
+                    Using b = New BinaryWriter(gz, System.Text.Encoding.UTF8, True)
                         b.Write(data)
                     End Using
                     gz.Flush()

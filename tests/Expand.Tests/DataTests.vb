@@ -139,4 +139,13 @@ Public Class DataTests
             Assert.Equal("bob", answer.ResultSet(0).Rows.Single().Values(1))
         End Using
     End Sub
+
+    <Fact>
+    Public Sub CompressedBytesUnzipToTheBytesGiven()
+        Dim data = Text.Encoding.UTF8.GetBytes("a message body, a message body, a message body")
+        Using unzip As New IO.Compression.GZipStream(New IO.MemoryStream(CompressedSerialiser.Compress(data)), IO.Compression.CompressionMode.Decompress), copy As New IO.MemoryStream
+            unzip.CopyTo(copy)
+            Assert.Equal(data, copy.ToArray())
+        End Using
+    End Sub
 End Class
