@@ -23,6 +23,7 @@ Namespace Communication
                 fCurrentBmsClient = value
                 If fCurrentBmsClient Is Nothing Then
                     OnCreateSession = Nothing
+                    OnGetCurrentUserId = Nothing
                 Else
                     OnCreateSession = AddressOf fCurrentBmsClient.CreateSession
                     OnGetCurrentUserId = Function() fCurrentBmsClient.CurrentUserID

@@ -242,4 +242,23 @@ Public Class SignInTests
         End Using
     End Sub
 
+    ''' <summary>A client that answers nothing: only its presence matters.</summary>
+    Private Class SilentClient
+        Inherits Runtime.Remoting.Proxies.RealProxy
+        Public Sub New()
+            MyBase.New(GetType(IBmsClient))
+        End Sub
+        Public Overrides Function Invoke(msg As Runtime.Remoting.Messaging.IMessage) As Runtime.Remoting.Messaging.IMessage
+            Throw New NotSupportedException
+        End Function
+    End Class
+
+    ''' <summary>Signing the client out (CurrentBmsClient = Nothing) takes back the hooks the client gave DataModule.</summary>
+    <Fact>
+    Public Sub ClearingTheCurrentClientClearsItsDataHooks()
+        CommunicationModule.CurrentBmsClient = CType(New SilentClient().GetTransparentProxy(), IBmsClient)
+        CommunicationModule.CurrentBmsClient = Nothing
+        Assert.Null(Expand.Data.DataModule.OnCreateSession)
+        Assert.Null(Expand.Data.DataModule.OnGetCurrentUserId)
+    End Sub
 End Class
