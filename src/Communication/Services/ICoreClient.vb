@@ -223,6 +223,6 @@ Namespace Communication.Services
     ''' changes. The delegate exposes the ConnectionState parameter to correctly
     ''' handle connection state changes.
     ''' </summary>
-    Public Delegate Sub ConnectionStateChangedEventHandler(sender As Object, state As System.Data.ConnectionState)
+    Public Delegate Sub ConnectionStateChangedEventHandler(sender As Object, state As Microsoft.AspNet.SignalR.Client.ConnectionState)
 #End Region
 End Namespace
