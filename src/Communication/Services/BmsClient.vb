@@ -478,7 +478,7 @@ Public Class BmsClient
                 Return channel.Item.DownloadFileChunk(remoteFileInfo.GetRelativePath, offset, bufferSize)
             Catch ex As Exception
                 HandleOperationException(ex, RetryCount)
-                Return DownloadFileChunk(remoteFileInfo, offset, bufferSize, RetryCount + 2)
+                Return DownloadFileChunk(remoteFileInfo, offset, bufferSize, RetryCount + 1)
             End Try
         End Using
     End Function
