@@ -108,9 +108,9 @@ Public MustInherit Class FileTransferBase
 	Protected SessionBytesSent As Long
 	Public ReadOnly Property SpeedBytesPerSecond As Double
 		Get
-			' Divides all transferred bytes by the seconds since SessionStart, which each Download
-			' or Upload call resets. For example, 1,048,576 bytes over 4 s gives 262,144 B/s.
-			If (Me.TransferredBytes > 0 And DateAndTime.Now.Subtract(Me.SessionStart).TotalSeconds > 0) Then Return Me.TransferredBytes / DateAndTime.Now.Subtract(Me.SessionStart).TotalSeconds
+			' Divides the bytes transferred since SessionStart by the seconds since then; each Download
+			' or Upload call resets both. For example, 1,048,576 bytes over 4 s gives 262,144 B/s.
+			If (Threading.Interlocked.Read(Me.SessionBytesSent) > 0 And DateAndTime.Now.Subtract(Me.SessionStart).TotalSeconds > 0) Then Return Threading.Interlocked.Read(Me.SessionBytesSent) / DateAndTime.Now.Subtract(Me.SessionStart).TotalSeconds
 			Return 0
 		End Get
 	End Property

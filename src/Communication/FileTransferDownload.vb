@@ -56,6 +56,7 @@ Public Class FileTransferDownload
 	Private Sub Download(Optional ByVal RetryCount As Integer = 0)
 		Try
 			Me.SessionStart = DateAndTime.Now
+			Threading.Interlocked.Exchange(Me.SessionBytesSent, 0)
 			' File info is fetched only once. Retries and resumes reuse it, and TotalBytes is set
 			' only here.
 			If Me.downloadFileInfo Is Nothing Then

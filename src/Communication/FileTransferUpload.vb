@@ -66,6 +66,7 @@ Public Class FileTransferUpload
 	Private Sub Upload()
 		Try
 			SessionStart = DateAndTime.Now
+			Threading.Interlocked.Exchange(SessionBytesSent, 0)
 
 			' The key is kept across Pause and Resume, so later chunks go to the same server
 			' transfer.
