@@ -251,6 +251,7 @@ Public MustInherit Class FileTransferBase
 #End Region
 #Region "Transfer Control Events"
 	Public Overridable Sub Start()
+		Me.State = FileTransferBase.FileTransferState.InProgress
 	End Sub
 	Public Overridable Sub Pause()
 		Me.State = FileTransferBase.FileTransferState.Pausing
