@@ -98,9 +98,8 @@ Namespace Communication
                     End If
 
                 End If
+                Return TestBindingCache(Setting)
             End SyncLock
-
-            Return TestBindingCache(Setting)
         End Function
 
         Public Shared Function CreateLiteHttpBinding(Setting As IServiceSetting, Optional ProxySettings As IProxySetting = Nothing) As ClockSkewBinding
@@ -149,8 +148,8 @@ Namespace Communication
 
                     LiteHttpBindingCache.Add(Setting, New ClockSkewBinding(result))
                 End If
+                Return LiteHttpBindingCache(Setting)
             End SyncLock
-            Return LiteHttpBindingCache(Setting)
         End Function
 
 
