@@ -32,9 +32,10 @@ Public Class FileTransferDownload
 	Public Overrides Sub [Resume]()
 		MyBase.Resume()
 		' A loop that has not yet seen the pause carries on by itself. A new one starts only after
-		' the previous one has stopped, and only if the transfer is still to go on.
+		' the previous one has stopped, and only if the transfer has not ended or paused since; it
+		' then also answers a pause or abort requested meanwhile.
 		Me.TransferTask = If(Me.TransferTask, Task.CompletedTask).ContinueWith(Sub(previous)
-																				If Me.State = FileTransferBase.FileTransferState.InProgress Then Me.Download()
+																				If Me.State = FileTransferBase.FileTransferState.InProgress OrElse Me.State = FileTransferBase.FileTransferState.Pausing OrElse Me.State = FileTransferBase.FileTransferState.Aborting Then Me.Download()
 																			End Sub)
 	End Sub
 	Public Overrides Sub Start()

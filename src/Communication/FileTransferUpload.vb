@@ -33,9 +33,10 @@ Public Class FileTransferUpload
 	Public Overrides Sub [Resume]()
 		MyBase.Resume()
 		' A loop that has not yet seen the pause carries on by itself. A new one starts only after
-		' the previous one has stopped, and only if the transfer is still to go on.
+		' the previous one has stopped, and only if the transfer has not ended or paused since; it
+		' then also answers a pause or abort requested meanwhile.
 		TransferTask = If(TransferTask, Task.CompletedTask).ContinueWith(Sub(previous)
-																			 If State = FileTransferState.InProgress Then Upload()
+																			 If State = FileTransferState.InProgress OrElse State = FileTransferState.Pausing OrElse State = FileTransferState.Aborting Then Upload()
 																		 End Sub)
 	End Sub
 
