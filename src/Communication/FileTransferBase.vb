@@ -63,7 +63,10 @@ Public MustInherit Class FileTransferBase
 	Private fState As FileTransferBase.FileTransferState = FileTransferBase.FileTransferState.Ready
 
 	Public Sub Abort()
+		' A paused transfer has no loop left to see the request, so it is answered here.
+		Dim wasPaused As Boolean = Me.State = FileTransferBase.FileTransferState.Paused
 		Me.State = FileTransferBase.FileTransferState.Aborting
+		If wasPaused Then Me.OnAborting()
 	End Sub
 #Region "Progress Properties"
 	Public ReadOnly Property PercentComplete As Double

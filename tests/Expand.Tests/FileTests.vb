@@ -236,6 +236,14 @@ Public Class FileTests
             Assert.Equal(FileTransferBase.FileTransferState.Aborted, up.State)
             Assert.False(File.Exists(Path.Combine(Storage(t), "users", "ann", "big.bin")))
             Assert.Empty(Directory.GetFiles(t.Site.TempPath))
+
+            Dim paused As New FileTransferUpload(client, New MemoryStream(New Byte(49999) {}), New UserFileInfo("ann", "big.bin"))
+            client.AfterChunk = AddressOf paused.Pause
+            paused.PerformUpload()
+            Assert.Equal(FileTransferBase.FileTransferState.Paused, paused.State)
+            paused.Abort()
+            Assert.Equal(FileTransferBase.FileTransferState.Aborted, paused.State)
+            Assert.Empty(Directory.GetFiles(t.Site.TempPath))
         End Using
     End Sub
 
