@@ -31,10 +31,12 @@ Public Class FileTransferDownload
 	End Function
 	Public Overrides Sub [Resume]()
 		MyBase.Resume()
-		Me.TransferTask = New Task(New Action(Sub()
-												  Me.Download()
-											  End Sub))
-		Me.TransferTask.Start()
+		' A loop that has not yet seen the pause carries on by itself. A new one starts only after
+		' the previous one has stopped, and only if the transfer has not ended or paused since; it
+		' then also answers a pause or abort requested meanwhile.
+		Me.TransferTask = If(Me.TransferTask, Task.CompletedTask).ContinueWith(Sub(previous)
+																				If Me.State = FileTransferBase.FileTransferState.InProgress OrElse Me.State = FileTransferBase.FileTransferState.Pausing OrElse Me.State = FileTransferBase.FileTransferState.Aborting Then Me.Download()
+																			End Sub)
 	End Sub
 	Public Overrides Sub Start()
 		MyBase.Start()
@@ -55,6 +57,7 @@ Public Class FileTransferDownload
 	Private Sub Download(Optional ByVal RetryCount As Integer = 0)
 		Try
 			Me.SessionStart = DateAndTime.Now
+			Threading.Interlocked.Exchange(Me.SessionBytesSent, 0)
 			' File info is fetched only once. Retries and resumes reuse it, and TotalBytes is set
 			' only here.
 			If Me.downloadFileInfo Is Nothing Then

@@ -32,8 +32,12 @@ Public Class FileTransferUpload
 	End Function
 	Public Overrides Sub [Resume]()
 		MyBase.Resume()
-		TransferTask = New Task(AddressOf Upload)
-		TransferTask.Start()
+		' A loop that has not yet seen the pause carries on by itself. A new one starts only after
+		' the previous one has stopped, and only if the transfer has not ended or paused since; it
+		' then also answers a pause or abort requested meanwhile.
+		TransferTask = If(TransferTask, Task.CompletedTask).ContinueWith(Sub(previous)
+																			 If State = FileTransferState.InProgress OrElse State = FileTransferState.Pausing OrElse State = FileTransferState.Aborting Then Upload()
+																		 End Sub)
 	End Sub
 
 	Public Overrides Sub Start()
@@ -63,6 +67,7 @@ Public Class FileTransferUpload
 	Private Sub Upload()
 		Try
 			SessionStart = DateAndTime.Now
+			Threading.Interlocked.Exchange(SessionBytesSent, 0)
 
 			' The key is kept across Pause and Resume, so later chunks go to the same server
 			' transfer.

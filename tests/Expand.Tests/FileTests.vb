@@ -168,7 +168,9 @@ Public Class FileTests
             Return Bms.GetFileInfo(info.GetRelativePath)
         End Function
         Public Function DownloadFileChunk(info As IFileInfo, offset As Long, bufferSize As Integer, Optional RetryCount As Integer = 0) As Byte() Implements IBmsClientIo.DownloadFileChunk
-            Return Bms.DownloadFileChunk(info.GetRelativePath, offset, bufferSize)
+            Dim chunk = Bms.DownloadFileChunk(info.GetRelativePath, offset, bufferSize)
+            AfterChunk?.Invoke()
+            Return chunk
         End Function
         ' Not used by the transfer classes.
         Public Function CopyFile(a As String, b As String, Optional RetryCount As Integer = 0) As Boolean Implements IBmsClientIo.CopyFile
@@ -234,6 +236,62 @@ Public Class FileTests
             Assert.Equal(FileTransferBase.FileTransferState.Aborted, up.State)
             Assert.False(File.Exists(Path.Combine(Storage(t), "users", "ann", "big.bin")))
             Assert.Empty(Directory.GetFiles(t.Site.TempPath))
+
+            Dim paused As New FileTransferUpload(client, New MemoryStream(New Byte(49999) {}), New UserFileInfo("ann", "big.bin"))
+            client.AfterChunk = AddressOf paused.Pause
+            paused.PerformUpload()
+            Assert.Equal(FileTransferBase.FileTransferState.Paused, paused.State)
+            paused.Abort()
+            Assert.Equal(FileTransferBase.FileTransferState.Aborted, paused.State)
+            Assert.Empty(Directory.GetFiles(t.Site.TempPath))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ClientDownloadAbortedMidwayStops()
+        Using t As New TestSite
+            Directory.CreateDirectory(Path.Combine(Storage(t), "users", "ann"))
+            File.WriteAllBytes(Path.Combine(Storage(t), "users", "ann", "big.bin"), New Byte(49999) {})
+            Dim client As New InProcessFileClient(t.Bms)
+            Dim received As New MemoryStream
+            Dim down As New FileTransferDownload(client, received, New UserFileInfo("ann", "big.bin"))
+            client.AfterChunk = AddressOf down.Abort
+            down.PerformDownload()
+            Assert.Equal(FileTransferBase.FileTransferState.Aborted, down.State)
+            Assert.True(received.Length < 50000)
+        End Using
+    End Sub
+
+    ''' <summary>
+    ''' Pause and Resume on the first chunk, before the transfer's loop has looked at the state: the
+    ''' loop carries on, and no second loop may start beside it (it would ask for a chunk while the
+    ''' first still waits here).
+    ''' </summary>
+    <Fact>
+    Public Sub ClientTransferResumedBeforeThePauseTookHoldRunsOneLoop()
+        Using t As New TestSite
+            Dim content = Enumerable.Range(0, 50000).Select(Function(i) CByte(i Mod 247)).ToArray()
+            Dim client As New InProcessFileClient(t.Bms)
+            Dim runsOneLoop = Function(transfer As FileTransferBase) As Boolean
+                                  Dim first = True, overlapped = False
+                                  Dim secondLoopAsked As New Threading.ManualResetEventSlim
+                                  client.AfterChunk = Sub()
+                                                          If Not first Then secondLoopAsked.Set() : Return
+                                                          first = False
+                                                          transfer.Pause()
+                                                          transfer.Resume()
+                                                          overlapped = secondLoopAsked.Wait(3000)
+                                                      End Sub
+                                  transfer.Start()
+                                  Threading.SpinWait.SpinUntil(Function() transfer.State = FileTransferBase.FileTransferState.Success, 10000)
+                                  Return Not overlapped
+                              End Function
+
+            Assert.True(runsOneLoop(New FileTransferUpload(client, New MemoryStream(content), New UserFileInfo("ann", "notes.bin"))))
+            Assert.Equal(content, File.ReadAllBytes(Path.Combine(Storage(t), "users", "ann", "notes.bin")))
+            Dim received As New MemoryStream
+            Assert.True(runsOneLoop(New FileTransferDownload(client, received, New UserFileInfo("ann", "notes.bin"))))
+            Assert.Equal(content, received.ToArray())
         End Using
     End Sub
 
