@@ -13,6 +13,8 @@ Namespace Communication
         Private ServiceHost As ServerObjectBase
         Private DL As ThreadSafeDataLayer
         Private IdentityCache As New Dictionary(Of String, ExpandLoginIdentity)
+        Private PasswordCache As New Dictionary(Of String, String)
+        Private PasswordSalt As Guid = Guid.NewGuid
 
         Public Sub New(ServiceHost As ServerObjectBase)
             MyBase.New()
@@ -27,7 +29,7 @@ Namespace Communication
                 Identity = ExpandLoginIdentity.Decode(RawIdentificationId)
 
                 SyncLock IdentityCache
-                    If IdentityCache.ContainsKey(Identity.RawIdentificationId) And Identity.Disconnect = False Then
+                    If IdentityCache.ContainsKey(Identity.RawIdentificationId) And Identity.Disconnect = False AndAlso PasswordCache(Identity.RawIdentificationId) = Expand.Security.Authentication.AuthenticationModule.HashPassword(PasswordSalt, Password) Then
                         If Now.Subtract(IdentityCache(Identity.RawIdentificationId).LastAuthCheckDate).TotalMinutes < 5 Then
                             xInfo(String.Format("{0} - Auth: {1} - Used cached Auth Token", DateTime.Now.ToString("HH:mm:ss"), Identity.Username))
                             Return
@@ -68,7 +70,9 @@ Namespace Communication
                         SyncLock IdentityCache
                             If Not IdentityCache.ContainsKey(Identity.RawIdentificationId) Then IdentityCache.Add(Identity.RawIdentificationId, Identity)
                             IdentityCache(Identity.RawIdentificationId).LastAuthCheckDate = Now
+                            PasswordCache(Identity.RawIdentificationId) = Expand.Security.Authentication.AuthenticationModule.HashPassword(PasswordSalt, Password)
                             If Identity.Disconnect Then IdentityCache.Remove(Identity.RawIdentificationId)
+                            PasswordCache.Keys.Where(Function(k) Not IdentityCache.ContainsKey(k)).ToList.ForEach(Sub(k) PasswordCache.Remove(k))
                         End SyncLock
 
                         IdentityCache.Values.Where(Function(o) Now.Subtract(o.LastAuthCheckDate).TotalMinutes > 30).ToList.ForEach(Sub(o) IdentityCache.Remove(o.RawIdentificationId))

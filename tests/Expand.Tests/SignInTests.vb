@@ -58,6 +58,20 @@ Public Class SignInTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub SignedInIdentityIsAcceptedAgainOnlyWithItsPassword()
+        Using t As New TestSite
+            Dim id = t.AddUser("ann", Password, "HW-ANN")
+            Dim name = LoginName("HW-ANN", id, "ann")
+            Dim validator As New ServerDomainAuthentication(t.Bms)
+            validator.Validate(name, Password)
+
+            Dim fault = Assert.Throws(Of FaultException)(Sub() validator.Validate(name, "Wrong#123"))
+            Assert.Equal("3", fault.Code.SubCode.Name)
+            validator.Validate(name, Password) ' the signed-in client's later calls
+        End Using
+    End Sub
+
     <Theory>
     <InlineData("wrong password", "3")>
     <InlineData("inactive user", "4")>
