@@ -72,10 +72,9 @@ Namespace Communication
                             IdentityCache(Identity.RawIdentificationId).LastAuthCheckDate = Now
                             PasswordCache(Identity.RawIdentificationId) = Expand.Security.Authentication.AuthenticationModule.HashPassword(PasswordSalt, Password)
                             If Identity.Disconnect Then IdentityCache.Remove(Identity.RawIdentificationId)
+                            IdentityCache.Values.Where(Function(o) Now.Subtract(o.LastAuthCheckDate).TotalMinutes > 30).ToList.ForEach(Sub(o) IdentityCache.Remove(o.RawIdentificationId))
                             PasswordCache.Keys.Where(Function(k) Not IdentityCache.ContainsKey(k)).ToList.ForEach(Sub(k) PasswordCache.Remove(k))
                         End SyncLock
-
-                        IdentityCache.Values.Where(Function(o) Now.Subtract(o.LastAuthCheckDate).TotalMinutes > 30).ToList.ForEach(Sub(o) IdentityCache.Remove(o.RawIdentificationId))
                     End Using
 
                     xInfo(DateTime.Now.ToString("HH:mm:ss") + " - End Auth: " + Identity.Username)
