@@ -11,11 +11,18 @@ Imports Xunit
 
 ''' <summary>
 ''' The site's file store and PRITETRO databases, through BmsService as the client calls it.
+''' File transfers, copies and deletes are for a signed-in user (TestSite.AsUser, process-wide),
+''' so they run with the SiteStart tests.
 ''' </summary>
+<Collection("SiteStart")>
 Public Class FileTests
 
     Private Shared Function Storage(t As TestSite) As String
         Return Path.Combine(t.Folder, "storage")
+    End Function
+
+    Private Shared Function SignedIn(t As TestSite) As IDisposable
+        Return t.AsUser(t.AddUser("ann", "Secret#123"), "ann")
     End Function
 
     Private Shared Function Upload(t As TestSite, relativePath As String, content As Byte(), Optional hash As String = Nothing) As FileUploadEndResult
@@ -28,7 +35,7 @@ Public Class FileTests
 
     <Fact>
     Public Sub UploadInChunksStoresTheFileAndKeepsAnEarlierOneUnderANewName()
-        Using t As New TestSite
+        Using t As New TestSite, user = SignedIn(t)
             Dim first = Upload(t, "docs/report.txt", Encoding.UTF8.GetBytes("first version of the report"))
             Assert.True(first.Successful, first.ErrorMessage)
             Assert.Equal("report.txt", first.FinalFilename)
@@ -43,7 +50,7 @@ Public Class FileTests
 
     <Fact>
     Public Sub UploadWithAWrongHashOrACancelledTokenIsRefused()
-        Using t As New TestSite
+        Using t As New TestSite, user = SignedIn(t)
             Dim corrupt = Upload(t, "bad.txt", Encoding.UTF8.GetBytes("content"), hash:=New String("0"c, 32))
             Assert.False(corrupt.Successful)
             Assert.Contains("signatures don't match", corrupt.ErrorMessage)
@@ -62,7 +69,7 @@ Public Class FileTests
 
     <Fact>
     Public Sub DownloadReadsTheFileInChunksAndEndReleasesTheToken()
-        Using t As New TestSite
+        Using t As New TestSite, user = SignedIn(t)
             Dim content = Enumerable.Range(0, 2500).Select(Function(i) CByte(i Mod 251)).ToArray()
             File.WriteAllBytes(Path.Combine(Storage(t), "data.bin"), content)
 
@@ -109,7 +116,7 @@ Public Class FileTests
 
     <Fact>
     Public Sub CopyAndDeleteWorkInsideTheStorageFolder()
-        Using t As New TestSite
+        Using t As New TestSite, user = SignedIn(t)
             File.WriteAllText(Path.Combine(Storage(t), "a.txt"), "a")
             Assert.True(t.Bms.CopyFile("a.txt", "copies/b.txt"))
             Assert.Equal("a", File.ReadAllText(Path.Combine(Storage(t), "copies", "b.txt")))
@@ -122,11 +129,24 @@ Public Class FileTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub FileTransfersCopiesAndDeletesNeedASignedInUser()
+        Using t As New TestSite
+            File.WriteAllText(Path.Combine(Storage(t), "a.txt"), "a")
+            Assert.Throws(Of FaultException)(Function() t.Bms.DeleteFile("a.txt"))
+            Assert.Throws(Of FaultException)(Function() t.Bms.CopyFile("a.txt", "b.txt"))
+            Assert.Throws(Of FaultException)(Function() t.Bms.DownloadFileChunk("a.txt", 0, 1))
+            Assert.Throws(Of FaultException)(Function() t.Bms.UploadFileBegin())
+            Assert.Equal({"a.txt"}, Directory.GetFiles(Storage(t)).Select(Function(f) Path.GetFileName(f)))
+            Assert.Empty(Directory.GetFiles(t.Site.TempPath))
+        End Using
+    End Sub
+
     <Theory>
     <InlineData("../outside.txt")>
     <InlineData("docs/../../outside.txt")>
     Public Sub PathsOutsideTheStorageFolderAreRefused(relativePath As String)
-        Using t As New TestSite
+        Using t As New TestSite, user = SignedIn(t)
             File.WriteAllText(Path.Combine(t.Folder, "outside.txt"), "secret")
             Assert.Throws(Of FaultException)(Function() t.Bms.GetFilePath(relativePath))
             Assert.False(t.Bms.FileExists(relativePath))
@@ -196,7 +216,7 @@ Public Class FileTests
 
     <Fact>
     Public Sub ClientTransfersUploadAndDownloadThroughTheFileStore()
-        Using t As New TestSite
+        Using t As New TestSite, user = SignedIn(t)
             Dim client As New InProcessFileClient(t.Bms)
             Dim content = Enumerable.Range(0, 50000).Select(Function(i) CByte(i Mod 253)).ToArray()
             Dim target As New UserFileInfo("ann", "notes.bin")
@@ -226,7 +246,7 @@ Public Class FileTests
 
     <Fact>
     Public Sub ClientUploadAbortedMidwayIsCancelledOnTheServer()
-        Using t As New TestSite
+        Using t As New TestSite, user = SignedIn(t)
             Dim client As New InProcessFileClient(t.Bms)
             Dim up As New FileTransferUpload(client, New MemoryStream(New Byte(49999) {}), New UserFileInfo("ann", "big.bin"))
             client.AfterChunk = AddressOf up.Abort

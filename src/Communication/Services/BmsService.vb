@@ -34,6 +34,7 @@ Namespace Communication.Services
 
 #Region "File I/O"
         Public Function UploadFileBegin() As Guid Implements IBmsService.UploadFileBegin
+            DemandBmsUser()
             Try
                 Dim newToken As Guid = System.Guid.NewGuid()
                 If File.Exists(Path.Combine(GetTempFilePath(newToken))) Then
@@ -59,6 +60,7 @@ Namespace Communication.Services
         End Function
 
         Public Function UploadFileChunk(ByVal uploadToken As Guid, ByVal offset As Long, ByVal upload As Byte()) As Boolean Implements IBmsService.UploadFileChunk
+            DemandBmsUser()
             Try
                 Using fs As New FileStream(GetTempFilePath(uploadToken), FileMode.OpenOrCreate, FileAccess.Write)
                     Dim chunk() As Byte = upload
@@ -74,6 +76,7 @@ Namespace Communication.Services
         End Function
 
         Public Function UploadFileEnd(ByVal uploadToken As Guid, ByVal relativeStoragePath As String, ByVal fileMD5Hash As String) As Boolean Implements IBmsService.UploadFileEnd
+            DemandBmsUser()
             Dim filePath As String = GetFilePath(relativeStoragePath)
             Try
                 If File.Exists(GetTempFilePath(uploadToken)) Then
@@ -103,6 +106,7 @@ Namespace Communication.Services
         End Function
 
         Public Function UploadFileEndV2(ByVal uploadToken As Guid, ByVal relativeStoragePath As String, ByVal fileMD5Hash As String) As FileUploadEndResult Implements IBmsService.UploadFileEndV2
+            DemandBmsUser()
             Dim filePath As String = GetFilePath(relativeStoragePath)
             Try
                 If File.Exists(GetTempFilePath(uploadToken)) Then
@@ -130,6 +134,7 @@ Namespace Communication.Services
         End Function
 
         Public Sub UploadFileCancel(ByVal uploadToken As Guid) Implements IBmsService.UploadFileCancel
+            DemandBmsUser()
             Try
                 File.Delete(GetTempFilePath(uploadToken))
             Catch ex As Exception
@@ -142,6 +147,7 @@ Namespace Communication.Services
         End Function
 
         Public Function DownloadFileBegin(ByVal storageRelativePath As String) As DownloadFileInfo Implements IBmsService.DownloadFileBegin
+            DemandBmsUser()
             Try
                 Dim newToken As Guid = System.Guid.NewGuid()
                 Dim filePath As String = GetFilePath(storageRelativePath)
@@ -170,6 +176,7 @@ Namespace Communication.Services
         End Function
 
         Public Function DownloadFileChunk(ByVal relativeStoragePath As String, ByVal offset As Long, ByVal bufferSize As Integer) As Byte() Implements IBmsService.DownloadFileChunk
+            DemandBmsUser()
             Try
                 'Using data from shared resource
                 Using fs As FileStream = New FileStream(GetFilePath(relativeStoragePath), FileMode.Open, FileAccess.Read, FileShare.Read)
@@ -193,6 +200,7 @@ Namespace Communication.Services
         End Function
 
         Public Function DownloadFileEnd(ByVal downloadToken As Guid) As Boolean Implements IBmsService.DownloadFileEnd
+            DemandBmsUser()
             Try
                 If File.Exists(GetTempFilePath(downloadToken)) Then
                     File.Delete(GetTempFilePath(downloadToken))
@@ -205,6 +213,7 @@ Namespace Communication.Services
             End Try
         End Function
         Public Function CopyFile(ByVal fromStorageRelativePath As String, ByVal toStorageRelativePath As String) As Boolean Implements IBmsService.CopyFile
+            DemandBmsUser()
             Try
                 If File.Exists(GetFilePath(fromStorageRelativePath)) = True Then File.Copy(GetFilePath(fromStorageRelativePath), GetFilePath(toStorageRelativePath), True)
                 Return True
@@ -218,6 +227,7 @@ Namespace Communication.Services
         End Function
 
         Public Function DeleteFile(ByVal storageRelativePath As String) As Boolean Implements IBmsService.DeleteFile
+            DemandBmsUser()
             Try
                 If File.Exists(GetFilePath(storageRelativePath)) = True Then File.Delete(GetFilePath(storageRelativePath))
                 Return True

@@ -28,6 +28,7 @@ Namespace Communication.Services
 
 
         Public Function UploadFileBegin() As System.Guid Implements IFileService.UploadFileBegin
+            DemandBmsUser()
             Try
                 Dim token As System.Guid = Guid.NewGuid
                 If File.Exists(Path.Combine(GetTempFilePath(token))) Then
@@ -42,6 +43,7 @@ Namespace Communication.Services
         End Function
 
         Public Function UploadFileChunk(uploadToken As System.Guid, offset As Long, upload As Byte()) As Boolean Implements IFileService.UploadFileChunk
+            DemandBmsUser()
             Try
                 Using fs As New FileStream(GetTempFilePath(uploadToken), FileMode.OpenOrCreate, FileAccess.Write)
                     Dim buffer As Byte() = upload
@@ -56,6 +58,7 @@ Namespace Communication.Services
             End Try
         End Function
         Public Function UploadFileEnd(uploadToken As System.Guid, relativeStoragePath As String, fileMD5Hash As String) As Boolean Implements IFileService.UploadFileEnd
+            DemandBmsUser()
             Try
                 If File.Exists(GetTempFilePath(uploadToken)) Then
                     If fileMD5Hash = New FileInfo(GetTempFilePath(uploadToken)).ToMD5Hash Then
@@ -77,6 +80,7 @@ Namespace Communication.Services
             End Try
         End Function
         Public Sub UploadFileCancel(uploadToken As System.Guid) Implements IFileService.UploadFileCancel
+            DemandBmsUser()
             Try
                 File.Delete(GetTempFilePath(uploadToken))
             Catch ex As Exception
@@ -87,6 +91,14 @@ Namespace Communication.Services
         Private Function GetTempFilePath(uploadToken As System.Guid) As String
             Return Path.Combine(ServiceHost.TempPath, uploadToken.ToString & ".tmp")
         End Function
+
+        Private Sub DemandBmsUser()
+            If ServiceSecurityContext.Current Is Nothing OrElse ServiceSecurityContext.Current.PrimaryIdentity Is Nothing Then
+                Throw ServerError("Operation", New Exception("Connection not authorised, no database credentials were provided"))
+            ElseIf Expand.Data.ExpandLoginIdentity.Decode(ServiceSecurityContext.Current.PrimaryIdentity.Name).UserId = -1 Then
+                Throw ServerError("Operation", New Exception("Connection not authorised, database credentials MUST be provided to perform this operation"))
+            End If
+        End Sub
 
         Public Function GetFilePath(relativeStoragePath As String) As String Implements IFileService.GetFilePath
             Try
@@ -112,6 +124,7 @@ Namespace Communication.Services
         End Function
 
         Public Function DownloadFileBegin(storageRelativePath As String) As DownloadFileInfo Implements IFileService.DownloadFileBegin
+            DemandBmsUser()
             Try
                 Dim token As Guid = Guid.NewGuid
                 Dim infileName As String = GetFilePath(storageRelativePath)
@@ -146,6 +159,7 @@ Namespace Communication.Services
         End Function
 
         Public Function DownloadFileChunk(relativeStoragePath As String, offset As Long, bufferSize As Integer) As Byte() Implements IFileService.DownloadFileChunk
+            DemandBmsUser()
             Try
                 Using fs As New FileStream(GetFilePath(relativeStoragePath), FileMode.Open, FileAccess.Read, FileShare.Read)
                     Dim buffer As Byte() = New Byte(bufferSize * 1024 - 1) {}
@@ -166,6 +180,7 @@ Namespace Communication.Services
             End Try
         End Function
         Public Function DownloadFileEnd(downloadToken As Guid) As Boolean Implements IFileService.DownloadFileEnd
+            DemandBmsUser()
             Try
                 If (File.Exists(GetTempFilePath(downloadToken))) Then
                     File.Delete(GetTempFilePath(downloadToken))
@@ -177,6 +192,7 @@ Namespace Communication.Services
             End Try
         End Function
         Public Function CopyFile(fromStorageRelativePath As String, toStorageRelativePath As String) As Boolean Implements IFileService.CopyFile
+            DemandBmsUser()
             Try
                 If File.Exists(GetFilePath(fromStorageRelativePath)) Then
                     File.Copy(GetFilePath(fromStorageRelativePath), GetFilePath(toStorageRelativePath))
@@ -191,6 +207,7 @@ Namespace Communication.Services
             End Try
         End Function
         Public Function DeleteFile(storageRelativePath As String) As Boolean Implements IFileService.DeleteFile
+            DemandBmsUser()
             Try
                 If File.Exists(GetFilePath(storageRelativePath)) Then File.Delete(GetFilePath(storageRelativePath))
                 Return True
