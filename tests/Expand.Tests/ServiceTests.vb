@@ -368,6 +368,27 @@ Public Class ServiceTests
         End Using
     End Sub
 
+    ''' <summary>An announcement whose mail cannot be queued is reported as an error and can be sent again.</summary>
+    <Fact>
+    Public Sub AnnouncementThatCannotBeQueuedIsNotMarkedBroadcast()
+        Using t = StartedSite()
+            Dim ann = t.AddUser("ann", Pw, email:="ann@example.com")
+            Dim announcementId = Create(t, Function(s)
+                Dim setting As New Setting(s) With {.AnnouncementText = "Read this."}
+                Return New Announcement(s) With {.Title = "News", .AnnouncedBy = s.GetObjectByKey(Of User)(ann)}
+            End Function)
+            Using s = t.NewSession()
+                Assert.Empty(New XPCollection(Of EmailMessageItem)(s, Nothing))
+            End Using
+            Using t.AsUser(ann, "ann")
+                t.Bms.ExecuteNonQuery("CREATE TRIGGER MailStoreDown BEFORE INSERT ON tblEmailMessageItem BEGIN SELECT RAISE(FAIL, 'mail store down'); END")
+                Assert.Equal(BroadcastResultEnum.ErrorOccurred, t.Bms.BroadcastAnnouncementViaEmail(announcementId))
+                t.Bms.ExecuteNonQuery("DROP TRIGGER MailStoreDown")
+                Assert.Equal(BroadcastResultEnum.SubmittedToEmailQueue, t.Bms.BroadcastAnnouncementViaEmail(announcementId))
+            End Using
+        End Using
+    End Sub
+
     <Fact>
     Public Sub LicenseUsageCountsActiveUsersSignedInUsersAndActiveDealers()
         Using t = StartedSite()

@@ -410,7 +410,7 @@ Namespace Communication.Services
                         msg.Body = announcement.ExportToHtml()
                         msg.IsBodyHtml = True
                     End If
-                    SendEmailInternal(msg)
+                    If Not SendEmailInternal(msg) Then Return BroadcastResultEnum.ErrorOccurred
                     announcement.LastBroadcastedOn = Now
                     announcement.Save(True, False, False)
                     Return BroadcastResultEnum.SubmittedToEmailQueue

@@ -159,7 +159,7 @@ Public Class CoreService
                         Next
                     End Using
                 Next
-                SendEmailInternal(email)
+                If Not SendEmailInternal(email) Then Return BroadcastResultEnum.ErrorOccurred
                 theAnnouncement.LastBroadcastedOn = Now
                 theAnnouncement.Save(True, False, False)
                 Return BroadcastResultEnum.SubmittedToEmailQueue
