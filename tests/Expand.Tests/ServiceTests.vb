@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Net
+Imports System.ServiceModel
 Imports DevExpress.Data.Filtering
 Imports DevExpress.Xpo
 Imports DevExpress.Xpo.DB
@@ -268,7 +269,8 @@ Public Class ServiceTests
 
     ''' <summary>
     ''' A status notification reaches the dealer users its flags name and the account manager,
-    ''' with a reminder note for each, and one mail to them from the current user.
+    ''' with a reminder note for each, and one mail to them from the current user. A sale that
+    ''' cannot be processed (no sale with that id) is reported as a fault.
     ''' </summary>
     <Fact>
     Public Sub SaleStatusChangeRemindsAndMailsTheNotifiedUsers()
@@ -297,6 +299,7 @@ Public Class ServiceTests
 
             Using t.AsUser(ann, "ann")
                 t.Bms.ProcessSaleStatusChange(saleId, 0)
+                Assert.Throws(Of FaultException)(Sub() t.Bms.ProcessSaleStatusChange(saleId + 99, 0)) ' no such sale
             End Using
 
             Using s = t.NewSession()

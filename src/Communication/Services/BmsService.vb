@@ -909,6 +909,7 @@ Namespace Communication.Services
                     Next
                 End Using
             Catch ex As Exception
+                Throw ServerError("ProcessSaleStatusChange", ex)
             End Try
         End Sub
         Public Sub ProcessTelstraInvoiceImport(invoiceId As Integer) Implements IBmsService.ProcessTelstraInvoiceImport

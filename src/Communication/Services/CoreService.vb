@@ -539,6 +539,7 @@ Public Class CoreService
                 Next
             End Using
         Catch ex As Exception
+            Throw ServerError("ProcessSaleStatusChange", ex)
         End Try
     End Sub
 
