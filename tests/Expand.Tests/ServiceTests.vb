@@ -419,13 +419,14 @@ Public Class ServiceTests
         Return JObject.Parse(json)("Fullname").ToString
     End Function
 
-    ''' <summary>GetMainUserInfo keeps a user's info until ResetMainUserInfo reloads it (also as the first call).</summary>
+    ''' <summary>GetMainUserInfo keeps a user's info until ResetMainUserInfo reloads it (also as the first call; the older CoreService too).</summary>
     <Fact>
     Public Sub MainUserInfoIsCachedUntilReset()
         Using t = StartedSite()
             Dim ann = t.AddUser("ann", Pw)
             Create(t, Function(s) New Setting(s))
             Using t.AsUser(ann, "ann")
+                Assert.Equal("ann Test", Fullname(New CoreService(t.Service).GetMainUserInfo(ann)))
                 Assert.Equal("ann Test", Fullname(t.Bms.ResetMainUserInfo(ann)))
                 Assert.Equal("ann Test", Fullname(t.Bms.GetMainUserInfo(ann)))
                 Edit(Of User)(t, ann, Sub(u) u.Fullname = "Ann Renamed")

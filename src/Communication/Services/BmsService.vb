@@ -1304,13 +1304,16 @@ Namespace Communication.Services
 #End Region
 
 #Region "Properites"
+        Private ReadOnly fDataLayerLock As New Object
         Private ReadOnly Property DataLayer As ThreadSafeDataLayer
             Get
-                If fDataLayer Is Nothing Then
-                    fDataLayer = DatalayerHelper.GetDataLayer(Of BaseObject)(ServiceHost.Datastore)
-                    UserManager = New UserInfoCacheManager(fDataLayer)
-                End If
-                Return fDataLayer
+                SyncLock fDataLayerLock
+                    If fDataLayer Is Nothing Then
+                        fDataLayer = DatalayerHelper.GetDataLayer(Of BaseObject)(ServiceHost.Datastore)
+                        UserManager = New UserInfoCacheManager(fDataLayer)
+                    End If
+                    Return fDataLayer
+                End SyncLock
             End Get
         End Property
 #End Region

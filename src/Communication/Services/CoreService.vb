@@ -31,14 +31,17 @@ Public Class CoreService
 
     Private fDataLayer As ThreadSafeDataLayer
     Private UserManager As UserInfoCacheManager
+    Private ReadOnly fDataLayerLock As New Object
 
     Private ReadOnly Property DataLayer() As ThreadSafeDataLayer
         Get
-            If fDataLayer Is Nothing Then
-                fDataLayer = DatalayerHelper.GetDataLayer(Of BaseObject)(ServiceHost.Datastore)
-                UserManager = New UserInfoCacheManager(fDataLayer)
-            End If
-            Return fDataLayer
+            SyncLock fDataLayerLock
+                If fDataLayer Is Nothing Then
+                    fDataLayer = DatalayerHelper.GetDataLayer(Of BaseObject)(ServiceHost.Datastore)
+                    UserManager = New UserInfoCacheManager(fDataLayer)
+                End If
+                Return fDataLayer
+            End SyncLock
         End Get
     End Property
 
@@ -75,6 +78,7 @@ Public Class CoreService
     Public Function GetMainUserInfo(userId As Integer) As String Implements ICoreService.GetMainUserInfo
         DemandBmsUser()
         Try
+            Dim layer = DataLayer ' makes UserManager when this is the first call
             Return JsonConvert.SerializeObject(UserManager.GetUser(userId))
         Catch ex As Exception
             Throw ServerError("GetMainUserInfo", ex)
@@ -84,6 +88,7 @@ Public Class CoreService
     Public Function ResetMainUserInfo(userId As Integer) As String Implements ICoreService.ResetMainUserInfo
         DemandBmsUser()
         Try
+            Dim layer = DataLayer ' makes UserManager when this is the first call
             UserManager.RemoveUser(userId)
             Return JsonConvert.SerializeObject(UserManager.GetUser(userId))
         Catch ex As Exception
@@ -257,6 +262,7 @@ Public Class CoreService
         Else
             Throw New AuthFailureException(AuthenticateUserResult.AuthenticateUserStatusEnum.ExpandIdentityNotValid)
         End If
+        Dim layer = DataLayer ' makes UserManager when this is the first call
         UserManager.RemoveUser(li.UserId)
         Using uow As New DevExpress.Xpo.UnitOfWork(DataLayer)
             AuthHelper.DisconnectUser(uow, li.UserId, li.HardwareKey, li.SessionId)
