@@ -20,13 +20,12 @@ Public Class ServiceHostEx
     End Sub
 
     ''' <summary>
-    ''' One handler instance is shared by every dispatcher present at this point.
+    ''' One handler instance goes in as a service behaviour, which puts it on every channel
+    ''' dispatcher when the host opens (the host has none before).
     ''' </summary>
     Private Sub SetupErrorHandler()
         Dim handler As New ServiceErrorHandler()
-        For Each dispatcher As ChannelDispatcherBase In Me.ChannelDispatchers
-            CType(dispatcher, ChannelDispatcher).ErrorHandlers.Add(handler)
-        Next
+        Me.Description.Behaviors.Add(handler)
     End Sub
 
     ''' <summary>

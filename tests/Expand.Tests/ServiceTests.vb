@@ -415,6 +415,34 @@ Public Class ServiceTests
         End Using
     End Sub
 
+    <ServiceContract>
+    Public Interface IEcho
+        <OperationContract>
+        Function Echo(text As String) As String
+    End Interface
+
+    <ServiceBehavior(InstanceContextMode:=InstanceContextMode.Single)>
+    Public Class EchoService
+        Implements IEcho
+        Public Function Echo(text As String) As String Implements IEcho.Echo
+            Return text
+        End Function
+    End Class
+
+    ''' <summary>A ServiceHostEx (as the status API and the site's WCF host are) has the shared error handler on each dispatcher once open.</summary>
+    <Fact>
+    Public Sub ServiceHostExPutsTheErrorHandlerOnItsDispatchers()
+        Dim host As New ServiceHostEx(New EchoService)
+        host.AddServiceEndpoint(GetType(IEcho), BindingHelper.CreateNamedPipeBinding(Nothing), "net.pipe://localhost/expand-test-" & Guid.NewGuid.ToString("N"))
+        host.Open()
+        Try
+            Assert.NotEmpty(host.ChannelDispatchers)
+            Assert.All(host.ChannelDispatchers, Sub(d) Assert.Contains(CType(d, Dispatcher.ChannelDispatcher).ErrorHandlers, Function(h) TypeOf h Is ServiceErrorHandler))
+        Finally
+            host.Abort()
+        End Try
+    End Sub
+
     Private Shared Function Fullname(json As String) As String
         Return JObject.Parse(json)("Fullname").ToString
     End Function
