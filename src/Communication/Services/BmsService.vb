@@ -635,13 +635,16 @@ Namespace Communication.Services
             Return "BmsService"
         End Function
 
+        Private ReadOnly fManagerLock As New Object
         Private ReadOnly Property Manager As PritetroManager
             Get
-                If fManager Is Nothing Then
-                    Dim oSvrSetting As IServerSiteSetting = ServerSiteService.GetSetting()
-                    fManager = New PritetroManager(oSvrSetting.DataStoragePath)
-                End If
-                Return fManager
+                SyncLock fManagerLock
+                    If fManager Is Nothing Then
+                        Dim oSvrSetting As IServerSiteSetting = ServerSiteService.GetSetting()
+                        fManager = New PritetroManager(oSvrSetting.DataStoragePath)
+                    End If
+                    Return fManager
+                End SyncLock
             End Get
         End Property
 

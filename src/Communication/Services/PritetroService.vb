@@ -30,17 +30,20 @@ Public Class PritetroService
 
 
     Dim fManager As PritetroManager
+    Private ReadOnly fManagerLock As New Object
 
     Private ReadOnly Property Manager As PritetroManager
         Get
             ' The manager is built on first use from the server setting's DataStoragePath. The
             ' setting is read only once, so a later change to that path is not seen by this
             ' instance.
-            If fManager Is Nothing Then
-                Dim ServerSt = Me.ServerSiteService.GetSetting
-                fManager = New PritetroManager(ServerSt.DataStoragePath)
-            End If
-            Return fManager
+            SyncLock fManagerLock
+                If fManager Is Nothing Then
+                    Dim ServerSt = Me.ServerSiteService.GetSetting
+                    fManager = New PritetroManager(ServerSt.DataStoragePath)
+                End If
+                Return fManager
+            End SyncLock
         End Get
     End Property
 
