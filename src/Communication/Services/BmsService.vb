@@ -667,6 +667,7 @@ Namespace Communication.Services
                 Return Manager.SetVendor(Database, Vendors)
             Catch ex As Exception
                 Try
+                    LogError("Error in Pritetro SetVendor: " & ex.Message, ex)
                     Return False
                 Catch ex2 As Exception
                     LogError("Error in Pritetro SetVendor: " & ex2.Message, ex2)

@@ -69,6 +69,7 @@ Public Class PritetroService
             Return Manager.SetVendor(Database, Vendors)
         Catch ex As Exception
             Try
+                LogError("Error in Pritetro SetVendor: " & ex.Message, ex)
                 Return False
             Catch ex2 As Exception
                 LogError("Error in Pritetro SetVendor: " & ex2.Message, ex2)
