@@ -923,6 +923,7 @@ Namespace Communication.Services
                 Dim uow As ExpandSession = CreateCurrentUserSession()
                 Dim eInvoice = uow.GetObjectByKey(Of Expand.Data.Objects.SupplierCommissionInvoice)(invoiceId)
                 If eInvoice Is Nothing Then
+                    uow.Dispose()
                     Return
                 End If
 
@@ -941,6 +942,7 @@ Namespace Communication.Services
                                                 End Sub
 
                 If eInvoice.InvoiceAttachment Is Nothing Then
+                    uow.Dispose()
                     Return
                 End If
                 Dim fi As AttachmentFileInfo = New AttachmentFileInfo(eInvoice.InvoiceAttachment)
@@ -959,6 +961,8 @@ Namespace Communication.Services
                                                                     uow.CommitChanges()
                                                                     uow.Dispose()
                                                                 Catch ex2 As Exception
+                                                                    ServerSiteService.LogError(GetServiceName(), "Error in ProcessTelstraInvoiceImport: " & ex2.ToFullMessage(), ex2)
+                                                                    uow.Dispose()
                                                                 End Try
                                                             End Sub)
 

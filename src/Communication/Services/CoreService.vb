@@ -558,6 +558,7 @@ Public Class CoreService
             Dim session = CreateCurrentUserSession()
             Dim invoice = session.GetObjectByKey(Of SupplierCommissionInvoice)(invoiceId)
             If invoice Is Nothing Then
+                session.Dispose()
                 Return
             End If
             Dim imp As New ExpandTelstraInvoiceImporter(session)
@@ -573,7 +574,10 @@ Public Class CoreService
                                                    errors.Add(e.Message)
                                                End If
                                            End Sub
-            If invoice.InvoiceAttachment Is Nothing Then Return
+            If invoice.InvoiceAttachment Is Nothing Then
+                session.Dispose()
+                Return
+            End If
             Dim fi As New AttachmentFileInfo(invoice.InvoiceAttachment)
             invoice.ImportInProgress = True
             invoice.SetLock(session.UserId, Now)
@@ -590,7 +594,8 @@ Public Class CoreService
                                                         session.CommitChanges()
                                                         session.Dispose()
                                                     Catch ex As Exception
-
+                                                        ServerSiteService.LogError(GetServiceName, "Error in ProcessTelstraInvoiceImport: " & ex.ToFullMessage, ex)
+                                                        session.Dispose()
                                                     End Try
                                                 End Sub)
         Catch ex As Exception
