@@ -195,7 +195,7 @@ Namespace Communication.Services
             DemandBmsUser()
             Try
                 If File.Exists(GetFilePath(fromStorageRelativePath)) Then
-                    File.Copy(GetFilePath(fromStorageRelativePath), GetFilePath(toStorageRelativePath))
+                    File.Copy(GetFilePath(fromStorageRelativePath), GetFilePath(toStorageRelativePath), True)
                 End If
                 Return True
             Catch ex As Exception
