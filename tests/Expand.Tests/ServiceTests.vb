@@ -1,5 +1,6 @@
 Imports System.IO
 Imports System.Net
+Imports System.ServiceModel
 Imports DevExpress.Data.Filtering
 Imports DevExpress.Xpo
 Imports DevExpress.Xpo.DB
@@ -268,7 +269,8 @@ Public Class ServiceTests
 
     ''' <summary>
     ''' A status notification reaches the dealer users its flags name and the account manager,
-    ''' with a reminder note for each, and one mail to them from the current user.
+    ''' with a reminder note for each, and one mail to them from the current user. A sale that
+    ''' cannot be processed (no sale with that id) is reported as a fault.
     ''' </summary>
     <Fact>
     Public Sub SaleStatusChangeRemindsAndMailsTheNotifiedUsers()
@@ -297,6 +299,7 @@ Public Class ServiceTests
 
             Using t.AsUser(ann, "ann")
                 t.Bms.ProcessSaleStatusChange(saleId, 0)
+                Assert.Throws(Of FaultException)(Sub() t.Bms.ProcessSaleStatusChange(saleId + 99, 0)) ' no such sale
             End Using
 
             Using s = t.NewSession()
@@ -368,6 +371,27 @@ Public Class ServiceTests
         End Using
     End Sub
 
+    ''' <summary>An announcement whose mail cannot be queued is reported as an error and can be sent again.</summary>
+    <Fact>
+    Public Sub AnnouncementThatCannotBeQueuedIsNotMarkedBroadcast()
+        Using t = StartedSite()
+            Dim ann = t.AddUser("ann", Pw, email:="ann@example.com")
+            Dim announcementId = Create(t, Function(s)
+                Dim setting As New Setting(s) With {.AnnouncementText = "Read this."}
+                Return New Announcement(s) With {.Title = "News", .AnnouncedBy = s.GetObjectByKey(Of User)(ann)}
+            End Function)
+            Using s = t.NewSession()
+                Assert.Empty(New XPCollection(Of EmailMessageItem)(s, Nothing))
+            End Using
+            Using t.AsUser(ann, "ann")
+                t.Bms.ExecuteNonQuery("CREATE TRIGGER MailStoreDown BEFORE INSERT ON tblEmailMessageItem BEGIN SELECT RAISE(FAIL, 'mail store down'); END")
+                Assert.Equal(BroadcastResultEnum.ErrorOccurred, t.Bms.BroadcastAnnouncementViaEmail(announcementId))
+                t.Bms.ExecuteNonQuery("DROP TRIGGER MailStoreDown")
+                Assert.Equal(BroadcastResultEnum.SubmittedToEmailQueue, t.Bms.BroadcastAnnouncementViaEmail(announcementId))
+            End Using
+        End Using
+    End Sub
+
     <Fact>
     Public Sub LicenseUsageCountsActiveUsersSignedInUsersAndActiveDealers()
         Using t = StartedSite()
@@ -391,17 +415,46 @@ Public Class ServiceTests
         End Using
     End Sub
 
+    <ServiceContract>
+    Public Interface IEcho
+        <OperationContract>
+        Function Echo(text As String) As String
+    End Interface
+
+    <ServiceBehavior(InstanceContextMode:=InstanceContextMode.Single)>
+    Public Class EchoService
+        Implements IEcho
+        Public Function Echo(text As String) As String Implements IEcho.Echo
+            Return text
+        End Function
+    End Class
+
+    ''' <summary>A ServiceHostEx (as the status API and the site's WCF host are) has the shared error handler on each dispatcher once open.</summary>
+    <Fact>
+    Public Sub ServiceHostExPutsTheErrorHandlerOnItsDispatchers()
+        Dim host As New ServiceHostEx(New EchoService)
+        host.AddServiceEndpoint(GetType(IEcho), BindingHelper.CreateNamedPipeBinding(Nothing), "net.pipe://localhost/expand-test-" & Guid.NewGuid.ToString("N"))
+        host.Open()
+        Try
+            Assert.NotEmpty(host.ChannelDispatchers)
+            Assert.All(host.ChannelDispatchers, Sub(d) Assert.Contains(CType(d, Dispatcher.ChannelDispatcher).ErrorHandlers, Function(h) TypeOf h Is ServiceErrorHandler))
+        Finally
+            host.Abort()
+        End Try
+    End Sub
+
     Private Shared Function Fullname(json As String) As String
         Return JObject.Parse(json)("Fullname").ToString
     End Function
 
-    ''' <summary>GetMainUserInfo keeps a user's info until ResetMainUserInfo reloads it (also as the first call).</summary>
+    ''' <summary>GetMainUserInfo keeps a user's info until ResetMainUserInfo reloads it (also as the first call; the older CoreService too).</summary>
     <Fact>
     Public Sub MainUserInfoIsCachedUntilReset()
         Using t = StartedSite()
             Dim ann = t.AddUser("ann", Pw)
             Create(t, Function(s) New Setting(s))
             Using t.AsUser(ann, "ann")
+                Assert.Equal("ann Test", Fullname(New CoreService(t.Service).GetMainUserInfo(ann)))
                 Assert.Equal("ann Test", Fullname(t.Bms.ResetMainUserInfo(ann)))
                 Assert.Equal("ann Test", Fullname(t.Bms.GetMainUserInfo(ann)))
                 Edit(Of User)(t, ann, Sub(u) u.Fullname = "Ann Renamed")

@@ -31,14 +31,17 @@ Public Class CoreService
 
     Private fDataLayer As ThreadSafeDataLayer
     Private UserManager As UserInfoCacheManager
+    Private ReadOnly fDataLayerLock As New Object
 
     Private ReadOnly Property DataLayer() As ThreadSafeDataLayer
         Get
-            If fDataLayer Is Nothing Then
-                fDataLayer = DatalayerHelper.GetDataLayer(Of BaseObject)(ServiceHost.Datastore)
-                UserManager = New UserInfoCacheManager(fDataLayer)
-            End If
-            Return fDataLayer
+            SyncLock fDataLayerLock
+                If fDataLayer Is Nothing Then
+                    fDataLayer = DatalayerHelper.GetDataLayer(Of BaseObject)(ServiceHost.Datastore)
+                    UserManager = New UserInfoCacheManager(fDataLayer)
+                End If
+                Return fDataLayer
+            End SyncLock
         End Get
     End Property
 
@@ -75,6 +78,7 @@ Public Class CoreService
     Public Function GetMainUserInfo(userId As Integer) As String Implements ICoreService.GetMainUserInfo
         DemandBmsUser()
         Try
+            Dim layer = DataLayer ' makes UserManager when this is the first call
             Return JsonConvert.SerializeObject(UserManager.GetUser(userId))
         Catch ex As Exception
             Throw ServerError("GetMainUserInfo", ex)
@@ -84,6 +88,7 @@ Public Class CoreService
     Public Function ResetMainUserInfo(userId As Integer) As String Implements ICoreService.ResetMainUserInfo
         DemandBmsUser()
         Try
+            Dim layer = DataLayer ' makes UserManager when this is the first call
             UserManager.RemoveUser(userId)
             Return JsonConvert.SerializeObject(UserManager.GetUser(userId))
         Catch ex As Exception
@@ -159,7 +164,7 @@ Public Class CoreService
                         Next
                     End Using
                 Next
-                SendEmailInternal(email)
+                If Not SendEmailInternal(email) Then Return BroadcastResultEnum.ErrorOccurred
                 theAnnouncement.LastBroadcastedOn = Now
                 theAnnouncement.Save(True, False, False)
                 Return BroadcastResultEnum.SubmittedToEmailQueue
@@ -257,6 +262,7 @@ Public Class CoreService
         Else
             Throw New AuthFailureException(AuthenticateUserResult.AuthenticateUserStatusEnum.ExpandIdentityNotValid)
         End If
+        Dim layer = DataLayer ' makes UserManager when this is the first call
         UserManager.RemoveUser(li.UserId)
         Using uow As New DevExpress.Xpo.UnitOfWork(DataLayer)
             AuthHelper.DisconnectUser(uow, li.UserId, li.HardwareKey, li.SessionId)
@@ -539,6 +545,7 @@ Public Class CoreService
                 Next
             End Using
         Catch ex As Exception
+            Throw ServerError("ProcessSaleStatusChange", ex)
         End Try
     End Sub
 
@@ -551,6 +558,7 @@ Public Class CoreService
             Dim session = CreateCurrentUserSession()
             Dim invoice = session.GetObjectByKey(Of SupplierCommissionInvoice)(invoiceId)
             If invoice Is Nothing Then
+                session.Dispose()
                 Return
             End If
             Dim imp As New ExpandTelstraInvoiceImporter(session)
@@ -566,7 +574,10 @@ Public Class CoreService
                                                    errors.Add(e.Message)
                                                End If
                                            End Sub
-            If invoice.InvoiceAttachment Is Nothing Then Return
+            If invoice.InvoiceAttachment Is Nothing Then
+                session.Dispose()
+                Return
+            End If
             Dim fi As New AttachmentFileInfo(invoice.InvoiceAttachment)
             invoice.ImportInProgress = True
             invoice.SetLock(session.UserId, Now)
@@ -583,7 +594,8 @@ Public Class CoreService
                                                         session.CommitChanges()
                                                         session.Dispose()
                                                     Catch ex As Exception
-
+                                                        ServerSiteService.LogError(GetServiceName, "Error in ProcessTelstraInvoiceImport: " & ex.ToFullMessage, ex)
+                                                        session.Dispose()
                                                     End Try
                                                 End Sub)
         Catch ex As Exception
