@@ -269,7 +269,7 @@ Public Class FileTests
 
     <Fact>
     Public Sub ClientDownloadAbortedMidwayStops()
-        Using t As New TestSite
+        Using t As New TestSite, user = SignedIn(t)
             Directory.CreateDirectory(Path.Combine(Storage(t), "users", "ann"))
             File.WriteAllBytes(Path.Combine(Storage(t), "users", "ann", "big.bin"), New Byte(49999) {})
             Dim client As New InProcessFileClient(t.Bms)
@@ -289,7 +289,7 @@ Public Class FileTests
     ''' </summary>
     <Fact>
     Public Sub ClientTransferResumedBeforeThePauseTookHoldRunsOneLoop()
-        Using t As New TestSite
+        Using t As New TestSite, user = SignedIn(t)
             Dim content = Enumerable.Range(0, 50000).Select(Function(i) CByte(i Mod 247)).ToArray()
             Dim client As New InProcessFileClient(t.Bms)
             Dim runsOneLoop = Function(transfer As FileTransferBase) As Boolean
