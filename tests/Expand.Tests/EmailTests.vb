@@ -42,15 +42,6 @@ Public Class EmailTests
         End Using
     End Function
 
-    Private Shared Function WaitFor(condition As Func(Of Boolean), Optional seconds As Integer = 15) As Boolean
-        Dim until = Date.Now.AddSeconds(seconds)
-        While Date.Now < until
-            If condition() Then Return True
-            Threading.Thread.Sleep(100)
-        End While
-        Return condition()
-    End Function
-
     <Fact>
     Public Sub DirectSendDeliversAndRecordsTheRow()
         Using t As New TestSite, smtp = StartSmtp(t.SmtpPort)
@@ -166,7 +157,7 @@ Public Class EmailTests
             ' Settings that lead nowhere: the queue reads the site's own (SmtpHelper.OnGetSettings).
             Dim id = SmtpHelper.SendEmail(New XmlEmailSetting With {.SmtpServerAddress = "127.0.0.1", .SmtpPort = TestSite.FreePort()}, mail)
 
-            Assert.True(WaitFor(Function() Row(t, id).IsProcessed))
+            Assert.True(TestSite.WaitFor(Function() Row(t, id).IsProcessed))
             Dim item = Row(t, id)
             Assert.True(item.IsDequeued And item.IsSuccess)
             Assert.Equal(1, smtp.ReceivedEmailCount)
@@ -189,8 +180,8 @@ Public Class EmailTests
             Dim sending = Task.Run(Function() SmtpHelper.SendEmail(direct, New EmailMessage("ann@example.com", "to@example.com", "Direct", "b", 0), Direct:=True))
             Using connection = silent.AcceptTcpClient()
                 Dim id = SmtpHelper.SendEmail(Settings(t), New EmailMessage("ann@example.com", "to@example.com", "Queued", "b", 0))
-                Assert.True(WaitFor(Function() Row(t, id).IsProcessed))
-                Assert.False(WaitFor(Function() smtp.ReceivedEmailCount > 1, 2))
+                Assert.True(TestSite.WaitFor(Function() Row(t, id).IsProcessed))
+                Assert.False(TestSite.WaitFor(Function() smtp.ReceivedEmailCount > 1, 2))
             End Using
             silent.Stop()
             Assert.True(Row(t, sending.Result).IsError)

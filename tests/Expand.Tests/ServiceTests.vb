@@ -45,15 +45,6 @@ Public Class ServiceTests
         End Using
     End Sub
 
-    Private Shared Function WaitFor(condition As Func(Of Boolean)) As Boolean
-        Dim until = Date.Now.AddSeconds(15)
-        While Date.Now < until
-            If condition() Then Return True
-            Threading.Thread.Sleep(100)
-        End While
-        Return condition()
-    End Function
-
     Private Shared Function UserSelect(t As TestSite) As SelectStatement
         Dim table As DBTable
         Using session = t.NewSession()
@@ -251,7 +242,7 @@ Public Class ServiceTests
                 t.Bms.ProcessTelstraInvoiceImport(invoiceId)
             End Using
 
-            Assert.True(WaitFor(Function()
+            Assert.True(TestSite.WaitFor(Function()
                 Using s = t.NewSession()
                     Return s.GetObjectByKey(Of SupplierCommissionInvoice)(invoiceId).ImportSucceeded
                 End Using
@@ -310,7 +301,7 @@ Public Class ServiceTests
                     Assert.Equal(Now.AddDays(3).Date, n.ReminderDue.Value.Date)
                 End Sub)
             End Using
-            Assert.True(WaitFor(Function() smtp.ReceivedEmailCount > 0))
+            Assert.True(TestSite.WaitFor(Function() smtp.ReceivedEmailCount > 0))
             Dim mail = MimeKit.MimeMessage.Load(New MemoryStream(Text.Encoding.UTF8.GetBytes(smtp.ReceivedEmail.Single().Data)))
             Assert.Equal({"max@example.com", "pat@example.com"}, mail.To.Mailboxes.Select(Function(a) a.Address).OrderBy(Function(a) a))
             Assert.Equal("ann@example.com", mail.From.Mailboxes.Single().Address)

@@ -102,6 +102,16 @@ Public Class TestSite
         End Sub
     End Class
 
+    ''' <summary>Polls the condition every 100 ms until it holds or the seconds have passed.</summary>
+    Public Shared Function WaitFor(condition As Func(Of Boolean), Optional seconds As Integer = 15) As Boolean
+        Dim until = Date.Now.AddSeconds(seconds)
+        While Date.Now < until
+            If condition() Then Return True
+            Threading.Thread.Sleep(100)
+        End While
+        Return condition()
+    End Function
+
     Public Shared Function FreePort() As Integer
         Dim listener As New TcpListener(IPAddress.Loopback, 0)
         listener.Start()
