@@ -1,5 +1,5 @@
 ' Stand-in for DevExpress XPO (not served by any registry): the statement, result and schema classes of
-' DevExpress.Xpo.DB and the IDataStore contract, written from the callers in src (GAPS.md §14.2).
+' DevExpress.Xpo.DB and the IDataStore contract, written from the callers in src.
 ' Everything is <Serializable> with public parameterless constructors and settable properties, so
 ' BinaryFormatter (CompressedSerialiser) and the DataContractSerializer (ICoreService known types)
 ' both carry them.

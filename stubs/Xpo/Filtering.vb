@@ -1,5 +1,5 @@
 ' Stand-in for DevExpress XPO (not served by any registry): the criteria classes of
-' DevExpress.Data.Filtering, written from the callers in src (see GAPS.md §14.5).
+' DevExpress.Data.Filtering, written from the callers in src.
 ' All classes are <Serializable> (BinaryFormatter + GZip in CompressedSerialiser) and have public
 ' parameterless constructors and settable properties, so the DataContractSerializer carries them as
 ' WCF known types too. Two criteria are Equal when their text (ToString) is the same.

@@ -5,7 +5,7 @@
 ' two files use (the WCF contract and the interfaces they implement, the stub and result classes as
 ' plain serializable data, SerializableObjectLayer built over its unit of work, which nothing reads back).
 ' ISerializableObjectLayerEx names the (dictionary, objects, property) overload LoadDelayedProperty,
-' as the first-commit client's Implements clause does.
+' as the Implements clause of SerializableObjectLayerServiceClient2 does.
 Imports System.ServiceModel
 Imports DevExpress.Data.Filtering
 Imports DevExpress.Xpo.DB

@@ -1,5 +1,5 @@
 ' Stand-in for DevExpress XPO (not served by any registry): Session, UnitOfWork and NestedUnitOfWork of
-' DevExpress.Xpo, written from the callers in src (GAPS.md §14.1, §14.6, §9). A session reaches data
+' DevExpress.Xpo, written from the callers in src. A session reaches data
 ' only through the IDataStore statements of its data layer (SelectData/ModifyData), so it works alike
 ' over the server's SQLite store and over a remote store (BmsClient).
 ' - Identity map per session; loading an object loads the objects it references (auto-properties

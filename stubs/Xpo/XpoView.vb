@@ -1,5 +1,5 @@
 ' Stand-in for DevExpress XPO (not served by any registry): XPView and ViewRecord, written from the
-' callers in src (CoreService.vb:123-156, BmsService.vb:325-392): a view over the objects of a class
+' callers in src (the announcement recipients of CoreService and BmsService): a view over the objects of a class
 ' matching Criteria, one record per object with the values of the added property expressions.
 Imports DevExpress.Data.Filtering
 Imports DevExpress.Xpo.Metadata
