@@ -63,9 +63,9 @@ Namespace Communication.Services
             DemandBmsUser()
             Try
                 Using fs As New FileStream(GetTempFilePath(uploadToken), FileMode.OpenOrCreate, FileAccess.Write)
-                    Dim chunk() As Byte = upload
                     fs.Position = offset
-                    fs.Write(chunk, 0, chunk.Length)
+                    fs.Write(upload, 0, upload.Length)
+
                     fs.Flush()
                     fs.Close()
                 End Using
@@ -97,11 +97,11 @@ Namespace Communication.Services
                     Throw New FaultException("File Not Found, upload token not found")
                 End If
             Catch ex As Exception
-                Dim edisp As New Exception(String.Format("Could not finalise upload for path: {0}", relativeStoragePath), ex)
-                edisp.Data.Add("TempFilePath", GetTempFilePath(uploadToken))
-                edisp.Data.Add("RelativeStoragePath", relativeStoragePath)
-                edisp.Data.Add("NewFilePath", filePath)
-                Throw ServerError("UploadFileEnd", edisp)
+                Dim uploadError As New Exception(String.Format("Could not finalise upload for path: {0}", relativeStoragePath), ex)
+                uploadError.Data.Add("TempFilePath", GetTempFilePath(uploadToken))
+                uploadError.Data.Add("RelativeStoragePath", relativeStoragePath)
+                uploadError.Data.Add("NewFilePath", filePath)
+                Throw ServerError("UploadFileEnd", uploadError)
             End Try
         End Function
 
@@ -125,11 +125,11 @@ Namespace Communication.Services
                     Return New FileUploadEndResult(New FaultException("File Not Found, upload token not found"))
                 End If
             Catch ex As Exception
-                Dim edisp As New Exception(String.Format("Could not finalise upload for path: {0}", relativeStoragePath), ex)
-                edisp.Data.Add("TempFilePath", GetTempFilePath(uploadToken))
-                edisp.Data.Add("RelativeStoragePath", relativeStoragePath)
-                edisp.Data.Add("NewFilePath", filePath)
-                Return New FileUploadEndResult(ServerError("UploadFileEnd", edisp))
+                Dim uploadError As New Exception(String.Format("Could not finalise upload for path: {0}", relativeStoragePath), ex)
+                uploadError.Data.Add("TempFilePath", GetTempFilePath(uploadToken))
+                uploadError.Data.Add("RelativeStoragePath", relativeStoragePath)
+                uploadError.Data.Add("NewFilePath", filePath)
+                Return New FileUploadEndResult(ServerError("UploadFileEnd", uploadError))
             End Try
         End Function
 
@@ -215,7 +215,7 @@ Namespace Communication.Services
         Public Function CopyFile(ByVal fromStorageRelativePath As String, ByVal toStorageRelativePath As String) As Boolean Implements IBmsService.CopyFile
             DemandBmsUser()
             Try
-                If File.Exists(GetFilePath(fromStorageRelativePath)) = True Then File.Copy(GetFilePath(fromStorageRelativePath), GetFilePath(toStorageRelativePath), True)
+                If File.Exists(GetFilePath(fromStorageRelativePath)) Then File.Copy(GetFilePath(fromStorageRelativePath), GetFilePath(toStorageRelativePath), True)
                 Return True
             Catch ex As Exception
                 Try
@@ -229,7 +229,7 @@ Namespace Communication.Services
         Public Function DeleteFile(ByVal storageRelativePath As String) As Boolean Implements IBmsService.DeleteFile
             DemandBmsUser()
             Try
-                If File.Exists(GetFilePath(storageRelativePath)) = True Then File.Delete(GetFilePath(storageRelativePath))
+                If File.Exists(GetFilePath(storageRelativePath)) Then File.Delete(GetFilePath(storageRelativePath))
                 Return True
             Catch ex As Exception
                 Try
@@ -248,8 +248,7 @@ Namespace Communication.Services
                     For Each dinf In _dirinfo.GetDirectories
                         results.Add(New FolderFileInfo With {.IsFolder = True, .Name = dinf.Name})
                     Next
-                    Dim _filinfo As DirectoryInfo = New DirectoryInfo(GetFilePath(storageRelativePath))
-                    For Each finf As FileInfo In _filinfo.GetFiles
+                    For Each finf As FileInfo In _dirinfo.GetFiles
                         results.Add(New FolderFileInfo With {.Name = finf.Name, .Size = finf.Length, .LastModified = finf.LastWriteTimeUtc})
                     Next
                 End If
@@ -363,7 +362,7 @@ Namespace Communication.Services
                         XpviewFilter = XpviewFilter.AddWith(VisibilityFilter)
 
                         Dim UserIds As New List(Of Integer)
-                        Dim DealervendorIds As New List(Of Integer)
+                        Dim DealerIds As New List(Of Integer)
                         Dim DealerGroupIds As New List(Of Integer)
                         Dim DealerCategoryIds As New List(Of Integer)
                         Dim ManufacturerIds As New List(Of Integer)
@@ -372,7 +371,7 @@ Namespace Communication.Services
                                 Case "U"
                                     UserIds.Add(af.ID)
                                 Case "D"
-                                    DealervendorIds.Add(af.ID)
+                                    DealerIds.Add(af.ID)
                                 Case "DG"
                                     DealerGroupIds.Add(af.ID)
                                 Case "DC"
@@ -385,8 +384,8 @@ Namespace Communication.Services
                         If UserIds.Count > 0 Then
                             XpviewFilter = XpviewFilter.AddWith(Objects.User.Fields.ID.In(UserIds.ConvertTo(Of OperandValue)(Function(i) i.ToOperandValue()).ToArray))
                         End If
-                        If DealervendorIds.Count > 0 Then
-                            XpviewFilter = XpviewFilter.AddWith(Objects.User.Fields.Dealer.ID.In(DealervendorIds.ConvertTo(Of OperandValue)(Function(i) i.ToOperandValue()).ToArray))
+                        If DealerIds.Count > 0 Then
+                            XpviewFilter = XpviewFilter.AddWith(Objects.User.Fields.Dealer.ID.In(DealerIds.ConvertTo(Of OperandValue)(Function(i) i.ToOperandValue()).ToArray))
                         End If
                         If DealerGroupIds.Count > 0 Then
                             XpviewFilter = XpviewFilter.AddWith(Objects.User.Fields.Dealer.DealerGroups.Contains(Expand.Data.Objects.DealerGroupMembership.Fields.DealerGroup.In(DealerGroupIds.ConvertTo(Of OperandValue)(Function(i) i.ToOperandValue()).ToArray)))
@@ -433,8 +432,7 @@ Namespace Communication.Services
                 Using session As New UnitOfWork(DataLayer)
                     Dim userInfo = UserManager.GetUser(userId)
                     userInfo.SettingInfo = session.FindObject(Of Expand.Data.Objects.Setting)(Nothing).ToSettingInfo()
-                    Dim result = JsonConvert.SerializeObject(userInfo)
-                    Return result
+                    Return JsonConvert.SerializeObject(userInfo)
                 End Using
             Catch ex As Exception
                 Throw ServerError("GetMainUserInfo", ex)
@@ -450,7 +448,7 @@ Namespace Communication.Services
                     Dim LinkProperty = UserActivity.GetObjectLinkField(dbt)?.PropertyName
                     If bo IsNot Nothing AndAlso TypeOf bo Is IActivitiesObject AndAlso LinkProperty IsNot Nothing Then
                         Dim identity = GetIdentity()
-                        Dim eligibleActivities = CType(bo, IActivitiesObject).Activities.Where(Function(a) a.ActivityType = "AwaitingLock").ToList()
+                        Dim eligibleActivities = CType(bo, IActivitiesObject).Activities.Where(Function(a) a.ActivityType = UserActivity.ActivityTypeAwaitingLock).ToList()
                         If Not AllWaitingUsers Then
                             eligibleActivities = eligibleActivities.Where(Function(a) a.CreatedBy.ID = identity.UserId).ToList()
                         End If
@@ -545,7 +543,7 @@ Namespace Communication.Services
                     Dim bo = TryCast(sess.This.GetObjectByKey(sess.This.GetClassInfo(dbt), ID), BaseObject)
                     If bo IsNot Nothing AndAlso TypeOf bo Is IActivitiesObject Then
                         Dim identity = GetIdentity()
-                        Dim eligibleActivities = CType(bo, IActivitiesObject).Activities.Where(Function(a) a.ActivityType = "AwaitingLock" AndAlso If(a.GetLinkValue(dbt)?.GetID(), -1) = bo.GetID()).ToList()
+                        Dim eligibleActivities = CType(bo, IActivitiesObject).Activities.Where(Function(a) a.ActivityType = UserActivity.ActivityTypeAwaitingLock AndAlso If(a.GetLinkValue(dbt)?.GetID(), -1) = bo.GetID()).ToList()
                         For Each activity In eligibleActivities
                             retVal.Users.Add(activity.ToAwaitingUserInfo)
                         Next
@@ -567,9 +565,9 @@ Namespace Communication.Services
         Public Function GetCurrentSessionGuid() As Guid Implements IBmsService.GetCurrentSessionGuid
             Using uow As New UnitOfWork(DataLayer)
                 Dim Identity = ExpandLoginIdentity.Decode(ServiceSecurityContext.Current.PrimaryIdentity.Name)
-                Dim ev = uow.Evaluate(Of UserSession)(UserSession.Fields.GUID, UserSession.Fields.UserId = Identity.UserId)
-                If TypeOf ev Is Guid Then
-                    Return CType(ev, Guid)
+                Dim sessionGuid = uow.Evaluate(Of UserSession)(UserSession.Fields.GUID, UserSession.Fields.UserId = Identity.UserId)
+                If TypeOf sessionGuid Is Guid Then
+                    Return CType(sessionGuid, Guid)
                 Else
                     Return Nothing
                 End If
@@ -821,7 +819,7 @@ Namespace Communication.Services
         Public Function ModifyData(ByVal Compress As Boolean, ByVal dmlStatementsData As Byte()) As Byte() Implements IBmsService.ModifyData
             DemandBmsUser()
             Try
-                If Compress = True Then
+                If Compress Then
                     Return CompressedSerialiser.Compress(Of ModificationResult)(ServiceHost.Datastore.ModifyData(CompressedSerialiser.Decompress(Of List(Of ModificationStatement))(dmlStatementsData).ToArray()))
                 Else
                     Return CompressedSerialiser.Serialise(Of ModificationResult)(ServiceHost.Datastore.ModifyData(CompressedSerialiser.Deserialise(Of List(Of ModificationStatement))(dmlStatementsData).ToArray()))
@@ -834,7 +832,7 @@ Namespace Communication.Services
         Public Function ModifyDataLegacy(ParamArray dmlStatements() As ModificationStatement) As ModificationResult Implements IBmsService.ModifyDataLegacy
             DemandBmsUser()
             Try
-                Dim dtNow As Date = Now
+                Dim startTime As Date = Now
                 Dim tryCount As Integer = 0
                 Dim modifyOK As Boolean = False
                 Dim modiResult As ModificationResult = Nothing
@@ -844,7 +842,7 @@ Namespace Communication.Services
                     Try
                         modiResult = ServiceHost.Datastore.ModifyData(dmlStatements)
                         lastError = Nothing
-                        xInfo("SvrModifyData: " & (Now.Subtract(dtNow)).TotalMilliseconds)
+                        xInfo("SvrModifyData: " & (Now.Subtract(startTime)).TotalMilliseconds)
                         modifyOK = True
                     Catch ex As Exception
                         xInfo("Error Updating User/Session from auth: " & ex.Message)
@@ -1010,7 +1008,7 @@ Namespace Communication.Services
                     If settings Is Nothing Then  'Just a safeguard
                         Return RegisterClientResultEnum.SystemUserMissing
                     Else
-                        If settings.AutoAuthoriseClientHardware = True Then
+                        If settings.AutoAuthoriseClientHardware Then
                             'Get system user object
                             Dim sysUser = uow.FindObject(Of User)(New BinaryOperator(User.Fields.Username, New OperandValue("bms.system"), BinaryOperatorType.Equal))
                             If sysUser Is Nothing Then
@@ -1062,14 +1060,14 @@ Namespace Communication.Services
             DemandBmsUser()
             Try
                 Dim selects As List(Of SelectStatement)
-                If Compress = True Then
+                If Compress Then
                     selects = CompressedSerialiser.Decompress(Of List(Of SelectStatement))(selectsData)
                 Else
                     selects = CompressedSerialiser.Deserialise(Of List(Of SelectStatement))(selectsData)
                 End If
                 Dim selectedData As SelectedData = ServiceHost.Datastore.SelectData(selects.ToArray())
                 Dim selectedDataWrapper As Byte() = Nothing
-                If Compress = True Then
+                If Compress Then
                     selectedDataWrapper = CompressedSerialiser.Compress(Of SelectedData)(selectedData)
                 Else
                     selectedDataWrapper = CompressedSerialiser.Serialise(Of SelectedData)(selectedData)
@@ -1082,7 +1080,7 @@ Namespace Communication.Services
         Public Function SelectDataLegacy(ParamArray selects() As ExpandSelectStatement) As ExpandSelectedData Implements IBmsService.SelectDataLegacy
             DemandBmsUser()
             Try
-                Dim dtNow As Date = Now
+                Dim startTime As Date = Now
                 Dim SRList As New Generic.List(Of ExpandSelectStatementResult)
                 Dim MaxRecords As Integer = 50000
                 Dim SelectedRecords As Integer = 0
@@ -1110,7 +1108,7 @@ Namespace Communication.Services
                     End If
                 Next
                 Dim selectedData As New ExpandSelectedData(SRList.ToArray())
-                xInfo($"{DateTime.Now.ToString("HH:mm:ss")} - SvrSelectData: {(Now.Subtract(dtNow)).TotalMilliseconds}")
+                xInfo($"{DateTime.Now.ToString("HH:mm:ss")} - SvrSelectData: {(Now.Subtract(startTime)).TotalMilliseconds}")
                 Return selectedData
             Catch ex As Exception
                 Throw ServerError("SelectDataLegacy", ex)
@@ -1122,7 +1120,7 @@ Namespace Communication.Services
         Public Function SelectDataV3(ParamArray selects() As ExpandSelectStatementV3) As ExpandSelectedDataV3 Implements IBmsService.SelectDataV3
             DemandBmsUser()
             Try
-                Dim dtNow As Date = Now
+                Dim startTime As Date = Now
                 Dim MaxRecords As Integer = 50000
                 Dim SelectedRecords As Integer = 0
                 Dim SRList As New List(Of SelectStatementResult)
@@ -1138,7 +1136,7 @@ Namespace Communication.Services
                     End With
                 Next
                 Dim esd = New ExpandSelectedDataV3(SRList.ToArray()) With {.ProcessedUpUntil = selectedData.ProcessedUpUntil}
-                xInfo($"{DateTime.Now.ToString("HH:mm:ss")} - SvrSelectData: {(Now.Subtract(dtNow)).TotalMilliseconds}")
+                xInfo($"{DateTime.Now.ToString("HH:mm:ss")} - SvrSelectData: {(Now.Subtract(startTime)).TotalMilliseconds}")
                 Return esd
             Catch ex As Exception
                 Throw ServerError("SelectDataLegacy", ex)
@@ -1148,13 +1146,11 @@ Namespace Communication.Services
         Public Function SendEmail(EmailData As Byte()) As Boolean Implements IBmsService.SendEmail
             DemandBmsUser()
             Try
-                Dim strEmailSetting As MemoryServerSiteSetting = ServiceHost.GetSetting()
-                Dim result As Boolean
+                Dim setting As MemoryServerSiteSetting = ServiceHost.GetSetting()
                 Dim Email As EmailMessage = CompressedSerialiser.Decompress(Of EmailMessage)(EmailData)
                 Email.UserId = If(GetIdentity()?.UserId, 0)
-                SmtpHelper.SendEmail(strEmailSetting.Email, Email, False)
-                result = True
-                Return result
+                SmtpHelper.SendEmail(setting.Email, Email, False)
+                Return True
             Catch ex As Exception
                 LogError("Error in SendEmail: " & ex.Message, ex)
                 Return False
@@ -1164,12 +1160,10 @@ Namespace Communication.Services
         Public Function SendEmailInternal(Email As EmailMessage) As Boolean Implements IBmsService.SendEmailInternal
             DemandBmsUser()
             Try
-                Dim strEmailSetting As MemoryServerSiteSetting = ServiceHost.GetSetting()
-                Dim result As Boolean
+                Dim setting As MemoryServerSiteSetting = ServiceHost.GetSetting()
                 Email.UserId = If(GetIdentity()?.UserId, 0)
-                SmtpHelper.SendEmail(strEmailSetting.Email, Email, False)
-                result = True
-                Return result
+                SmtpHelper.SendEmail(setting.Email, Email, False)
+                Return True
             Catch ex As Exception
                 LogError("Error in SendEmail: " & ex.Message, ex)
                 Return False
@@ -1196,27 +1190,27 @@ Namespace Communication.Services
                         Dim identity = GetIdentity()
                         'Get all awaiting users apart from us/
                         'If we already have an awaiting record then just update the notes/reason
-                        Dim bio = CType(bo, IActivitiesObject)
-                        bio.Activities.Filter = UserActivity.Fields.ActivityType = "AwaitingLock".ToOperandValue()
-                        Dim waitingUsers As List(Of UserActivity) = bio.Activities.Where(Function(a) a.ActivityType = "AwaitingLock").ToList()
+                        Dim activitiesObject = CType(bo, IActivitiesObject)
+                        activitiesObject.Activities.Filter = UserActivity.Fields.ActivityType = UserActivity.ActivityTypeAwaitingLock.ToOperandValue()
+                        Dim waitingUsers As List(Of UserActivity) = activitiesObject.Activities.Where(Function(a) a.ActivityType = UserActivity.ActivityTypeAwaitingLock).ToList()
                         Dim ourRecords As List(Of UserActivity) = waitingUsers.Where(Function(a) If(a.CreatedBy?.ID, -1) = identity.UserId).ToList()
                         If ourRecords.Count = 0 Then
                             Dim ua As New UserActivity(sess)
-                            ua.ActivityType = "AwaitingLock"
+                            ua.ActivityType = UserActivity.ActivityTypeAwaitingLock
                             ua.ActivityNote = Reason
                             waitingUsers.Add(ua)
-                            bio.Activities.Add(ua)
+                            activitiesObject.Activities.Add(ua)
                         Else
                             ourRecords(0).ActivityNote = Reason
                         End If
                         If ourRecords.Count > 1 Then
                             For i = 1 To ourRecords.Count - 1
                                 waitingUsers.Remove(ourRecords(i))
-                                bio.Activities.Remove(ourRecords(i))
+                                activitiesObject.Activities.Remove(ourRecords(i))
                                 ourRecords(i).Delete(False)
                             Next
                         End If
-                        waitingUsers = bio.Activities.Where(Function(u) u.ActivityType = "AwaitingLock" AndAlso If(u.GetLinkValue(dbt)?.GetID(), -1) = bo.GetID()).ToList()
+                        waitingUsers = activitiesObject.Activities.Where(Function(u) u.ActivityType = UserActivity.ActivityTypeAwaitingLock AndAlso If(u.GetLinkValue(dbt)?.GetID(), -1) = bo.GetID()).ToList()
                         For Each activity In waitingUsers
                             retVal.Users.Add(activity.ToAwaitingUserInfo)
                         Next
@@ -1239,15 +1233,15 @@ Namespace Communication.Services
                     Dim retVal As New LockObjectResult
                     If bo IsNot Nothing Then
                         Dim objectLockedByAnotherUser As Boolean = bo.LockedBy IsNot Nothing AndAlso bo.LockedBy.ID <> identity.UserId
-                        If LockObject = True Then
+                        If LockObject Then
                             'Check if this object is locked now
                             If Not objectLockedByAnotherUser OrElse (bo.LockedOn.HasValue AndAlso Date.Now.Subtract(bo.LockedOn.Value).TotalMinutes > 5) Then
                                 bo.LockedBy = sess.GetObjectByKey(Of User)(identity.UserId)
                                 bo.LockedOn = Date.Now()
                                 If TypeOf bo Is IActivitiesObject Then
-                                    Dim ev As List(Of UserActivity) = CType(bo, IActivitiesObject).Activities.Where(Function(a) a.CreatedBy.ID = identity.UserId AndAlso a.ActivityType = "AwaitingLock").ToList()
-                                    For Each eva In ev
-                                        eva.Delete(False)
+                                    Dim awaitingActivities As List(Of UserActivity) = CType(bo, IActivitiesObject).Activities.Where(Function(a) a.CreatedBy.ID = identity.UserId AndAlso a.ActivityType = UserActivity.ActivityTypeAwaitingLock).ToList()
+                                    For Each awaitingActivity In awaitingActivities
+                                        awaitingActivity.Delete(False)
                                     Next
                                 End If
                             End If
@@ -1287,7 +1281,7 @@ Namespace Communication.Services
 #Region "Helpers"
         Private Sub DemandBmsUser()
             Try
-                Dim dtnow As Date = Now
+                Dim startTime As Date = Now
                 If ServiceSecurityContext.Current IsNot Nothing AndAlso ServiceSecurityContext.Current.PrimaryIdentity IsNot Nothing Then
                     If ExpandLoginIdentity.Decode(ServiceSecurityContext.Current.PrimaryIdentity.Name).UserId = -1 Then
                         Throw ServerError("Operation", New Exception("Connection not authorised, database credentials MUST be provided to perform this operation"))
@@ -1295,7 +1289,7 @@ Namespace Communication.Services
                 Else
                     Throw ServerError("Operation", New Exception("Connection not authorised, no database credentials were provided"))
                 End If
-                xInfo("DemandBmsUser: " & (Now.Subtract(dtnow)).TotalMilliseconds)
+                xInfo("DemandBmsUser: " & (Now.Subtract(startTime)).TotalMilliseconds)
             Catch ex As Exception
                 Throw ServerError("DemandBmsUser", ex)
             End Try

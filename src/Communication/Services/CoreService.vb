@@ -45,7 +45,7 @@ Public Class CoreService
         End Get
     End Property
 
-    Private ReadOnly Property DataLayer1 As ThreadSafeDataLayer Implements ISessionCreator.DataLayer
+    Private ReadOnly Property ISessionCreator_DataLayer As ThreadSafeDataLayer Implements ISessionCreator.DataLayer
         Get
             Return DataLayer
         End Get
@@ -454,7 +454,7 @@ Public Class CoreService
         DemandBmsUser()
         Try
 
-            Dim t2 As DateTime = Now
+            Dim startTime As DateTime = Now
             Dim attempts As Integer = 0
             Dim success As Boolean = False
             Dim res As ModificationResult = Nothing
@@ -463,7 +463,7 @@ Public Class CoreService
                 Try
                     res = ServiceHost.Datastore.ModifyData(dmlStatements)
                     exError = Nothing
-                    xInfo("SvrModifyData: " & Now.Subtract(t2).TotalMilliseconds, "ModifyDataLegacy")
+                    xInfo("SvrModifyData: " & Now.Subtract(startTime).TotalMilliseconds, "ModifyDataLegacy")
                     success = True
                 Catch ex As Exception
                     xInfo("Error Updating User/Session from auth: " & ex.Message, "ModifyDataLegacy")
@@ -712,7 +712,7 @@ Public Class CoreService
     Public Function SelectDataLegacy(ParamArray selects() As ExpandSelectStatement) As ExpandSelectedData Implements ICoreService.SelectDataLegacy
         DemandBmsUser()
         Try
-            Dim t2 As DateTime = Now
+            Dim startTime As DateTime = Now
             Dim liRes As New List(Of ExpandSelectStatementResult)
             Dim maxFetchThreshold As Integer = 50000
             Dim totalFetchCount As Integer = 0
@@ -736,7 +736,7 @@ Public Class CoreService
                 End If
             Next
             Dim esr As New ExpandSelectedData(liRes.ToArray)
-            xInfo($"{Date.Now.ToString("HH:mm:ss")} - SvrSelectData: {Now.Subtract(t2).TotalMilliseconds}", "SelectDataLegacy")
+            xInfo($"{Date.Now.ToString("HH:mm:ss")} - SvrSelectData: {Now.Subtract(startTime).TotalMilliseconds}", "SelectDataLegacy")
             Return esr
         Catch ex As Exception
             Throw ServerError("SelectDataLegacy", ex)
@@ -745,10 +745,10 @@ Public Class CoreService
     Public Function SelectDataV3(ParamArray selects() As ExpandSelectStatementV3) As ExpandSelectedDataV3 Implements ICoreService.SelectDataV3
         DemandBmsUser()
         Try
-            Dim t2 As DateTime = Now
+            Dim startTime As DateTime = Now
             Dim maxFetchThreshold As Integer = 50000
             Dim totalFetchCount As Integer = 0
-            Dim selres As New List(Of SelectStatementResult)
+            Dim results As New List(Of SelectStatementResult)
 
             Dim res As New ExpandSelectedDataV3
             For i As Integer = 0 To selects.Length - 1
@@ -756,16 +756,16 @@ Public Class CoreService
                     Exit For
                 End If
 
-                Dim selRes1 As SelectStatementResult = ServiceHost.Datastore.SelectData(selects(i).SelectStatement).ResultSet(0)
-                selres.Add(selRes1)
+                Dim selectResult As SelectStatementResult = ServiceHost.Datastore.SelectData(selects(i).SelectStatement).ResultSet(0)
+                results.Add(selectResult)
                 res.ProcessedUpUntil = i
-                totalFetchCount += selRes1.Rows.Count * selects(i).SelectStatement.Operands.Count
-                selRes1 = Nothing
+                totalFetchCount += selectResult.Rows.Count * selects(i).SelectStatement.Operands.Count
+                selectResult = Nothing
             Next
 
 
-            Dim esr As New ExpandSelectedDataV3(selres.ToArray) With {.ProcessedUpUntil = res.ProcessedUpUntil}
-            xInfo($"{Date.Now.ToString("HH:mm:ss")} - SvrSelectData: {Now.Subtract(t2).TotalMilliseconds}", "SelectDataV3")
+            Dim esr As New ExpandSelectedDataV3(results.ToArray) With {.ProcessedUpUntil = res.ProcessedUpUntil}
+            xInfo($"{Date.Now.ToString("HH:mm:ss")} - SvrSelectData: {Now.Subtract(startTime).TotalMilliseconds}", "SelectDataV3")
             Return esr
         Catch ex As Exception
             Throw ServerError("SelectDataLegacy", ex)
@@ -819,27 +819,27 @@ Public Class CoreService
                 Dim objLinkField As String = UserActivity.GetObjectLinkField(theType)?.PropertyName
                 If obj IsNot Nothing AndAlso TypeOf obj Is IActivitiesObject AndAlso objLinkField IsNot Nothing Then
                     Dim currentIdentity As ExpandLoginIdentity = GetIdentity()
-                    Dim obja As IActivitiesObject = obj
-                    obja.Activities.Filter = UserActivity.Fields.ActivityType = UserActivity.ActivityTypeAwaitingLock.ToOperandValue
-                    Dim activelyAwaiting = obja.Activities.Where(Function(a) a.ActivityType = UserActivity.ActivityTypeAwaitingLock).ToList
+                    Dim activitiesObject As IActivitiesObject = obj
+                    activitiesObject.Activities.Filter = UserActivity.Fields.ActivityType = UserActivity.ActivityTypeAwaitingLock.ToOperandValue
+                    Dim activelyAwaiting = activitiesObject.Activities.Where(Function(a) a.ActivityType = UserActivity.ActivityTypeAwaitingLock).ToList
                     Dim awaitingUsers = activelyAwaiting.Where(Function(a) a.CreatedBy?.ID = currentIdentity.UserId).ToList
                     If awaitingUsers.Count = 0 Then
-                        Dim uaQrCode As New UserActivity(session)
-                        uaQrCode.ActivityType = UserActivity.ActivityTypeAwaitingLock
-                        uaQrCode.ActivityNote = Reason
-                        activelyAwaiting.Add(uaQrCode)
-                        obja.Activities.Add(uaQrCode)
+                        Dim awaitingActivity As New UserActivity(session)
+                        awaitingActivity.ActivityType = UserActivity.ActivityTypeAwaitingLock
+                        awaitingActivity.ActivityNote = Reason
+                        activelyAwaiting.Add(awaitingActivity)
+                        activitiesObject.Activities.Add(awaitingActivity)
                     Else
                         awaitingUsers(0).ActivityNote = Reason
                     End If
                     If awaitingUsers.Count > 1 Then
                         For i As Integer = 1 To awaitingUsers.Count - 1
                             activelyAwaiting.Remove(awaitingUsers(i))
-                            obja.Activities.Remove(awaitingUsers(i))
+                            activitiesObject.Activities.Remove(awaitingUsers(i))
                             awaitingUsers(i).Delete()
                         Next
                     End If
-                    activelyAwaiting = obja.Activities.Where(Function(a) a.ActivityType = UserActivity.ActivityTypeAwaitingLock).ToList
+                    activelyAwaiting = activitiesObject.Activities.Where(Function(a) a.ActivityType = UserActivity.ActivityTypeAwaitingLock).ToList
                     For Each au In activelyAwaiting
                         result.Users.Add(au.ToAwaitingUserInfo)
                     Next

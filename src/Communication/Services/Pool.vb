@@ -150,7 +150,7 @@ Public Class ClientPool(Of T As {Class, IBaseService, IDisposable})
         Me.ChannelIds = New Hashtable()
         ' Every two minutes, channels idle for 90 seconds or more are pinged and put back.
         tmrPinger = New Timers.Timer(TimeSpan.FromMinutes(2).TotalMilliseconds)
-        AddHandler tmrPinger.Elapsed, AddressOf tmrPinger_Elasped
+        AddHandler tmrPinger.Elapsed, AddressOf tmrPinger_Elapsed
         tmrPinger.Start()
 
     End Sub
@@ -160,7 +160,7 @@ Public Class ClientPool(Of T As {Class, IBaseService, IDisposable})
     ''' been idle under 90 seconds, every channel behind it is newer and the walk stops. A channel
     ''' whose ping fails is not returned, so it leaves the pool.
     ''' </summary>
-    Private Sub tmrPinger_Elasped(sender As Object, e As EventArgs)
+    Private Sub tmrPinger_Elapsed(sender As Object, e As EventArgs)
         Do While Me.AvailableItems.Count <> 0
             SyncLock Me.ItemLock
                 If Me.AvailableItems.Count = 0 OrElse Me.AvailableItems.Peek.IdleSeconds < 90 Then Exit Do
@@ -230,10 +230,9 @@ Public Class ClientPool(Of T As {Class, IBaseService, IDisposable})
                 End If
 
                 Call xInfo("Locking Available Items", "Take")
-                Dim sw As Date = DateTime.Now
+                Dim lockRequested As Date = DateTime.Now
                 SyncLock Me.ItemLock
-                    Call xInfo(String.Format("Locking Available Items Succeeded - {0}ms", DateTime.Now.Subtract(sw).TotalMilliseconds), "Take")
-                    sw = Nothing
+                    Call xInfo(String.Format("Locking Available Items Succeeded - {0}ms", DateTime.Now.Subtract(lockRequested).TotalMilliseconds), "Take")
 
                     If Me.AvailableItems.Count = 0 Then
                         Call xInfo("No Channels", "Take")
@@ -308,9 +307,10 @@ Public Class ClientPool(Of T As {Class, IBaseService, IDisposable})
                 ' specific handling for timeout exception;                 
                 ex = tmout
                 CurrentRetry += 1
-            Catch secEx2 As Exception
-                Call xError(String.Format("Channel exception {0}", secEx2.Message), "Take")
-                ex = secEx2
+            Catch otherEx As Exception
+                Call xError(String.Format("Channel exception {0}", otherEx.Message), "Take")
+                ex = otherEx
+
                 CurrentRetry += 1
             End Try
         Loop Until item.ToCommObj IsNot Nothing AndAlso item.ToCommObj.State = CommunicationState.Opened

@@ -46,9 +46,9 @@ Namespace Communication.Services
             DemandBmsUser()
             Try
                 Using fs As New FileStream(GetTempFilePath(uploadToken), FileMode.OpenOrCreate, FileAccess.Write)
-                    Dim buffer As Byte() = upload
                     fs.Position = offset
-                    fs.Write(buffer, 0, buffer.Length)
+                    fs.Write(upload, 0, upload.Length)
+
                     fs.Flush()
                     fs.Close()
                 End Using
@@ -142,12 +142,12 @@ Namespace Communication.Services
                             End Using
                         End Using
                     End Using
-                    Dim infile2 As New FileInfo(infileName)
-                    Dim outfile2 As New FileInfo(outfileName)
+                    Dim sourceInfo As New FileInfo(infileName)
+                    Dim compressedInfo As New FileInfo(outfileName)
                     Return New DownloadFileInfo() With {
-                    .OriginalFileSize = infile2.Length,
-                    .MD5Hash = infile2.ToMD5Hash,
-                    .FileSize = outfile2.Length,
+                    .OriginalFileSize = sourceInfo.Length,
+                    .MD5Hash = sourceInfo.ToMD5Hash,
+                    .FileSize = compressedInfo.Length,
                     .Token = token
                 }
                 Else
