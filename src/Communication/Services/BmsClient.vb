@@ -102,7 +102,7 @@ Public Class BmsClient
     ''' </summary>
     Public Sub UpdateSale(Sale As Sale, Optional RetryCount As Integer = 0) Implements IBmsClientPritetro.UpdateSale
         ' Changes stay in the nested unit of work until the commit at the end.
-        Dim Session = CType(Sale.Session, Session).BeginNestedUnitOfWork
+        Dim Session = Sale.Session.BeginNestedUnitOfWork
         Dim AttachedSale = Session.GetNestedObject(Of Sale)(Sale)
         If AttachedSale.PRITETROClientLink IsNot Nothing AndAlso AttachedSale.PRITETROSite <> 0 Then
             Dim Setting = AttachedSale.ISession.Query(Of Expand.Data.Objects.Setting).FirstOrDefault
@@ -157,7 +157,7 @@ Public Class BmsClient
                 If OEMVendorServiceProduct IsNot Nothing Then
                     ' Looks up the existing service by this sale and the product within the open
                     ' transaction, so a service added earlier in this same import is found.
-                    Dim VendorService = CType(AttachedSale.Session, Session).FindObject(Of VendorService)(PersistentCriteriaEvaluationBehavior.InTransaction,
+                    Dim VendorService = AttachedSale.Session.FindObject(Of VendorService)(PersistentCriteriaEvaluationBehavior.InTransaction,
                     New GroupOperator(
                         New BinaryOperator(Material.Fields.Sale, New OperandValue(AttachedSale), BinaryOperatorType.Equal), New BinaryOperator(Expand.Data.Objects.VendorService.Fields.Product, New OperandValue(OEMVendorServiceProduct), BinaryOperatorType.Equal)))
                     ' A zero amount removes this sale's service for the product.
@@ -213,7 +213,7 @@ Public Class BmsClient
 
                 End If
                 If SaleVendorServiceProduct IsNot Nothing Then
-                    Dim VendorService = CType(AttachedSale.Session, Session).FindObject(Of VendorService)(PersistentCriteriaEvaluationBehavior.InTransaction, New GroupOperator(New BinaryOperator(Material.Fields.Sale, New OperandValue(AttachedSale), BinaryOperatorType.Equal), New BinaryOperator(Expand.Data.Objects.VendorService.Fields.Product, New OperandValue(SaleVendorServiceProduct), BinaryOperatorType.Equal)))
+                    Dim VendorService = AttachedSale.Session.FindObject(Of VendorService)(PersistentCriteriaEvaluationBehavior.InTransaction, New GroupOperator(New BinaryOperator(Material.Fields.Sale, New OperandValue(AttachedSale), BinaryOperatorType.Equal), New BinaryOperator(Expand.Data.Objects.VendorService.Fields.Product, New OperandValue(SaleVendorServiceProduct), BinaryOperatorType.Equal)))
                     If SaleData.GrossProfit = 0 Then
                         If VendorService IsNot Nothing Then
                             VendorService.UpdateCommissions(True)
@@ -256,7 +256,7 @@ Public Class BmsClient
 
                 End If
                 If InstallVendorServiceProduct IsNot Nothing Then
-                    Dim VendorService = CType(AttachedSale.Session, Session).FindObject(Of VendorService)(PersistentCriteriaEvaluationBehavior.InTransaction, New GroupOperator(New BinaryOperator(Material.Fields.Sale, New OperandValue(AttachedSale), BinaryOperatorType.Equal), New BinaryOperator(Expand.Data.Objects.VendorService.Fields.Product, New OperandValue(InstallVendorServiceProduct), BinaryOperatorType.Equal)))
+                    Dim VendorService = AttachedSale.Session.FindObject(Of VendorService)(PersistentCriteriaEvaluationBehavior.InTransaction, New GroupOperator(New BinaryOperator(Material.Fields.Sale, New OperandValue(AttachedSale), BinaryOperatorType.Equal), New BinaryOperator(Expand.Data.Objects.VendorService.Fields.Product, New OperandValue(InstallVendorServiceProduct), BinaryOperatorType.Equal)))
                     If SaleData.InstallPrice = 0 Then
                         If VendorService IsNot Nothing Then
                             VendorService.UpdateCommissions(True)
@@ -773,7 +773,7 @@ Public Class BmsClient
                     Dim cachedResult = CacheManager.GetCacheResult(expandStatements(index).SelectStatement)
                     If cachedResult IsNot Nothing Then
                         resultset(index) = cachedResult
-                        Trace.WriteLineIf(ExpandModule.TraceSwitch.TraceInfo, String.Format("{0} - SD, Found Cache {1}, skipping getting from server", Date.Now.ToString("HH:mm:ss.tt"), CType(expandStatements(index).SelectStatement, JoinNode).Table.Name))
+                        Trace.WriteLineIf(ExpandModule.TraceSwitch.TraceInfo, String.Format("{0} - SD, Found Cache {1}, skipping getting from server", Date.Now.ToString("HH:mm:ss.tt"), expandStatements(index).SelectStatement.Table.Name))
                         statements.Remove(expandStatements(index))
                     End If
                 Next
@@ -781,7 +781,7 @@ Public Class BmsClient
                 If statements.Count > 0 Then
                     Do
                         Dim completed = New List(Of ExpandSelectStatement)()
-                        Dim result = CType(channel.Item, ICoreService).SelectDataLegacy(statements.ToArray())
+                        Dim result = channel.Item.SelectDataLegacy(statements.ToArray())
                         For index = 0 To statements.Count - 1
                             ' Entries the server marks NotProcessed are left in statements and
                             ' requested again on the next pass of the loop.
@@ -806,15 +806,15 @@ Public Class BmsClient
                                 End If
                             End If
                         Next
-                        For Each created In completed
-                            statements.Remove(created)
+                        For Each completedStatement In completed
+                            statements.Remove(completedStatement)
                         Next
                     Loop While statements.Count <> 0
                 End If
                 If selects.Length > 0 AndAlso ExpandModule.TraceSwitch.TraceInfo Then
                     Trace.WriteIf(ExpandModule.TraceSwitch.TraceInfo, "SD: ")
-                    For i1 As Integer = 0 To selects.Length - 1
-                        Trace.WriteIf(ExpandModule.TraceSwitch.TraceInfo, CType(selects(i1), JoinNode).Table.Name & "(" & resultset(i1).Rows.Count & "), ")
+                    For i As Integer = 0 To selects.Length - 1
+                        Trace.WriteIf(ExpandModule.TraceSwitch.TraceInfo, selects(i).Table.Name & "(" & resultset(i).Rows.Count & "), ")
                     Next
                     Trace.WriteLineIf(ExpandModule.TraceSwitch.TraceInfo, String.Empty)
                 End If
@@ -848,9 +848,9 @@ Public Class BmsClient
                 Dim cachedResult = CacheManager.GetCacheResult(selects(index))
                 If cachedResult IsNot Nothing Then
                     resultset(index) = cachedResult
-                    xInfo($"SD FoundCache {CType(selects(index), JoinNode).Table.Name}, skipping getting from server")
+                    xInfo($"SD FoundCache {selects(index).Table.Name}, skipping getting from server")
                 Else
-                    xInfo($"SD Need to load {CType(selects(index), JoinNode).Table.Name} {selects(index).ToString.Replace(Environment.NewLine, " ")}")
+                    xInfo($"SD Need to load {selects(index).Table.Name} {selects(index).ToString.Replace(Environment.NewLine, " ")}")
                     expandStatements.Add(New ExpandSelectStatementV3(selects(index), index, 0))
                 End If
 
@@ -863,7 +863,7 @@ Public Class BmsClient
 
                         Dim completed = New List(Of ExpandSelectStatementV3)()
                         Dim beforeCall = Date.Now
-                        Dim result = CType(channel.Item, ICoreService).SelectDataV3(expandStatements.ToArray())
+                        Dim result = channel.Item.SelectDataV3(expandStatements.ToArray())
                         xInfo($"SD Data Returned from server {Date.Now.Subtract(beforeCall).TotalMilliseconds}ms", duration:=Date.Now.Subtract(beforeCall).TotalMilliseconds)
                         ' The server may handle only part of the array in one call. Statements
                         ' after ProcessedUpUntil stay in the list and are sent again on the next
@@ -888,8 +888,8 @@ Public Class BmsClient
                                 CacheManager.SetCacheResult(expandStatements(index).SelectStatement, resultset(statement.ResultIndex))
                             End If
                         Next
-                        For Each created In completed
-                            expandStatements.Remove(created)
+                        For Each completedStatement In completed
+                            expandStatements.Remove(completedStatement)
                         Next
                         completed.Clear()
                         completed = Nothing
@@ -899,12 +899,12 @@ Public Class BmsClient
             ' Runs only when info tracing is on. By this point every slot in resultset has been
             ' filled.
             If selects.Length > 0 AndAlso ExpandModule.TraceSwitch.TraceInfo Then
-                Dim str = "SD data collected: "
-                For i1 As Integer = 0 To selects.Length - 1
-                    str &= $"{CType(selects(i1), JoinNode).Table.Name}({resultset(i1).Rows.Count}), "
+                Dim summary = "SD data collected: "
+                For i As Integer = 0 To selects.Length - 1
+                    summary &= $"{selects(i).Table.Name}({resultset(i).Rows.Count}), "
 
                 Next
-                xInfo(str)
+                xInfo(summary)
             End If
 
             expandStatements.Clear()
@@ -995,12 +995,11 @@ Public Class BmsClient
     End Function
 
     Public Overrides Function ToString() As String
-        ' For an Integer, Nothing means 0. So 12 gives "UserId: 12", -1 gives "SystemUser" and 0
-        ' gives "No User".
-        If CurrentUserID > Nothing Then
+        ' 12 gives "UserId: 12", -1 gives "SystemUser" and 0 gives "No User".
+        If CurrentUserID > 0 Then
             Return "UserId: " & CurrentUserID
         Else
-            If CurrentUserID < Nothing Then
+            If CurrentUserID < 0 Then
                 Return "SystemUser"
             Else
                 Return "No User"
@@ -1079,8 +1078,8 @@ Public Class BmsClient
                 ' For this fixed account name no user lookup or session guid request is made.
                 If Credentials.Username <> "eXpandTestCommunicationUser" Then
 
-                    ' For an Integer, Nothing is 0, so this branch runs while no user id is set.
-                    If Credentials.UserId = Nothing Then
+                    ' This branch runs while no user id is set.
+                    If Credentials.UserId = 0 Then
                         fCurrentUserID = channel.Item.GetUserId(Credentials.Username)
                         SetCredentials(New RemoteObjectBase(Of IBmsService).RemoteCredentialInfo(CurrentUserID, Credentials.Username, Credentials.Password))
                         ConfigureFactory()
@@ -1131,14 +1130,14 @@ Public Class BmsClient
                     End If
                     ' Takes the next slice of statements. take has already been clipped so the
                     ' slice does not run past the end of the array.
-                    Dim skiped As ModificationStatement() = dmlStatements.Skip(skip).Take(take).ToArray
-                    For Each dmlStatement In skiped
-                        For Each dr In dmlStatement.Parameters
-                            If TypeOf dr Is ParameterValue Then
-                                Dim results = currentResults.Identities.Where(Function(p) Object.Equals(p.Tag, CType(dr, ParameterValue).Tag)).FirstOrDefault
-                                If results IsNot Nothing Then
-                                    CType(dr, ParameterValue).Value = results.Value
-                                    CType(dr, ParameterValue).XmlValue = results.XmlValue
+                    Dim batch As ModificationStatement() = dmlStatements.Skip(skip).Take(take).ToArray
+                    For Each dmlStatement In batch
+                        For Each parameter In dmlStatement.Parameters
+                            If TypeOf parameter Is ParameterValue Then
+                                Dim identity = currentResults.Identities.Where(Function(p) Object.Equals(p.Tag, CType(parameter, ParameterValue).Tag)).FirstOrDefault
+                                If identity IsNot Nothing Then
+                                    CType(parameter, ParameterValue).Value = identity.Value
+                                    CType(parameter, ParameterValue).XmlValue = identity.XmlValue
                                 End If
                             End If
                         Next
@@ -1146,18 +1145,18 @@ Public Class BmsClient
                     ' Collects each table name once, so the cache is cleared only once per table
                     ' for each batch.
                     Dim tables As New List(Of String)
-                    For Each ntables As ModificationStatement In skiped
-                        If Not tables.Contains(ntables.Table.Name) Then tables.Add(ntables.Table.Name)
+                    For Each statement As ModificationStatement In batch
+                        If Not tables.Contains(statement.Table.Name) Then tables.Add(statement.Table.Name)
                     Next
 
                     ' Clears cached selects for every table in this batch before it is sent, so
                     ' later reads of those tables go back to the server instead of returning rows
                     ' from before the change.
                     CacheManager.ClearCache(tables.ToArray)
-                    Dim results1 = CType(channel.Item, ICoreService).ModifyDataLegacy(skiped)
+                    Dim batchResult = channel.Item.ModifyDataLegacy(batch)
                     ' Adds the identities from this batch to the running result, so parameters in
                     ' later batches can use them.
-                    currentResults.Identities = currentResults.Identities.Concat(results1.Identities).ToArray
+                    currentResults.Identities = currentResults.Identities.Concat(batchResult.Identities).ToArray
                     skip += take
                 Loop While skip < dmlStatements.Length
                 Return currentResults

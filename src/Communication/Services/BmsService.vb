@@ -65,7 +65,6 @@ Namespace Communication.Services
                 Using fs As New FileStream(GetTempFilePath(uploadToken), FileMode.OpenOrCreate, FileAccess.Write)
                     fs.Position = offset
                     fs.Write(upload, 0, upload.Length)
-
                     fs.Flush()
                     fs.Close()
                 End Using

@@ -310,7 +310,6 @@ Public Class ClientPool(Of T As {Class, IBaseService, IDisposable})
             Catch otherEx As Exception
                 Call xError(String.Format("Channel exception {0}", otherEx.Message), "Take")
                 ex = otherEx
-
                 CurrentRetry += 1
             End Try
         Loop Until item.ToCommObj IsNot Nothing AndAlso item.ToCommObj.State = CommunicationState.Opened

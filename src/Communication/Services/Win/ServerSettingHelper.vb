@@ -12,20 +12,20 @@ Namespace Communication.Services.Win
 
         Public Shared Function GetSettingsStore(Optional ByVal FilePath As String = Nothing) As XmlServerSettingStore
             If String.IsNullOrEmpty(FilePath) Then FilePath = GetFilePath()
-            Dim s = XmlServerSettingStore.Load(FilePath)
-            If s.UpdateInfo.ServerCurrentVersion <> GetVersionNumber(Of Server)() Then
-                s.UpdateInfo.ServerCurrentVersion = GetVersionNumber(Of Server)()
-                s.Save()
+            Dim store = XmlServerSettingStore.Load(FilePath)
+            If store.UpdateInfo.ServerCurrentVersion <> GetVersionNumber(Of Server)() Then
+                store.UpdateInfo.ServerCurrentVersion = GetVersionNumber(Of Server)()
+                store.Save()
             End If
-            If s.UpdateInfo.ProposedClientVersion > 0 Then
-                s.UpdateInfo.ClientCurrentVersion = s.UpdateInfo.ProposedClientVersion
-                s.UpdateInfo.ProposedClientVersion = 0
-                s.Save()
+            If store.UpdateInfo.ProposedClientVersion > 0 Then
+                store.UpdateInfo.ClientCurrentVersion = store.UpdateInfo.ProposedClientVersion
+                store.UpdateInfo.ProposedClientVersion = 0
+                store.Save()
             End If
-            Dim CurrentVersionNumber = s.UpdateInfo.ServerCurrentVersion
-            If s.UpdateInfo.ClientCurrentVersion > CurrentVersionNumber Then CurrentVersionNumber = s.UpdateInfo.ClientCurrentVersion
-            s.Save()
-            Return s
+            Dim CurrentVersionNumber = store.UpdateInfo.ServerCurrentVersion
+            If store.UpdateInfo.ClientCurrentVersion > CurrentVersionNumber Then CurrentVersionNumber = store.UpdateInfo.ClientCurrentVersion
+            store.Save()
+            Return store
         End Function
 
         Public Shared Function GetCachedSettingsStore() As CachedServerSettingStore
