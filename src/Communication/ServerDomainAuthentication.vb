@@ -10,16 +10,16 @@ Namespace Communication
     Public Class ServerDomainAuthentication
         Inherits UserNamePasswordValidator
 
-        Private ServiceHost As ServerObjectBase
+        Private Service As ServerObjectBase
         Private DL As ThreadSafeDataLayer
         Private IdentityCache As New Dictionary(Of String, ExpandLoginIdentity)
         Private PasswordCache As New Dictionary(Of String, String)
         Private PasswordSalt As Guid = Guid.NewGuid
 
-        Public Sub New(ServiceHost As ServerObjectBase)
+        Public Sub New(Service As ServerObjectBase)
             MyBase.New()
-            Me.ServiceHost = ServiceHost
-            DL = DatalayerHelper.GetDataLayer(Of BaseObject)(ServiceHost.Datastore)
+            Me.Service = Service
+            DL = DatalayerHelper.GetDataLayer(Of BaseObject)(Service.Datastore)
         End Sub
 
         Public Overrides Sub Validate(RawIdentificationId As String, Password As String)
@@ -59,7 +59,7 @@ Namespace Communication
 
                         If Result.Result <> 0 Then
                             If Result.Result = AuthenticateUserResult.AuthenticateUserStatusEnum.NotRegistered AndAlso Debugger.IsAttached = True Then
-                                ServiceHost.ServerSiteService.BmsService.Server.RegisterClient(Identity.HardwareKey, "Test", "Test", "127.0.0.1", "Test", "Test", Identity.Username, Password)
+                                Service.ServerSiteService.BmsService.Server.RegisterClient(Identity.HardwareKey, "Test", "Test", "127.0.0.1", "Test", "Test", Identity.Username, Password)
                                 Result = AuthHelper.AuthenticateUser(UoW, Identity.Username, Password, Identity.HardwareKey, Identity.SessionId)
                                 Return
                             Else
@@ -83,7 +83,7 @@ Namespace Communication
                     Throw ex
                 Catch ex As Exception
                     xInfo(DateTime.Now.ToString("HH:mm:ss") + " - AuthError: " + ex.ToFullMessage)
-                    ServiceHost.LogError("AuthError occurred " + ex.ToFullMessage, ex)
+                    Service.LogError("AuthError occurred " + ex.ToFullMessage, ex)
                     Throw AuthError(ex)
                 End Try
             End If

@@ -39,7 +39,7 @@ Public MustInherit Class ServerObjectBase
         Me.ServerSiteService.LogInfo(GetServiceName(), Message)
     End Sub
 
-    Public ReadOnly Property ServiceHost As ServerSite
+    Public ReadOnly Property Site As ServerSite
         Get
             Return Me.ServerSiteService.Site
         End Get

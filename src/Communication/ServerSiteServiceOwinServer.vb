@@ -40,7 +40,7 @@ Public Class ServerSiteServiceOwinServer
     End Sub
 
     Public Function GetSetting() As Expand.Core.Setting.MemoryServerSiteSetting
-        Return Me.ServiceHost.GetSetting()
+        Return Me.Site.GetSetting()
     End Function
 
     Public ReadOnly Property State() As ServiceModel.CommunicationState

@@ -142,7 +142,7 @@ Namespace Communication.Services
         End Sub
 
         Private Function GetTempFilePath(ByVal uploadToken As Guid) As String
-            Return Path.Combine(ServiceHost.TempPath, uploadToken.ToString() & ".tmp")
+            Return Path.Combine(Site.TempPath, uploadToken.ToString() & ".tmp")
         End Function
 
         Public Function DownloadFileBegin(ByVal storageRelativePath As String) As DownloadFileInfo Implements IBmsService.DownloadFileBegin
@@ -419,7 +419,7 @@ Namespace Communication.Services
         End Function
         Public Function CheckVersion(VersionNumber As Long) As ClientUpdateInfo Implements IBmsService.CheckVersion
             If ServerSiteService.Site.GetClientCurrentVersion() > VersionNumber Then
-                Return New ClientUpdateInfo With {.BaseDownloadUrl = ServerSiteService.Site.GetDownloadBaseUrl(), .FileName = "BMS-Client-" & GetVersion(ServiceHost.GetClientCurrentVersion()) & ".exe", .Description = String.Empty, .VersionNumber = ServiceHost.GetClientCurrentVersion()}
+                Return New ClientUpdateInfo With {.BaseDownloadUrl = ServerSiteService.Site.GetDownloadBaseUrl(), .FileName = "BMS-Client-" & GetVersion(Site.GetClientCurrentVersion()) & ".exe", .Description = String.Empty, .VersionNumber = Site.GetClientCurrentVersion()}
             Else
                 Return Nothing
             End If
@@ -488,7 +488,7 @@ Namespace Communication.Services
         Public Function ExecuteNonQuery(ByVal sql As String) As Integer Implements IBmsService.ExecuteNonQuery
             DemandBmsUser()
             Try
-                Return CommandChannelHelper.ExecuteNonQuery(ServiceHost.Datastore, sql)
+                Return CommandChannelHelper.ExecuteNonQuery(Site.Datastore, sql)
             Catch ex As Exception
                 Throw ServerError("ExecuteNonQuery", ex)
             End Try
@@ -497,7 +497,7 @@ Namespace Communication.Services
         Public Function ExecuteQuery(ByVal sql As String) As SelectedData Implements IBmsService.ExecuteQuery
             DemandBmsUser()
             Try
-                Return CommandChannelHelper.ExecuteQuery(ServiceHost.Datastore, sql)
+                Return CommandChannelHelper.ExecuteQuery(Site.Datastore, sql)
             Catch ex As Exception
                 Throw ServerError("ExecuteQuery", ex)
             End Try
@@ -506,7 +506,7 @@ Namespace Communication.Services
         Public Function ExecuteScalar(ByVal sql As String) As Object Implements IBmsService.ExecuteScalar
             DemandBmsUser()
             Try
-                Return CommandChannelHelper.ExecuteScalar(ServiceHost.Datastore, sql)
+                Return CommandChannelHelper.ExecuteScalar(Site.Datastore, sql)
             Catch ex As Exception
                 Throw ServerError("ExecuteScalar", ex)
             End Try
@@ -527,7 +527,7 @@ Namespace Communication.Services
         Public Function GetAutoCreateOption() As AutoCreateOption Implements IBmsService.GetAutoCreateOption
             DemandBmsUser()
             Try
-                Return ServiceHost.Datastore.AutoCreateOption
+                Return Site.Datastore.AutoCreateOption
             Catch ex As Exception
                 Throw ServerError("AutoCreateOption", ex)
             End Try
@@ -594,7 +594,7 @@ Namespace Communication.Services
 
         Public Function GetFilePath(ByVal relativeStoragePath As String) As String Implements IBmsService.GetFilePath
             Try
-                Dim storageRoot As String = ServiceHost.GetSetting().DataStoragePath
+                Dim storageRoot As String = Site.GetSetting().DataStoragePath
                 Dim parentDirectory As String = IO.Path.Combine(storageRoot, IO.Path.GetDirectoryName(relativeStoragePath))
                 Dim filePath As String = IO.Path.Combine(parentDirectory, IO.Path.GetFileName(relativeStoragePath))
                 If Not IsInsideFolder(storageRoot, filePath) Then
@@ -615,7 +615,7 @@ Namespace Communication.Services
         End Function
         Public Function GetLicense() As Expand.Core.Licensing.License Implements IBmsService.GetLicense
             If fLicense Is Nothing Then
-                fLicense = LicenseHelper.GetLicenseObject(ServiceHost.GetSetting().LicenseData.ToBase64Bytes())
+                fLicense = LicenseHelper.GetLicenseObject(Site.GetSetting().LicenseData.ToBase64Bytes())
             End If
             Return fLicense
         End Function
@@ -819,9 +819,9 @@ Namespace Communication.Services
             DemandBmsUser()
             Try
                 If Compress Then
-                    Return CompressedSerialiser.Compress(Of ModificationResult)(ServiceHost.Datastore.ModifyData(CompressedSerialiser.Decompress(Of List(Of ModificationStatement))(dmlStatementsData).ToArray()))
+                    Return CompressedSerialiser.Compress(Of ModificationResult)(Site.Datastore.ModifyData(CompressedSerialiser.Decompress(Of List(Of ModificationStatement))(dmlStatementsData).ToArray()))
                 Else
-                    Return CompressedSerialiser.Serialise(Of ModificationResult)(ServiceHost.Datastore.ModifyData(CompressedSerialiser.Deserialise(Of List(Of ModificationStatement))(dmlStatementsData).ToArray()))
+                    Return CompressedSerialiser.Serialise(Of ModificationResult)(Site.Datastore.ModifyData(CompressedSerialiser.Deserialise(Of List(Of ModificationStatement))(dmlStatementsData).ToArray()))
                 End If
             Catch ex As Exception
                 Throw ServerError("ModifyData", ex)
@@ -839,7 +839,7 @@ Namespace Communication.Services
 
                 Do
                     Try
-                        modiResult = ServiceHost.Datastore.ModifyData(dmlStatements)
+                        modiResult = Site.Datastore.ModifyData(dmlStatements)
                         lastError = Nothing
                         xInfo("SvrModifyData: " & (Now.Subtract(startTime)).TotalMilliseconds)
                         modifyOK = True
@@ -1064,7 +1064,7 @@ Namespace Communication.Services
                 Else
                     selects = CompressedSerialiser.Deserialise(Of List(Of SelectStatement))(selectsData)
                 End If
-                Dim selectedData As SelectedData = ServiceHost.Datastore.SelectData(selects.ToArray())
+                Dim selectedData As SelectedData = Site.Datastore.SelectData(selects.ToArray())
                 Dim selectedDataWrapper As Byte() = Nothing
                 If Compress Then
                     selectedDataWrapper = CompressedSerialiser.Compress(Of SelectedData)(selectedData)
@@ -1086,7 +1086,7 @@ Namespace Communication.Services
                 For i = 0 To selects.Length - 1
                     If SelectedRecords <= MaxRecords Then
                         With selects(i)
-                            Dim SelectResult As SelectStatementResult = ServiceHost.Datastore.SelectData({.SelectStatement}).ResultSet(0)
+                            Dim SelectResult As SelectStatementResult = Site.Datastore.SelectData({.SelectStatement}).ResultSet(0)
                             Dim MoreAvailable As Boolean = False
                             Dim skip As Integer = .Skip
                             Dim selectedCount As Integer = SelectResult.Rows.Length
@@ -1127,7 +1127,7 @@ Namespace Communication.Services
                 For i = 0 To selects.Length - 1
                     If SelectedRecords > MaxRecords Then Exit For
                     With selects(i)
-                        Dim SelectResult As SelectStatementResult = ServiceHost.Datastore.SelectData({.SelectStatement}).ResultSet(0)
+                        Dim SelectResult As SelectStatementResult = Site.Datastore.SelectData({.SelectStatement}).ResultSet(0)
                         SRList.Add(SelectResult)
                         selectedData.ProcessedUpUntil = i
                         SelectedRecords += SelectResult.Rows.Count * .SelectStatement.Operands.Count
@@ -1145,7 +1145,7 @@ Namespace Communication.Services
         Public Function SendEmail(EmailData As Byte()) As Boolean Implements IBmsService.SendEmail
             DemandBmsUser()
             Try
-                Dim setting As MemoryServerSiteSetting = ServiceHost.GetSetting()
+                Dim setting As MemoryServerSiteSetting = Site.GetSetting()
                 Dim Email As EmailMessage = CompressedSerialiser.Decompress(Of EmailMessage)(EmailData)
                 Email.UserId = If(GetIdentity()?.UserId, 0)
                 SmtpHelper.SendEmail(setting.Email, Email, False)
@@ -1159,7 +1159,7 @@ Namespace Communication.Services
         Public Function SendEmailInternal(Email As EmailMessage) As Boolean Implements IBmsService.SendEmailInternal
             DemandBmsUser()
             Try
-                Dim setting As MemoryServerSiteSetting = ServiceHost.GetSetting()
+                Dim setting As MemoryServerSiteSetting = Site.GetSetting()
                 Email.UserId = If(GetIdentity()?.UserId, 0)
                 SmtpHelper.SendEmail(setting.Email, Email, False)
                 Return True
@@ -1270,7 +1270,7 @@ Namespace Communication.Services
         Public Function UpdateSchema(ByVal dontCreateIfFirstTableNotExist As Boolean, ParamArray tables() As DBTable) As UpdateSchemaResult Implements IBmsService.UpdateSchema
             DemandBmsUser()
             Try
-                Return ServiceHost.Datastore.UpdateSchema(dontCreateIfFirstTableNotExist, tables)
+                Return Site.Datastore.UpdateSchema(dontCreateIfFirstTableNotExist, tables)
             Catch ex As Exception
                 Throw ServerError("UpdateSchema", ex)
             End Try
@@ -1310,7 +1310,7 @@ Namespace Communication.Services
             Get
                 SyncLock fDataLayerLock
                     If fDataLayer Is Nothing Then
-                        fDataLayer = DatalayerHelper.GetDataLayer(Of BaseObject)(ServiceHost.Datastore)
+                        fDataLayer = DatalayerHelper.GetDataLayer(Of BaseObject)(Site.Datastore)
                         UserManager = New UserInfoCacheManager(fDataLayer)
                     End If
                     Return fDataLayer

@@ -37,7 +37,7 @@ Public Class CoreService
         Get
             SyncLock fDataLayerLock
                 If fDataLayer Is Nothing Then
-                    fDataLayer = DatalayerHelper.GetDataLayer(Of BaseObject)(ServiceHost.Datastore)
+                    fDataLayer = DatalayerHelper.GetDataLayer(Of BaseObject)(Site.Datastore)
                     UserManager = New UserInfoCacheManager(fDataLayer)
                 End If
                 Return fDataLayer
@@ -175,7 +175,7 @@ Public Class CoreService
     End Function
     Public Function CheckVersion(VersionNumber As Long) As ClientUpdateInfo Implements ICoreService.CheckVersion
         If ServerSiteService.Site.GetClientCurrentVersion > VersionNumber Then
-            Return New ClientUpdateInfo With {.BaseDownloadUrl = ServerSiteService.Site.GetDownloadBaseUrl, .FileName = "BMS-Client-" & GetVersion(ServiceHost.GetClientCurrentVersion) & ".exe", .Description = String.Empty, .VersionNumber = ServiceHost.GetClientCurrentVersion}
+            Return New ClientUpdateInfo With {.BaseDownloadUrl = ServerSiteService.Site.GetDownloadBaseUrl, .FileName = "BMS-Client-" & GetVersion(Site.GetClientCurrentVersion) & ".exe", .Description = String.Empty, .VersionNumber = Site.GetClientCurrentVersion}
         Else
             Return Nothing
         End If
@@ -231,7 +231,7 @@ Public Class CoreService
     Public Function ExecuteNonQuery(sql As String) As Integer Implements ICoreService.ExecuteNonQuery
         DemandBmsUser()
         Try
-            Return CommandChannelHelper.ExecuteNonQuery(ServiceHost.Datastore, sql)
+            Return CommandChannelHelper.ExecuteNonQuery(Site.Datastore, sql)
         Catch ex As Exception
             Throw ServerError("ExecuteNonQuery", ex)
         End Try
@@ -239,7 +239,7 @@ Public Class CoreService
     Public Function ExecuteQuery(sql As String) As SelectedData Implements ICoreService.ExecuteQuery
         DemandBmsUser()
         Try
-            Return CommandChannelHelper.ExecuteQuery(ServiceHost.Datastore, sql)
+            Return CommandChannelHelper.ExecuteQuery(Site.Datastore, sql)
 
         Catch ex As Exception
             Throw ServerError("ExecuteQuery", ex)
@@ -249,7 +249,7 @@ Public Class CoreService
     Public Function ExecuteScalar(sql As String) As Object Implements ICoreService.ExecuteScalar
         DemandBmsUser()
         Try
-            Return CommandChannelHelper.ExecuteScalar(ServiceHost.Datastore, sql)
+            Return CommandChannelHelper.ExecuteScalar(Site.Datastore, sql)
         Catch ex As Exception
             Throw ServerError("ExecuteScalar", ex)
         End Try
@@ -272,7 +272,7 @@ Public Class CoreService
     Public Function GetAutoCreateOption() As AutoCreateOption Implements ICoreService.GetAutoCreateOption
         DemandBmsUser()
         Try
-            Return ServiceHost.Datastore.AutoCreateOption
+            Return Site.Datastore.AutoCreateOption
         Catch ex As Exception
             Throw ServerError("AutoCreateOption", ex)
         End Try
@@ -343,7 +343,7 @@ Public Class CoreService
 
     Public Function GetFilePath(ByVal relativeStoragePath As String) As String
         Try
-            Dim dsp As String = Path.Combine(ServiceHost.GetSetting().DataStoragePath, Path.GetDirectoryName(relativeStoragePath))
+            Dim dsp As String = Path.Combine(Site.GetSetting().DataStoragePath, Path.GetDirectoryName(relativeStoragePath))
             If Not Directory.Exists(dsp) Then
                 Directory.CreateDirectory(dsp)
             End If
@@ -355,7 +355,7 @@ Public Class CoreService
 
     Private fLicense As License
     Public Function GetLicense() As License Implements ICoreService.GetLicense
-        If fLicense Is Nothing Then fLicense = LicenseHelper.GetLicenseObject(ServiceHost.GetSetting.LicenseData.ToBase64Bytes)
+        If fLicense Is Nothing Then fLicense = LicenseHelper.GetLicenseObject(Site.GetSetting.LicenseData.ToBase64Bytes)
         Return fLicense
     End Function
 
@@ -441,9 +441,9 @@ Public Class CoreService
         DemandBmsUser()
         Try
             If (Compress) Then
-                Return CompressedSerialiser.Compress(ServiceHost.Datastore.ModifyData(CompressedSerialiser.Decompress(Of List(Of ModificationStatement))(dmlStatementsData).ToArray))
+                Return CompressedSerialiser.Compress(Site.Datastore.ModifyData(CompressedSerialiser.Decompress(Of List(Of ModificationStatement))(dmlStatementsData).ToArray))
             Else
-                Return CompressedSerialiser.Serialise(Of ModificationResult)(ServiceHost.Datastore.ModifyData(CompressedSerialiser.Deserialise(Of List(Of ModificationStatement))(dmlStatementsData).ToArray))
+                Return CompressedSerialiser.Serialise(Of ModificationResult)(Site.Datastore.ModifyData(CompressedSerialiser.Deserialise(Of List(Of ModificationStatement))(dmlStatementsData).ToArray))
             End If
         Catch ex As Exception
             Throw ServerError("ModifyData", ex)
@@ -461,7 +461,7 @@ Public Class CoreService
             Dim exError As Exception = Nothing
             Do
                 Try
-                    res = ServiceHost.Datastore.ModifyData(dmlStatements)
+                    res = Site.Datastore.ModifyData(dmlStatements)
                     exError = Nothing
                     xInfo("SvrModifyData: " & Now.Subtract(startTime).TotalMilliseconds, "ModifyDataLegacy")
                     success = True
@@ -695,7 +695,7 @@ Public Class CoreService
             Else
                 selList = CompressedSerialiser.Deserialise(Of List(Of SelectStatement))(selectsData)
             End If
-            Dim res As SelectedData = ServiceHost.Datastore.SelectData(selList.ToArray)
+            Dim res As SelectedData = Site.Datastore.SelectData(selList.ToArray)
             Dim outP As Byte()
             If Compress Then
                 outP = CompressedSerialiser.Compress(res)
@@ -720,7 +720,7 @@ Public Class CoreService
                 If totalFetchCount > maxFetchThreshold Then
                     liRes.Add(New ExpandSelectStatementResult With {.NotProcessed = True})
                 Else
-                    Dim selres As SelectStatementResult = ServiceHost.Datastore.SelectData(selects(i).SelectStatement).ResultSet(0)
+                    Dim selres As SelectStatementResult = Site.Datastore.SelectData(selects(i).SelectStatement).ResultSet(0)
                     Dim fullyLoadedOutOfMemory As Boolean = False
                     Dim skip As Integer = selects(i).Skip
                     Dim countLoaded As Integer = selres.Rows.Length
@@ -756,7 +756,7 @@ Public Class CoreService
                     Exit For
                 End If
 
-                Dim selectResult As SelectStatementResult = ServiceHost.Datastore.SelectData(selects(i).SelectStatement).ResultSet(0)
+                Dim selectResult As SelectStatementResult = Site.Datastore.SelectData(selects(i).SelectStatement).ResultSet(0)
                 results.Add(selectResult)
                 res.ProcessedUpUntil = i
                 totalFetchCount += selectResult.Rows.Count * selects(i).SelectStatement.Operands.Count
@@ -775,7 +775,7 @@ Public Class CoreService
     Public Function SendEmail(EmailData As Byte()) As Boolean Implements ICoreService.SendEmail
         DemandBmsUser()
         Try
-            Dim s As Expand.Core.Setting.MemoryServerSiteSetting = ServiceHost.GetSetting
+            Dim s As Expand.Core.Setting.MemoryServerSiteSetting = Site.GetSetting
             Dim eml As EmailMessage = CompressedSerialiser.Decompress(Of EmailMessage)(EmailData)
             eml.UserId = GetIdentity?.UserId
             SmtpHelper.SendEmail(s.Email, eml)
@@ -789,7 +789,7 @@ Public Class CoreService
     Public Function SendEmailInternal(Email As EmailMessage) As Boolean
         DemandBmsUser()
         Try
-            Dim s As Expand.Core.Setting.MemoryServerSiteSetting = ServiceHost.GetSetting
+            Dim s As Expand.Core.Setting.MemoryServerSiteSetting = Site.GetSetting
             Email.UserId = GetIdentity?.UserId
             SmtpHelper.SendEmail(s.Email, Email)
             Return True
@@ -900,7 +900,7 @@ Public Class CoreService
     Public Function UpdateSchema(ByVal dontCreateIfFirstTableNotExist As Boolean, ParamArray tables() As DBTable) As UpdateSchemaResult Implements ICoreService.UpdateSchema
         DemandBmsUser()
         Try
-            Return ServiceHost.Datastore.UpdateSchema(dontCreateIfFirstTableNotExist, tables)
+            Return Site.Datastore.UpdateSchema(dontCreateIfFirstTableNotExist, tables)
         Catch ex As Exception
             Throw ServerError("UpdateSchema", ex)
         End Try

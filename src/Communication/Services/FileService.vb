@@ -88,7 +88,7 @@ Namespace Communication.Services
         End Sub
 
         Private Function GetTempFilePath(uploadToken As System.Guid) As String
-            Return Path.Combine(ServiceHost.TempPath, uploadToken.ToString & ".tmp")
+            Return Path.Combine(Site.TempPath, uploadToken.ToString & ".tmp")
         End Function
 
         Private Sub DemandBmsUser()
@@ -101,7 +101,7 @@ Namespace Communication.Services
 
         Public Function GetFilePath(relativeStoragePath As String) As String Implements IFileService.GetFilePath
             Try
-                Dim storageRoot As String = ServiceHost.GetSetting.DataStoragePath
+                Dim storageRoot As String = Site.GetSetting.DataStoragePath
                 Dim directoryPath As String = Path.Combine(storageRoot, Path.GetDirectoryName(relativeStoragePath))
                 Dim filePath As String = Path.Combine(directoryPath, Path.GetFileName(relativeStoragePath))
                 If Not IsWithinStorageRoot(storageRoot, filePath) Then
