@@ -10,37 +10,36 @@ Imports Noemax.WCFX.Channels
 Namespace Communication
     Public Class BindingHelper
         Private Shared LiteHttpBindingCache As New Dictionary(Of IServiceSetting, ClockSkewBinding)
-        Private Shared TestBindingCache As New Dictionary(Of IServiceSetting, CustomBinding)
+        Private Shared NetHttpBindingCache As New Dictionary(Of IServiceSetting, CustomBinding)
 
         Public Shared UseJSON As Boolean = False
-        Private Shared Function CreateTestHttpsBinding(Setting As IServiceSetting, Optional ProxySettings As IProxySetting = Nothing) As CustomBinding
-            Dim testBinding = New CustomBinding
+        Private Shared Function CreateHttpsBinding(Setting As IServiceSetting, Optional ProxySettings As IProxySetting = Nothing) As CustomBinding
+            Dim result = New CustomBinding
             System.Net.ServicePointManager.DefaultConnectionLimit = 200
-            Dim security As SecurityBindingElement = SecurityBindingElement.CreateUserNameForCertificateBindingElement()
-            Dim transport As Binding = New NetHttpsBinding(BasicHttpsSecurityMode.TransportWithMessageCredential, True)
-            With DirectCast(transport, NetHttpsBinding)
+            Dim transport As New NetHttpsBinding(BasicHttpsSecurityMode.TransportWithMessageCredential, True)
+            With transport
                 .WebSocketSettings.TransportUsage = WebSocketTransportUsage.Never
                 .Security.Transport.ClientCredentialType = HttpClientCredentialType.Basic
                 .HostNameComparisonMode = HostNameComparisonMode.WeakWildcard
             End With
-            testBinding.OpenTimeout = TimeSpan.FromSeconds(30)
-            testBinding.CloseTimeout = TimeSpan.FromSeconds(30)
-            testBinding.SendTimeout = TimeSpan.FromSeconds(30)
-            testBinding.ReceiveTimeout = TimeSpan.FromMinutes(5)
-            testBinding.Elements.AddRange(transport.CreateBindingElements().ToArray())
+            result.OpenTimeout = TimeSpan.FromSeconds(30)
+            result.CloseTimeout = TimeSpan.FromSeconds(30)
+            result.SendTimeout = TimeSpan.FromSeconds(30)
+            result.ReceiveTimeout = TimeSpan.FromMinutes(5)
+            result.Elements.AddRange(transport.CreateBindingElements().ToArray())
 
-            Dim encoder As BinaryMessageEncodingBindingElement = testBinding.Elements.Find(Of BinaryMessageEncodingBindingElement)()
+            Dim encoder As BinaryMessageEncodingBindingElement = result.Elements.Find(Of BinaryMessageEncodingBindingElement)()
             If encoder IsNot Nothing Then
                 XmlDictionaryReaderQuotas.Max.CopyTo(encoder.ReaderQuotas)
                 encoder.CompressionFormat = CompressionFormat.Deflate
             End If
 
-            Dim reliable As ReliableSessionBindingElement = testBinding.Elements.Find(Of ReliableSessionBindingElement)()
+            Dim reliable As ReliableSessionBindingElement = result.Elements.Find(Of ReliableSessionBindingElement)()
             If reliable IsNot Nothing Then
                 reliable.InactivityTimeout = TimeSpan.FromMinutes(5)
             End If
 
-            Dim ssl As HttpsTransportBindingElement = testBinding.Elements.Find(Of HttpsTransportBindingElement)()
+            Dim ssl As HttpsTransportBindingElement = result.Elements.Find(Of HttpsTransportBindingElement)()
             If (ssl IsNot Nothing) Then
                 ssl.TransferMode = TransferMode.Buffered
                 If ProxySettings IsNot Nothing AndAlso ProxySettings.UseWebProxy Then
@@ -54,15 +53,14 @@ Namespace Communication
                 ssl.MaxBufferPoolSize = 512L * 1024L
                 ssl.KeepAliveEnabled = True
             End If
-            Return New ClockSkewBinding(testBinding)
+            Return New ClockSkewBinding(result)
         End Function
 
-        Private Shared Function CreateTestJSONBinding(Setting As IServiceSetting, Optional ProxySettings As IProxySetting = Nothing) As CustomBinding
+        Private Shared Function CreateJSONBinding(Setting As IServiceSetting, Optional ProxySettings As IProxySetting = Nothing) As CustomBinding
             Dim result = New CustomBinding
             System.Net.ServicePointManager.DefaultConnectionLimit = 200
 
             Dim encoder = New JsonRpcMessageEncodingBindingElement()
-            Dim transport As BindingElement = Nothing
 
             Dim lite = New LiteHttpsTransportBindingElement
             lite.AuthenticationScheme = AuthenticationSchemes.Basic
@@ -77,28 +75,27 @@ Namespace Communication
             lite.MaxBufferSize = Setting.ServiceMaxDataSize * 1024
             lite.MaxBufferPoolSize = 512L * 1024L
             lite.KeepAliveEnabled = True
-            transport = lite
             result.OpenTimeout = TimeSpan.FromSeconds(30)
             result.CloseTimeout = TimeSpan.FromSeconds(30)
             result.SendTimeout = TimeSpan.FromSeconds(30)
             result.ReceiveTimeout = TimeSpan.FromSeconds(30)
             result.Elements.Add(encoder)
-            result.Elements.Add(transport)
+            result.Elements.Add(lite)
             Return result
         End Function
 
 
         Public Shared Function CreateNetHttpBinding(Setting As IServiceSetting, Optional ProxySettings As IProxySetting = Nothing) As CustomBinding
-            SyncLock TestBindingCache
-                If Not TestBindingCache.ContainsKey(Setting) Then
+            SyncLock NetHttpBindingCache
+                If Not NetHttpBindingCache.ContainsKey(Setting) Then
                     If UseJSON Then
-                        TestBindingCache.Add(Setting, CreateTestJSONBinding(Setting, ProxySettings))
+                        NetHttpBindingCache.Add(Setting, CreateJSONBinding(Setting, ProxySettings))
                     Else
-                        TestBindingCache.Add(Setting, CreateTestHttpsBinding(Setting, ProxySettings))
+                        NetHttpBindingCache.Add(Setting, CreateHttpsBinding(Setting, ProxySettings))
                     End If
 
                 End If
-                Return TestBindingCache(Setting)
+                Return NetHttpBindingCache(Setting)
             End SyncLock
         End Function
 

@@ -74,7 +74,7 @@ Public MustInherit Class FileTransferBase
 			' Returns a fraction, not a percentage: 512 of 2048 bytes gives 0.25. Returns 0 until
 			' both counts are positive, which also avoids dividing by zero.
 			If (Me.TransferredBytes > 0 And Me.TotalBytes > 0) Then
-				Return CDbl(CDbl(Me.TransferredBytes) / CDbl(Me.TotalBytes))
+				Return Me.TransferredBytes / Me.TotalBytes
 			End If
 			Return 0
 		End Get
@@ -180,10 +180,9 @@ Public MustInherit Class FileTransferBase
 	''' then clamped to the 12 to 256 KB range.
 	''' </summary>
 	Protected Sub CheckPacketSize(ByVal SendTime As Date)
-		Dim currentPacketKB As Integer = CInt(Me.PacketSizeKB)
 		Dim timeTaken As TimeSpan = DateAndTime.Now.Subtract(SendTime)
 		If Not (timeTaken.CompareTo(Me.TransferTargetPacketTimeMinimum) >= 0 And timeTaken.CompareTo(Me.TransferTargetPacketTimeMaximum) <= 0) Then
-			Dim speedRatio As Double = CDbl(timeTaken.TotalMilliseconds / Me.TransferTargetPacketTime.TotalMilliseconds)
+			Dim speedRatio As Double = timeTaken.TotalMilliseconds / Me.TransferTargetPacketTime.TotalMilliseconds
 			Dim newPacketKB As Integer
 			' A zero-length send time gives a ratio of 0. Jumping to the maximum avoids dividing
 			' by zero.

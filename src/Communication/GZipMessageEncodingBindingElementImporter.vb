@@ -17,8 +17,8 @@ Public Class GZipMessageEncodingBindingElementImporter
 		End If
 		Dim assertions = context.GetBindingAssertions()
 		For Each assertion In assertions
-			If (assertion.NamespaceURI = "http://schemas.microsoft.com/ws/06/2004/mspolicy/netgzip1") Then
-				If (assertion.LocalName = "GZipEncoding") Then
+			If (assertion.NamespaceURI = GZipMessageEncodingPolicyConstants.GZipEncodingNamespace) Then
+				If (assertion.LocalName = GZipMessageEncodingPolicyConstants.GZipEncodingName) Then
 					' Removes the assertion so it is treated as handled. Returning straight away
 					' means the loop never continues over the modified collection.
 					assertions.Remove(assertion)

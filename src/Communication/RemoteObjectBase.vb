@@ -111,14 +111,13 @@ Public MustInherit Class RemoteObjectBase(Of T As {Class, IBaseService, IDisposa
             ChannelPool.Clear()
         Catch ex As Exception
         End Try
-        Dim t = Now
 
         fBinding = BindingHelper.CreateNetHttpBinding(RemoteHostSetting, RemoteHostSetting)
         fEndpoint = New EndpointAddress(
             New Uri($"https://{RemoteHostSetting.LiteHttp.Address}:{RemoteHostSetting.LiteHttp.Port}/expand/{RemoteHostSetting.DbCode}/x/{GetType(T).Name}"),
             New DnsEndpointIdentity(RemoteHostSetting.Certificate.GetCertificate.GetNameInfo(System.Security.Cryptography.X509Certificates.X509NameType.DnsName, False)))
-        Dim tmp As ChannelFactory(Of T) = New ChannelFactory(Of T)(fBinding, fEndpoint)
-        For Each op In tmp.Endpoint.Contract.Operations
+        Dim newFactory As ChannelFactory(Of T) = New ChannelFactory(Of T)(fBinding, fEndpoint)
+        For Each op In newFactory.Endpoint.Contract.Operations
             Dim OperationSerializerBehavior = op.Behaviors.Find(Of DataContractSerializerOperationBehavior)()
             If OperationSerializerBehavior IsNot Nothing Then
                 ' Raised so large object graphs do not exceed the serializer's item limit.
@@ -128,18 +127,18 @@ Public MustInherit Class RemoteObjectBase(Of T As {Class, IBaseService, IDisposa
 
         ' Gives "version|hardwareKey|sessionId|userId|username|". While disposing it becomes
         ' "...|username||true".
-        tmp.Credentials.UserName.UserName = String.Format("{0}|{1}|{2}|{3}", ConnectionKey, Credentials.UserId, Credentials.Username, If(IsDisposing, "|true", String.Empty))
-        tmp.Credentials.UserName.Password = Credentials.Password
+        newFactory.Credentials.UserName.UserName = String.Format("{0}|{1}|{2}|{3}", ConnectionKey, Credentials.UserId, Credentials.Username, If(IsDisposing, "|true", String.Empty))
+        newFactory.Credentials.UserName.Password = Credentials.Password
         ' The same configured certificate serves as the client certificate and as the default
         ' service certificate. The server certificate is checked by CustomCertificateValidator.
-        tmp.Credentials.ClientCertificate.Certificate = New System.Security.Cryptography.X509Certificates.X509Certificate2(Convert.FromBase64String(fRemoteHostSetting.Certificate.Data), fRemoteHostSetting.Certificate.PlainPassword)
-        tmp.Credentials.ServiceCertificate.DefaultCertificate = New System.Security.Cryptography.X509Certificates.X509Certificate2(Convert.FromBase64String(fRemoteHostSetting.Certificate.Data), fRemoteHostSetting.Certificate.PlainPassword)
-        tmp.Credentials.ServiceCertificate.Authentication.CertificateValidationMode = ServiceModel.Security.X509CertificateValidationMode.Custom
-        tmp.Credentials.ServiceCertificate.Authentication.CustomCertificateValidator = New CustomCertificateValidator()
+        newFactory.Credentials.ClientCertificate.Certificate = New System.Security.Cryptography.X509Certificates.X509Certificate2(Convert.FromBase64String(fRemoteHostSetting.Certificate.Data), fRemoteHostSetting.Certificate.PlainPassword)
+        newFactory.Credentials.ServiceCertificate.DefaultCertificate = New System.Security.Cryptography.X509Certificates.X509Certificate2(Convert.FromBase64String(fRemoteHostSetting.Certificate.Data), fRemoteHostSetting.Certificate.PlainPassword)
+        newFactory.Credentials.ServiceCertificate.Authentication.CertificateValidationMode = ServiceModel.Security.X509CertificateValidationMode.Custom
+        newFactory.Credentials.ServiceCertificate.Authentication.CustomCertificateValidator = New CustomCertificateValidator()
         ' The new factory is swapped in before the old one is closed. Errors from closing the old
         ' one are ignored.
         Dim previousFactory = fFactory
-        fFactory = tmp
+        fFactory = newFactory
 
         If previousFactory IsNot Nothing Then
             Try

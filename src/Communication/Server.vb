@@ -117,11 +117,11 @@ Public Class Server
     End Function
 
     Public Function GetServerSiteStatusAll() As List(Of ServerSiteStatus) Implements IServerAPI.GetServerSiteStatusAll
-        Dim sls As New List(Of ServerSiteStatus)
+        Dim statuses As New List(Of ServerSiteStatus)
         For Each site In fSites
-            sls.Add(Me.GetServerSiteStatus(site))
+            statuses.Add(Me.GetServerSiteStatus(site))
         Next
-        Return sls
+        Return statuses
     End Function
 
     ''' <summary>
@@ -163,9 +163,9 @@ Public Class Server
         ThreadPool.SetMinThreads(MinThreads, MinThreads)
         Using Setting = SettingsLease
 
-            Dim TS = Setting.Item
+            Dim Store = Setting.Item
             Dim NamedPipeBinding = BindingHelper.CreateNamedPipeBinding(Nothing)
-            Dim addr = Server.GetLocalServerAPIUri(TS.Service.ServiceName)
+            Dim addr = Server.GetLocalServerAPIUri(Store.Service.ServiceName)
             StatusServer.AddServiceEndpoint(GetType(IServerAPI), NamedPipeBinding, addr)
             StatusServer.Open()
         End Using
@@ -181,9 +181,9 @@ Public Class Server
         fSites.Clear()
         Using Setting = SettingsLease()
 
-            Dim S As IServerSettingStore = Setting.Item
+            Dim Store As IServerSettingStore = Setting.Item
             If fSettings Is Nothing Then Exit Sub
-            For Each SiteSetting In S.Sites
+            For Each SiteSetting In Store.Sites
 
                 ' Each site gets only its guid and reads its own settings later.
                 fSites.Add(New ServerSite(Me, SiteSetting.Guid))
@@ -214,26 +214,26 @@ Public Class Server
 
         RaiseLogInfo("Settings reloading...")
 
-        Dim NewtSettings As IServerSettingStore
+        Dim NewSettings As IServerSettingStore
         Using Lease = SettingsLease()
 
-            NewtSettings = Lease.Item.Reload()
+            NewSettings = Lease.Item.Reload()
 
             ' The new cache is installed before the old one is disposed, so later SettingsLease
-            ' calls get the reloaded store.
+            ' calls get the reloaded Store.
             Dim OldSettings = fSettings
-            fSettings = New DisposableCacheObject(Of IServerSettingStore)(NewtSettings)
+            fSettings = New DisposableCacheObject(Of IServerSettingStore)(NewSettings)
             OldSettings.Dispose()
         End Using
         Using Setting = SettingsLease()
 
-            Dim S = Setting.Item
+            Dim Store = Setting.Item
             Dim i As Integer = 0
             ' i only advances when a site is kept, because Remove shifts the next site into slot
             ' i.
             While i <= fSites.Count - 1
                 Dim lSite = fSites(i)
-                If S.Sites.Where(Function(item) item.Guid = lSite.SiteGuid).FirstOrDefault() Is Nothing Then
+                If Store.Sites.Where(Function(item) item.Guid = lSite.SiteGuid).FirstOrDefault() Is Nothing Then
                     RaiseLogInfo($"site ({lSite.SiteGuid}) is not found in current settings, will be stopped and removed from server")
                     lSite.Stop(True)
                     fSites.Remove(lSite)
@@ -242,7 +242,7 @@ Public Class Server
                 End If
             End While
 
-            For Each SiteSetting In S.Sites
+            For Each SiteSetting In Store.Sites
                 If Not Me.HasSite(SiteSetting.Guid) Then
                     RaiseLogInfo($"site ({SiteSetting.SiteCode}) has been added to the server configuration")
                     fSites.Add(New ServerSite(Me, SiteSetting.Guid))

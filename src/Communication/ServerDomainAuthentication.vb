@@ -29,7 +29,7 @@ Namespace Communication
                 Identity = ExpandLoginIdentity.Decode(RawIdentificationId)
 
                 SyncLock IdentityCache
-                    If IdentityCache.ContainsKey(Identity.RawIdentificationId) And Identity.Disconnect = False AndAlso PasswordCache(Identity.RawIdentificationId) = Expand.Security.Authentication.AuthenticationModule.HashPassword(PasswordSalt, Password) Then
+                    If IdentityCache.ContainsKey(Identity.RawIdentificationId) And Not Identity.Disconnect AndAlso PasswordCache(Identity.RawIdentificationId) = Expand.Security.Authentication.AuthenticationModule.HashPassword(PasswordSalt, Password) Then
                         If Now.Subtract(IdentityCache(Identity.RawIdentificationId).LastAuthCheckDate).TotalMinutes < 5 Then
                             xInfo(String.Format("{0} - Auth: {1} - Used cached Auth Token", DateTime.Now.ToString("HH:mm:ss"), Identity.Username))
                             Return
@@ -57,8 +57,8 @@ Namespace Communication
                             Result = AuthHelper.AuthenticateUser(UoW, Identity.Username, Password, Identity.HardwareKey, Identity.SessionId)
                         End If
 
-                        If Result.Result <> 0 Then
-                            If Result.Result = AuthenticateUserResult.AuthenticateUserStatusEnum.NotRegistered AndAlso Debugger.IsAttached = True Then
+                        If Result.Result <> AuthenticateUserResult.AuthenticateUserStatusEnum.Success Then
+                            If Result.Result = AuthenticateUserResult.AuthenticateUserStatusEnum.NotRegistered AndAlso Debugger.IsAttached Then
                                 Service.ServerSiteService.BmsService.Server.RegisterClient(Identity.HardwareKey, "Test", "Test", "127.0.0.1", "Test", "Test", Identity.Username, Password)
                                 Result = AuthHelper.AuthenticateUser(UoW, Identity.Username, Password, Identity.HardwareKey, Identity.SessionId)
                                 Return

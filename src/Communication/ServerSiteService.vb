@@ -87,7 +87,7 @@ Public Class ServerSiteService
             ' layer.
             _dbLayer = New DbLayer(GetSetting().ConnectionString, True, False)
             ' From here on, sessions made through DataModule.OnCreateSession come from this layer.
-            DataModule.OnCreateSession = Function(a) _dbLayer.GetSession()
+            DataModule.OnCreateSession = Function(userId) _dbLayer.GetSession()
             DataModule.OnGetSiteSetting = AddressOf fSite.GetSetting
             SmtpHelper.OnGetSettings = Function() GetSetting().Email
         End If

@@ -42,30 +42,28 @@ Public Class ServerSiteServiceWcfHost(Of T As ServerObjectBase, I As {Class, IBa
 
 
     Private Sub Init()
-        Dim setng As Core.Setting.IServerSiteSetting = fServer.ServerSiteService.GetSetting
+        Dim SiteSetting As Core.Setting.IServerSiteSetting = fServer.ServerSiteService.GetSetting
         ' The throttle goes in before the host is opened, because SetThrottle throws once the host
         ' is open. A throttle already present in the description is kept, and these values are
         ' then ignored.
-        SetThrottle(setng.ServiceMaxCalls, setng.ServiceMaxSessions, setng.ServiceMaxInstances)
+        SetThrottle(SiteSetting.ServiceMaxCalls, SiteSetting.ServiceMaxSessions, SiteSetting.ServiceMaxInstances)
 
         Dim uri As String = String.Format("https://{0}:{1}/expand/{2}/x/{3}",
-                                          setng.LiteHttpTransport.Address,
-                                          setng.LiteHttpTransport.Port, setng.SiteCode, Me.ServiceContractType.Name)
-        fServer.ServerSiteService.LogInfo(Me.ServiceContractType.Name, $"site ({setng.SiteCode}) {Me.ServiceContractType.Name} service Http Binding Initializing (proposed uri {uri})")
+                                          SiteSetting.LiteHttpTransport.Address,
+                                          SiteSetting.LiteHttpTransport.Port, SiteSetting.SiteCode, Me.ServiceContractType.Name)
+        fServer.ServerSiteService.LogInfo(Me.ServiceContractType.Name, $"site ({SiteSetting.SiteCode}) {Me.ServiceContractType.Name} service Http Binding Initializing (proposed uri {uri})")
 
 
-        Dim HttpBinding As CustomBinding = BindingHelper.CreateNetHttpBinding(setng)
-        Dim addressHTTP As Uri = Nothing
-        addressHTTP = New Uri(uri)
+        Dim HttpBinding As CustomBinding = BindingHelper.CreateNetHttpBinding(SiteSetting)
+        Dim addressHTTP As New Uri(uri)
         Me.AddServiceEndpoint(Me.ServiceContractType, HttpBinding, addressHTTP)
-        fServer.ServerSiteService.LogInfo(Me.ServiceContractType.Name, $"site ({setng.SiteCode}) {Me.ServiceContractType.Name} service Https Binding Initialized ({addressHTTP.ToString})")
+        fServer.ServerSiteService.LogInfo(Me.ServiceContractType.Name, $"site ({SiteSetting.SiteCode}) {Me.ServiceContractType.Name} service Https Binding Initialized ({addressHTTP.ToString})")
 
 
-        Dim PipeBinding As NetNamedPipeBinding = BindingHelper.CreateNamedPipeBinding(setng)
-        Dim uriPIPE As Uri = Nothing
-        uriPIPE = BindingHelper.CreateNamedPipeUri(setng, Me.ServiceContractType)
+        Dim PipeBinding As NetNamedPipeBinding = BindingHelper.CreateNamedPipeBinding(SiteSetting)
+        Dim uriPIPE As Uri = BindingHelper.CreateNamedPipeUri(SiteSetting, Me.ServiceContractType)
         Me.AddServiceEndpoint(Me.ServiceContractType, PipeBinding, uriPIPE)
-        fServer.ServerSiteService.LogInfo(Me.ServiceContractType.Name, $"site ({setng.SiteCode}) {Me.ServiceContractType.Name} service NamedPipe Binding Initialized ({uriPIPE.ToString})")
+        fServer.ServerSiteService.LogInfo(Me.ServiceContractType.Name, $"site ({SiteSetting.SiteCode}) {Me.ServiceContractType.Name} service NamedPipe Binding Initialized ({uriPIPE.ToString})")
 
 
         ' This loop must run after both endpoints are added. Endpoints added later get neither the
@@ -87,7 +85,7 @@ Public Class ServerSiteServiceWcfHost(Of T As ServerObjectBase, I As {Class, IBa
         Next
 
         ' This is the certificate the service presents. It has to be set before the host opens.
-        Me.Credentials.ServiceCertificate.Certificate = setng.Certificate.GetCertificate
+        Me.Credentials.ServiceCertificate.Certificate = SiteSetting.Certificate.GetCertificate
         'Set Custom Auth Handler
         Me.Credentials.UserNameAuthentication.CustomUserNamePasswordValidator = New ServerDomainAuthentication(fServer)
         ' Without Custom mode, WCF ignores the validator set above and uses its default user-name
