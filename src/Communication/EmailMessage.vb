@@ -37,12 +37,12 @@ Public Class EmailMessage
         For Each addr In Recipients
             If addr IsNot Nothing Then
 
-                Dim t = EmailRecipient.RecipientTypes.To
+                Dim recipientType = EmailRecipient.RecipientTypes.To
                 If TypeOf addr Is EmailRecipient Then
-                    t = CType(addr, EmailRecipient).Type
+                    recipientType = CType(addr, EmailRecipient).Type
                 End If
 
-                Select Case t
+                Select Case recipientType
                     Case EmailRecipient.RecipientTypes.To
                         Me.To.Add(addr)
                     Case EmailRecipient.RecipientTypes.Cc
@@ -74,64 +74,64 @@ Public Class EmailMessage
     ''' never both.
     ''' </summary>
     Public Function ToMimeEmail() As MimeMessage
-        Dim mess As New MimeMessage()
-        mess.From.Add(Me.From.ToMimeEmailAddress())
-        Me.To.ForEach(Sub(addr) mess.To.Add(addr.ToMimeEmailAddress()))
-        Me.Cc.ForEach(Sub(addr) mess.Cc.Add(addr.ToMimeEmailAddress()))
-        Me.Bcc.ForEach(Sub(addr) mess.Bcc.Add(addr.ToMimeEmailAddress()))
-        mess.Priority = Me.MimePriority
-        mess.XPriority = Me.MimeXPriority
-        mess.Subject = Me.Subject
+        Dim message As New MimeMessage()
+        message.From.Add(Me.From.ToMimeEmailAddress())
+        Me.To.ForEach(Sub(addr) message.To.Add(addr.ToMimeEmailAddress()))
+        Me.Cc.ForEach(Sub(addr) message.Cc.Add(addr.ToMimeEmailAddress()))
+        Me.Bcc.ForEach(Sub(addr) message.Bcc.Add(addr.ToMimeEmailAddress()))
+        message.Priority = Me.MimePriority
+        message.XPriority = Me.MimeXPriority
+        message.Subject = Me.Subject
 
         ' Template headers are added only when TemplateId is above zero. CustomFields become one
         ' compact JSON object, for example {"name":"Ann","code":"7"}. A repeated key makes
         ' JObject.Add throw.
         If Me.TemplateId > 0 Then
-            mess.Headers.Add("X-MJ-TEMPLATEID", Me.TemplateId.ToString())
-            mess.Headers.Add("X-MJ-TEMPLATELANGUAGE", "1")
-            mess.Headers.Add("X-MAILJET-TRACKOPEN", "1")
-            mess.Headers.Add("X-MJ-TEMPLATEERRORREPORTING", "template-errors@mail.example")
+            message.Headers.Add("X-MJ-TEMPLATEID", Me.TemplateId.ToString())
+            message.Headers.Add("X-MJ-TEMPLATELANGUAGE", "1")
+            message.Headers.Add("X-MAILJET-TRACKOPEN", "1")
+            message.Headers.Add("X-MJ-TEMPLATEERRORREPORTING", "template-errors@mail.example")
             Dim vars As New JObject()
             For Each v In Me.CustomFields
                 vars.Add(New JProperty(v.Key, v.Value))
             Next
-            mess.Headers.Add("X-MJ-VARS", vars.ToString(Newtonsoft.Json.Formatting.None))
+            message.Headers.Add("X-MJ-VARS", vars.ToString(Newtonsoft.Json.Formatting.None))
         End If
 
-        Dim bb As New BodyBuilder
+        Dim builder As New BodyBuilder
         If Me.IsBodyHtml Then
-            bb.HtmlBody = Me.Body
+            builder.HtmlBody = Me.Body
         Else
-            bb.TextBody = Me.Body
+            builder.TextBody = Me.Body
         End If
 
         Me.Attachments.ForEach(Sub(att)
                                    ' Each attachment's MimeType must parse as a content type, or
                                    ' ContentType.Parse throws and no message is built.
-                                   bb.Attachments.Add(att.Name, att.GetAttachmentBytes(), ContentType.Parse(att.MimeType))
+                                   builder.Attachments.Add(att.Name, att.GetAttachmentBytes(), ContentType.Parse(att.MimeType))
                                End Sub)
-        mess.Body = bb.ToMessageBody
-        Return mess
+        message.Body = builder.ToMessageBody
+        Return message
     End Function
     ''' <summary>
     ''' This path uses Priority rather than the Mime priorities, and carries no template headers or
     ''' custom fields. A delivery notice is requested only on failure.
     ''' </summary>
     Public Function ToNetEmail() As System.Net.Mail.MailMessage
-        Dim mess As New System.Net.Mail.MailMessage()
-        mess.From = Me.From.ToNetEmailAddress()
-        Me.To.ForEach(Sub(EmailAddress) mess.To.Add(EmailAddress.ToNetEmailAddress))
-        Me.Cc.ForEach(Sub(EmailAddress) mess.CC.Add(EmailAddress.ToNetEmailAddress))
-        Me.Bcc.ForEach(Sub(emailaddress) mess.Bcc.Add(emailaddress.ToNetEmailAddress))
-        mess.Priority = Me.Priority
-        mess.Subject = Me.Subject
-        mess.Body = Me.Body
-        mess.IsBodyHtml = Me.IsBodyHtml
-        mess.DeliveryNotificationOptions = Net.Mail.DeliveryNotificationOptions.OnFailure
+        Dim message As New System.Net.Mail.MailMessage()
+        message.From = Me.From.ToNetEmailAddress()
+        Me.To.ForEach(Sub(addr) message.To.Add(addr.ToNetEmailAddress))
+        Me.Cc.ForEach(Sub(addr) message.CC.Add(addr.ToNetEmailAddress))
+        Me.Bcc.ForEach(Sub(addr) message.Bcc.Add(addr.ToNetEmailAddress))
+        message.Priority = Me.Priority
+        message.Subject = Me.Subject
+        message.Body = Me.Body
+        message.IsBodyHtml = Me.IsBodyHtml
+        message.DeliveryNotificationOptions = Net.Mail.DeliveryNotificationOptions.OnFailure
         Me.Attachments.ForEach(Sub(Attachment)
-                                   mess.Attachments.Add(Attachment.ToNetAttachment())
+                                   message.Attachments.Add(Attachment.ToNetAttachment())
                                End Sub)
-        Return mess
+        Return message
     End Function
 
     Public Property Attachments As List(Of EmailAttachment)

@@ -204,7 +204,6 @@ Public Class ExpandSelectedDataV3
     Public Shadows Function HasMorePages(ByVal SelectStatement As ExpandSelectStatementV3, StatementResult As SelectStatementResult) As Boolean
         If SelectStatement Is Nothing Then Throw New InvalidOperationException("HasMorePages SelectStatement was null")
         If StatementResult Is Nothing Then Throw New InvalidOperationException("HasMorePages StatementResult was null")
-        Dim HasMore As Boolean = False
         Dim actualStatementSkip As Integer = SelectStatement.Skip
         Dim actualSelectStatementRowCount As Integer = StatementResult.Rows.Length
         Dim actualStatementRowCountSum As Integer = actualStatementSkip + actualSelectStatementRowCount
@@ -215,10 +214,7 @@ Public Class ExpandSelectedDataV3
         ' to 10000, which is not 12000, so the result is True. Skip 10000 with 2000 rows is a
         ' short page, so it is False. A statement whose top differs from PageAmount never reports
         ' more pages.
-        If statementTopSelectedRecords = pageAmount AndAlso actualSelectStatementRowCount = statementTopSelectedRecords AndAlso actualStatementRowCountSum <> totalActualTopSelectedRecords Then
-            HasMore = True
-        End If
-        Return HasMore
+        Return statementTopSelectedRecords = pageAmount AndAlso actualSelectStatementRowCount = statementTopSelectedRecords AndAlso actualStatementRowCountSum <> totalActualTopSelectedRecords
     End Function
 
 

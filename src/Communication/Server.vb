@@ -220,7 +220,7 @@ Public Class Server
             NewSettings = Lease.Item.Reload()
 
             ' The new cache is installed before the old one is disposed, so later SettingsLease
-            ' calls get the reloaded Store.
+            ' calls get the reloaded store.
             Dim OldSettings = fSettings
             fSettings = New DisposableCacheObject(Of IServerSettingStore)(NewSettings)
             OldSettings.Dispose()

@@ -23,7 +23,7 @@ Public Class ServerSiteServiceOwinServer
         Dim url As String = $"http://{Settings.HttpTransport.Address}:{Settings.HttpTransport.Port}/"
         url = url.Replace("0.0.0.0", "+")
         WebOptions.Urls.Add(url)
-        Me.LogInfo($"site ({url.ToString()}) {"Owin/SignalR"} service Initialized")
+        Me.LogInfo($"site ({url}) Owin/SignalR service Initialized")
     End Sub
 
     Public Sub Start()

@@ -82,7 +82,7 @@ Public Class SmtpHelper
     End Property
 
     Private Shared Function EnqueueMessage(Settings As IEmailSetting, email As EmailMessage) As Guid
-        Dim mail = CreateEmailMessageItem(email, True)
+        CreateEmailMessageItem(email, True)
         ProcessEmailQueue()
 
         Return email.MessageId
@@ -159,10 +159,10 @@ Public Class SmtpHelper
 
     Private Shared Async Function ProcessEmailTask(emailItem As EmailMessageItem, Optional settings As IEmailSetting = Nothing) As Task
         If settings Is Nothing Then settings = GetSettings()
-        Dim IEmail = emailItem.GetEmailMessage()
+        Dim email = emailItem.GetEmailMessage()
         Dim session = emailItem.ISession
         Try
-            Dim mimeEmail = IEmail.ToMimeEmail
+            Dim mimeEmail = email.ToMimeEmail
             Dim mbAddress = TryCast(mimeEmail.From(0), MimeKit.MailboxAddress)
             ' The original From moves to Reply-To so replies still reach the author. From becomes
             ' the default address, keeping the author's name in the display name.
@@ -186,7 +186,7 @@ Public Class SmtpHelper
             If mimeEmail.To.Count = 0 Then
                 mimeEmail.To.Add(mbAddress)
             End If
-            Dim result = Await Send(IEmail.UserId, settings, mimeEmail)
+            Dim result = Await Send(email.UserId, settings, mimeEmail)
             If session IsNot Nothing Then
 
 
@@ -194,8 +194,8 @@ Public Class SmtpHelper
                 ' recorded.
                 Dim user As User = Nothing
                 Try
-                    If IEmail.UserId > 0 Then
-                        user = session.GetObjectByKey(Of User)(IEmail.UserId)
+                    If email.UserId > 0 Then
+                        user = session.GetObjectByKey(Of User)(email.UserId)
                     End If
                 Catch ex As Exception
 
@@ -218,7 +218,7 @@ Public Class SmtpHelper
             End If
             If session IsNot Nothing Then session.Dispose()
         Catch ex As Exception
-            BmsErrorReport.ReportWithObjects(ex, New KeyValuePair(Of String, Object)("Email", IEmail), New KeyValuePair(Of String, Object)("Settings", settings))
+            BmsErrorReport.ReportWithObjects(ex, New KeyValuePair(Of String, Object)("Email", email), New KeyValuePair(Of String, Object)("Settings", settings))
             ' Marked processed with an error, so the queue never picks this row again.
             If emailItem IsNot Nothing Then
                 emailItem.IsError = True
@@ -232,8 +232,8 @@ Public Class SmtpHelper
 
     Private Shared Async Function Send(UserId As Integer, Settings As IEmailSetting, message As MimeMessage) As Task(Of SendResult)
         Dim logStream As MemoryStream
-        Dim fLastCommand As String
-        Dim fAllLogs As String
+        Dim lastCommand As String
+        Dim allLogs As String
 
         Dim bytesSent As Long
         Dim smtp As MailKit.Net.Smtp.SmtpClient
@@ -244,14 +244,13 @@ Public Class SmtpHelper
             Throw New SmtpException("Invalid or Missing Email Settings provided" & Environment.NewLine & Settings.ToString)
         End If
         logStream = New MemoryStream()
-        fLastCommand = ""
-        fAllLogs = ""
+        lastCommand = ""
+        allLogs = ""
         bytesSent = 0
 
         smtp = New MailKit.Net.Smtp.SmtpClient(New MailKit.ProtocolLogger(logStream, False))
 
         Try
-            Dim totalSent As Long
             Dim totalSize As Long
             ' Accepts the server certificate only when there are no policy errors.
             smtp.ServerCertificateValidationCallback = New RemoteCertificateValidationCallback(Function(s As Object, c As X509Certificate, h As X509Chain, e As SslPolicyErrors) e = SslPolicyErrors.None)
@@ -259,9 +258,8 @@ Public Class SmtpHelper
             smtp.Connect(Settings.SmtpServerAddress, Settings.SmtpPort, If(Settings.UseTLS, SecureSocketOptions.StartTls, SecureSocketOptions.None))
             smtp.Authenticate(Settings.SmtpUsername, Settings.SmtpPlainPassword)
 
-            AddHandler smtp.MessageSent, Sub(o As Object, e As MailKit.MessageSentEventArgs) fLastCommand = e.Response
+            AddHandler smtp.MessageSent, Sub(o As Object, e As MailKit.MessageSentEventArgs) lastCommand = e.Response
 
-            totalSent = 0
             totalSize = 0
             ' MailKit reports the bytes sent so far (with the total when it knows it), so the last
             ' report is the size of the message.
@@ -291,13 +289,13 @@ Public Class SmtpHelper
                         Truncating = True
                         ' Added here only, because Truncating is already set and the append below
                         ' skips this line.
-                        fAllLogs &= line & Environment.NewLine
-                        fAllLogs &= $"<truncated Base64 data>{Environment.NewLine}"
+                        allLogs &= line & Environment.NewLine
+                        allLogs &= $"<truncated Base64 data>{Environment.NewLine}"
                     End If
                     ' Reset before the append, so the boundary line itself is kept.
                     If line.StartsWith("C: --") Then Truncating = False
                     If Not Truncating Then
-                        fAllLogs &= line & Environment.NewLine
+                        allLogs &= line & Environment.NewLine
                     End If
                 End While
             End Using
@@ -307,7 +305,7 @@ Public Class SmtpHelper
             End If
         End Try
 
-        Return New SendResult With {.AllLogs = fAllLogs, .BytesSent = bytesSent}
+        Return New SendResult With {.AllLogs = allLogs, .BytesSent = bytesSent}
     End Function
 
 

@@ -24,35 +24,35 @@ Public Class AuthenticationAttribute
 
             'get Session Token from Request
             Dim SessionToken As String = request.Headers("Session-Token")
-            XInfo((String.Format("{0} - Authorising Connection", DateTime.Now.ToString("HH:mm:ss"))))
+            XInfo(String.Format("{0} - Authorising Connection", DateTime.Now.ToString("HH:mm:ss")))
 
             ' A missing header gives Nothing, which VB's = "" treats as equal, so it is refused
             ' here too.
             If SessionToken = "" Then Return False
 
-            Dim st As Guid
-            If Not Guid.TryParse(SessionToken, st) Then Return False
+            Dim sessionGuid As Guid
+            If Not Guid.TryParse(SessionToken, sessionGuid) Then Return False
 
             ' The session is disposed even when the method returns from inside the Using block.
-            Using ss As Expand.Data.ExpandSession = SystemHub.SessionProvider.CreateSession
-                Dim sessn As Expand.Data.Objects.UserSession = ss.FindObject(Of Expand.Data.Objects.UserSession)(New DevExpress.Data.Filtering.BinaryOperator(Expand.Data.Objects.UserSession.Fields.GUID, New DevExpress.Data.Filtering.OperandValue(st), DevExpress.Data.Filtering.BinaryOperatorType.Equal))
-                If sessn Is Nothing Then
+            Using session As Expand.Data.ExpandSession = SystemHub.SessionProvider.CreateSession
+                Dim userSession As Expand.Data.Objects.UserSession = session.FindObject(Of Expand.Data.Objects.UserSession)(New DevExpress.Data.Filtering.BinaryOperator(Expand.Data.Objects.UserSession.Fields.GUID, New DevExpress.Data.Filtering.OperandValue(sessionGuid), DevExpress.Data.Filtering.BinaryOperatorType.Equal))
+                If userSession Is Nothing Then
                     Return False
                 End If
 
 
-                XInfo((String.Format("{0} - AuthoriseHubConnection", DateTime.Now.ToString("HH:mm:ss"))))
+                XInfo(String.Format("{0} - AuthoriseHubConnection", DateTime.Now.ToString("HH:mm:ss")))
                 Dim env = request.Environment
                 ' AuthorizeHubMethodInvocation reads the principal back under the same
                 ' "server.User" key, so both keys must match.
-                env("server.User") = New System.Security.Claims.ClaimsPrincipal(CType(New ConnectedUser(sessn.Username.ToLower, Expand.Security.SecuritySystem.GetInfo(sessn.UserId, False)), System.Security.Principal.IIdentity))
+                env("server.User") = New System.Security.Claims.ClaimsPrincipal(CType(New ConnectedUser(userSession.Username.ToLower, Expand.Security.SecuritySystem.GetInfo(userSession.UserId, False)), System.Security.Principal.IIdentity))
 
                 Return True
             End Using
 
 
         Catch ex As Exception
-            XInfo((String.Format("{0} - Error Authorising Connection: {1}", DateTime.Now.ToString("HH:mm:ss"), ex.Message)))
+            XInfo(String.Format("{0} - Error Authorising Connection: {1}", DateTime.Now.ToString("HH:mm:ss"), ex.Message))
             Return False
         End Try
     End Function
@@ -62,12 +62,12 @@ Public Class AuthenticationAttribute
     ''' </summary>
     Public Overrides Function AuthorizeHubMethodInvocation(hubIncomingInvokerContext As Hubs.IHubIncomingInvokerContext, appliesToMethod As Boolean) As Boolean
         Try
-            XInfo((String.Format("{0} - Authorising Method: {1}", DateTime.Now.ToString("HH:mm:ss"), hubIncomingInvokerContext.MethodDescriptor.Name)))
+            XInfo(String.Format("{0} - Authorising Method: {1}", DateTime.Now.ToString("HH:mm:ss"), hubIncomingInvokerContext.MethodDescriptor.Name))
             Dim env = hubIncomingInvokerContext.Hub.Context.Request.Environment
             ' If the key is missing or holds no ClaimsPrincipal, the lines below throw, and the
             ' catch refuses the call.
             Dim User As System.Security.Claims.ClaimsPrincipal = TryCast(env("server.User"), System.Security.Claims.ClaimsPrincipal)
-            XInfo((String.Format("{0} - Authorising Method: {1}", DateTime.Now.ToString("HH:mm:ss"), User.Identity.Name)))
+            XInfo(String.Format("{0} - Authorising Method: {1}", DateTime.Now.ToString("HH:mm:ss"), User.Identity.Name))
             If Not User.Identity.IsAuthenticated Then Return False 'user is not logged in
 
             ' The context is rebuilt over the same environment that holds "server.User".
@@ -75,7 +75,7 @@ Public Class AuthenticationAttribute
 
             Return True
         Catch ex As Exception
-            XInfo((String.Format("{0} - Error Authorising Method: {1}", DateTime.Now.ToString("HH:mm:ss"), ex.Message)))
+            XInfo(String.Format("{0} - Error Authorising Method: {1}", DateTime.Now.ToString("HH:mm:ss"), ex.Message))
             Return False
         End Try
     End Function

@@ -291,20 +291,20 @@ Namespace Communication.SignalR
 
         Public Async Function SendMessage(message As ChatMessageModel) As Task(Of Boolean) Implements ISystemServerHub.SendMessage
 
-            Dim toConnections As New List(Of ConnectedUser)
+            Dim recipients As New List(Of ConnectedUser)
 
             Dim offlineRecipient As New List(Of String)
 
             If message.ToGroup <> Guid.Empty Then
 
                 If CurrentGroups.ContainsKey(message.ToGroup) Then
-                    toConnections.AddRange(CurrentGroups(message.ToGroup))
+                    recipients.AddRange(CurrentGroups(message.ToGroup))
                 End If
 
             ElseIf Not String.IsNullOrEmpty(message.ToUser) Then
 
                 If CurrentUsers.ContainsKey(message.ToUser) Then
-                    toConnections.Add(CurrentUsers(message.ToUser))
+                    recipients.Add(CurrentUsers(message.ToUser))
                 Else
 
                     offlineRecipient.Add(message.ToUser)
@@ -313,13 +313,13 @@ Namespace Communication.SignalR
 
             End If
 
-            If toConnections.Count > 0 Then
+            If recipients.Count > 0 Then
 
-                Dim connectionsId As New List(Of String)
+                Dim connectionIds As New List(Of String)
                 Dim usernames As New List(Of String)
-                For Each con In toConnections
-                    connectionsId.AddRange(con.Connections)
-                    usernames.Add(con.Username)
+                For Each recipient In recipients
+                    connectionIds.AddRange(recipient.Connections)
+                    usernames.Add(recipient.Username)
                 Next
 
                 Using uow As ExpandSession = SessionProvider.CreateSession(-1)
@@ -332,7 +332,7 @@ Namespace Communication.SignalR
                 End Using
 
                 message.From = CurrentUser.User.Username
-                Await Clients.Clients(connectionsId).ChatMessage(message)
+                Await Clients.Clients(connectionIds).ChatMessage(message)
                 Return True
             Else
 
