@@ -21,7 +21,7 @@ Public Class CacheSelectStatementManager
     End Function
 
     Public Function GetLock(selectstatement As DevExpress.Xpo.DB.SelectStatement) As Object
-        Dim sql = $"{selectstatement.ToString}"
+        Dim sql = selectstatement.ToString
         Dim fTableName = selectstatement.Table.Name
         If Not IsCachedTable(fTableName) Then Return Nothing
         Dim fTableLock As Hashtable = CType(SyncLockData(fTableName), Hashtable)

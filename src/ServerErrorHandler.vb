@@ -28,11 +28,8 @@ Public Class ServiceErrorHandler
         ' An existing FaultException keeps the fault WCF already built; only other exceptions
         ' are replaced below.
         If TypeOf ([error]) Is FaultException Then Return
-        Dim messageFault As MessageFault = Nothing
         ' Only the exception message is carried into the fault, not its type or stack trace.
-        Dim faultException = New FaultException([error].Message)
-
-        messageFault = faultException.CreateMessageFault()
+        Dim messageFault = New FaultException([error].Message).CreateMessageFault()
         ' Every converted fault uses this fixed action URI.
         fault = Message.CreateMessage(version, messageFault, "http://expand/FaultAction")
     End Sub

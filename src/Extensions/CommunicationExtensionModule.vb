@@ -117,8 +117,7 @@ Public Module CommunicationExtensionModule
         If Not GetType(IActivitiesObject).IsAssignableFrom(obj.GetType) Then
             Throw New InvalidOperationException("SetAwaiting must be used with an object that implements IActivitiesObject")
         End If
-        Dim fActivitiesObject = CType(obj, BaseObject)
-        Return CommunicationModule.CurrentBmsClient.SetAwaitingUser(fActivitiesObject.GetType, fActivitiesObject.GetID, Reason, 0)
+        Return CommunicationModule.CurrentBmsClient.SetAwaitingUser(obj.GetType, obj.GetID, Reason, 0)
     End Function
 
     <System.Runtime.CompilerServices.Extension>
@@ -126,8 +125,7 @@ Public Module CommunicationExtensionModule
         If Not GetType(IActivitiesObject).IsAssignableFrom(obj.GetType) Then
             Throw New InvalidOperationException("ClearAwaiting must be used with an object that implements IActivitiesObject")
         End If
-        Dim fActivitiesObject = CType(obj, BaseObject)
-        Return CommunicationModule.CurrentBmsClient.ClearAwaitingUser(fActivitiesObject.GetType, fActivitiesObject.GetID, AllAwaitingUsers, 0)
+        Return CommunicationModule.CurrentBmsClient.ClearAwaitingUser(obj.GetType, obj.GetID, AllAwaitingUsers, 0)
     End Function
 
     <System.Runtime.CompilerServices.Extension>

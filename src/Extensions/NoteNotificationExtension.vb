@@ -11,7 +11,6 @@ Namespace Extensions
         Public Function GetNotificationText(Note As Note, Optional AdditionalText As String = "") As String
             Dim sb As New Text.StringBuilder
 
-            Dim NotificationText As String = String.Empty
 
             If Note.ISession IsNot Nothing Then
                 ' The header line is added only when ISession is set; the rest of the text does
@@ -54,13 +53,13 @@ Namespace Extensions
                 For Each NoteReply As Note In Replies
                     If NoteReply IsNot Note Then
                         sb.AppendLine(String.Format("Created {0:ddd dd-MMM-yy HH:mm} by {1}", NoteReply.CreatedOn, NoteReply.CreatedBy?.DisplayName))
-                        sb.AppendLine(String.Format("{0}", NoteReply.Notes))
+                        sb.AppendLine(NoteReply.Notes)
                         sb.AppendLine("-".PadRight(50, "-"))
                     End If
                 Next
 
                 sb.AppendLine(String.Format("Created {0:ddd dd-MMM-yy HH:mm} by {1}", Note.ParentNote.CreatedOn, Note.ParentNote.CreatedBy?.DisplayName))
-                sb.AppendLine(String.Format("{0}", Note.ParentNote.Notes))
+                sb.AppendLine(Note.ParentNote.Notes)
                 sb.AppendLine()
             End If
 
@@ -77,7 +76,6 @@ Namespace Extensions
                 Return ""
             End If
 
-            Dim NotificationText As String = String.Empty
 
             If VSQ.ISession IsNot Nothing Then
                 sb.AppendLine(String.Format("{0} of {1} is notifying you about a Service Qualification for Sale {2} within BMS", VSQ.ISession.GetCurrentUser.Fullname, VSQ.ISession.GetCurrentUser.Dealer?.TradingName, VSQ.Sale.ID))
@@ -133,7 +131,7 @@ Namespace Extensions
 
             If Not String.IsNullOrEmpty(VSQ.Sale.Comments) Then
                 sb.AppendLine("Sale Description: ")
-                sb.AppendLine(String.Format("{0}", VSQ.Sale.Comments))
+                sb.AppendLine(VSQ.Sale.Comments)
                 sb.AppendLine()
             End If
 
@@ -361,13 +359,13 @@ Namespace Extensions
                     For Each NoteReply As Note In Replies
                         If NoteReply IsNot Note Then
                             NotificationDetail.AppendLine(String.Format("<b>Reply created {0:ddd dd-MMM-yy HH:mm} by {1}</b>", NoteReply.CreatedOn, HtmlText(NoteReply.CreatedBy?.DisplayName)))
-                            NotificationDetail.Append(String.Format("{0}", HtmlText(NoteReply.Notes)))
+                            NotificationDetail.Append(HtmlText(NoteReply.Notes))
                             NotificationDetail.AppendLine("<hr/>")
                         End If
                     Next
 
                     NotificationDetail.AppendLine(String.Format("<b>Original note created {0:ddd dd-MMM-yy HH:mm} by {1}</b>", Note.ParentNote.CreatedOn, HtmlText(Note.ParentNote.CreatedBy?.DisplayName)))
-                    NotificationDetail.AppendLine(String.Format("{0}", HtmlText(Note.ParentNote.Notes)))
+                    NotificationDetail.AppendLine(HtmlText(Note.ParentNote.Notes))
                     NotificationDetail.AppendLine()
                 End If
 
@@ -415,7 +413,7 @@ Namespace Extensions
             End Try
 
             ' A notification record is written only after the mailer reports success.
-            If success = True Then
+            If success Then
                 Try
                     Dim loadsession As Session
                     If Note.ISession IsNot Nothing Then

@@ -46,7 +46,7 @@ Public Module AuthenticationTokenModule
         End If
 
         If Not String.IsNullOrWhiteSpace(User.EmailAddress) AndAlso
-            Not DataModule.GetSiteSetting Is Nothing Then
+            DataModule.GetSiteSetting IsNot Nothing Then
 
             Dim fEmailMessage As New EmailMessage
             fEmailMessage.From = New EmailAddress(DataModule.GetSiteSetting.Email.DefaultSenderEmailAddress)
