@@ -451,10 +451,7 @@ Namespace DevExpress.Xpo.DB
                     Return ColumnTypeIn(tables, q.NodeAlias, q.ColumnName)
                 End If
                 If TypeOf op Is OperandProperty Then Return ColumnTypeIn(tables, rootAlias, CType(op, OperandProperty).PropertyName)
-                If TypeOf op Is QuerySubQueryContainer Then
-                    Dim sq = CType(op, QuerySubQueryContainer)
-                    Return DBColumnType.Boolean
-                End If
+                If TypeOf op Is QuerySubQueryContainer Then Return DBColumnType.Boolean
                 If TypeOf op Is OperandValue Then
                     Dim v = CType(op, OperandValue).Value
                     If v IsNot Nothing Then Return DBColumn.GetColumnType(v.GetType())

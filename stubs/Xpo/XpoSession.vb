@@ -432,7 +432,7 @@ Namespace DevExpress.Xpo
             For Each o In newOnes
                 Dim key = XPDictionary.GetInfo(o.GetType()).KeyProperty
                 If key IsNot Nothing AndAlso key.IsIdentity Then
-                    tags.Add(o, CObj(nextTag))
+                    tags.Add(o, nextTag)
                     nextTag += 1
                 End If
             Next
