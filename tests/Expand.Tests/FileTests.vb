@@ -193,22 +193,22 @@ Public Class FileTests
             Return chunk
         End Function
         ' Not used by the transfer classes.
-        Public Function CopyFile(a As String, b As String, Optional RetryCount As Integer = 0) As Boolean Implements IBmsClientIo.CopyFile
+        Public Function CopyFile(fromStorageRelativePath As String, toStorageRelativePath As String, Optional RetryCount As Integer = 0) As Boolean Implements IBmsClientIo.CopyFile
             Throw New NotSupportedException
         End Function
-        Public Function DeleteFile(a As String, Optional RetryCount As Integer = 0) As Boolean Implements IBmsClientIo.DeleteFile
+        Public Function DeleteFile(storageRelativePath As String, Optional RetryCount As Integer = 0) As Boolean Implements IBmsClientIo.DeleteFile
             Throw New NotSupportedException
         End Function
         Public Function FileExists(info As IFileInfo, Optional RetryCount As Integer = 0) As Boolean Implements IBmsClientIo.FileExists
             Throw New NotSupportedException
         End Function
-        Public Function FileList(a As String, Optional RetryCount As Integer = 0) As FolderFileInfo() Implements IBmsClientIo.FileList
+        Public Function FileList(storageRelativePath As String, Optional RetryCount As Integer = 0) As FolderFileInfo() Implements IBmsClientIo.FileList
             Throw New NotSupportedException
         End Function
-        Public Function GetFilePath(a As String, Optional RetryCount As Integer = 0) As String Implements IBmsClientIo.GetFilePath
+        Public Function GetFilePath(relativeStoragePath As String, Optional RetryCount As Integer = 0) As String Implements IBmsClientIo.GetFilePath
             Throw New NotSupportedException
         End Function
-        Public Function DownloadFileBegin(a As String, Optional RetryCount As Integer = 0) As DownloadFileInfo Implements IBmsClientIo.DownloadFileBegin
+        Public Function DownloadFileBegin(relativeStoragePath As String, Optional RetryCount As Integer = 0) As DownloadFileInfo Implements IBmsClientIo.DownloadFileBegin
             Throw New NotSupportedException
         End Function
         Public Function DownloadFileEnd(token As Guid, Optional RetryCount As Integer = 0) As Boolean Implements IBmsClientIo.DownloadFileEnd

@@ -148,25 +148,25 @@ Public Class HubTests
         Using t As New TestSite
             t.Server.AutoStart()
             Dim id = Guid.NewGuid
-            Dim annHub As IHubProxy = Nothing, benHub As IHubProxy = Nothing
-            Dim annGot As New Concurrent.BlockingCollection(Of String), benGot As New Concurrent.BlockingCollection(Of String)
-            Using ann = Connect(t, SignIn(t, "gina"), annHub, Sub(m) annGot.Add(m.Message)),
-                  ben = Connect(t, SignIn(t, "hugo"), benHub, Sub(m) benGot.Add(m.Message))
-                annHub.On(Of Guid, ConnectedUserModel)("GroupChatUserJoined", Sub(g, u) annGot.Add("joined " & u.Username))
-                annHub.On(Of Guid, ConnectedUserModel)("GroupChatUserLeft", Sub(g, u) annGot.Add("left " & u.Username))
-                benHub.On(Of Guid, List(Of ConnectedUserModel))("GroupChatStarted", Sub(g, users) benGot.Add(String.Join(",", users.Select(Function(u) u.Username))))
+            Dim ginaHub As IHubProxy = Nothing, hugoHub As IHubProxy = Nothing
+            Dim ginaGot As New Concurrent.BlockingCollection(Of String), hugoGot As New Concurrent.BlockingCollection(Of String)
+            Using gina = Connect(t, SignIn(t, "gina"), ginaHub, Sub(m) ginaGot.Add(m.Message)),
+                  hugo = Connect(t, SignIn(t, "hugo"), hugoHub, Sub(m) hugoGot.Add(m.Message))
+                ginaHub.On(Of Guid, ConnectedUserModel)("GroupChatUserJoined", Sub(g, u) ginaGot.Add("joined " & u.Username))
+                ginaHub.On(Of Guid, ConnectedUserModel)("GroupChatUserLeft", Sub(g, u) ginaGot.Add("left " & u.Username))
+                hugoHub.On(Of Guid, List(Of ConnectedUserModel))("GroupChatStarted", Sub(g, users) hugoGot.Add(String.Join(",", users.Select(Function(u) u.Username))))
 
-                Assert.True(annHub.Invoke(Of Boolean)("GroupChatStart", id).Result)
-                Assert.True(annHub.Invoke(Of Boolean)("GroupChatJoin", id, "hugo").Result)
-                Assert.Equal("gina,hugo", Take(benGot))
-                Assert.Equal("joined hugo", Take(annGot))
+                Assert.True(ginaHub.Invoke(Of Boolean)("GroupChatStart", id).Result)
+                Assert.True(ginaHub.Invoke(Of Boolean)("GroupChatJoin", id, "hugo").Result)
+                Assert.Equal("gina,hugo", Take(hugoGot))
+                Assert.Equal("joined hugo", Take(ginaGot))
 
-                Assert.True(annHub.Invoke(Of Boolean)("SendMessage", New ChatMessageModel With {.From = "gina", .ToGroup = id, .Message = "to all"}).Result)
-                Assert.Equal("to all", Take(annGot))
-                Assert.Equal("to all", Take(benGot))
+                Assert.True(ginaHub.Invoke(Of Boolean)("SendMessage", New ChatMessageModel With {.From = "gina", .ToGroup = id, .Message = "to all"}).Result)
+                Assert.Equal("to all", Take(ginaGot))
+                Assert.Equal("to all", Take(hugoGot))
 
-                Assert.True(benHub.Invoke(Of Boolean)("GroupChatLeave", id).Result)
-                Assert.Equal("left hugo", Take(annGot))
+                Assert.True(hugoHub.Invoke(Of Boolean)("GroupChatLeave", id).Result)
+                Assert.Equal("left hugo", Take(ginaGot))
             End Using
         End Using
     End Sub
@@ -175,31 +175,31 @@ Public Class HubTests
     Public Sub ShutdownAndNotificationsReachTheirRecipients()
         Using t As New TestSite
             t.Server.AutoStart()
-            Dim annHub As IHubProxy = Nothing, benHub As IHubProxy = Nothing
-            Dim annGot As New Concurrent.BlockingCollection(Of String), benGot As New Concurrent.BlockingCollection(Of String)
-            Using ann = Connect(t, SignIn(t, "ivan", superUser:=True), annHub), ben = Connect(t, SignIn(t, "jack"), benHub)
-                benHub.On(Of String, String)("ForceShutdown", Sub(admin, message) benGot.Add($"{admin}: {message}"))
-                annHub.On(Of String)("LookupDataChanged", Sub(dataType) annGot.Add(dataType))
-                benHub.On(Of String)("LookupDataChanged", Sub(dataType) benGot.Add(dataType))
+            Dim ivanHub As IHubProxy = Nothing, jackHub As IHubProxy = Nothing
+            Dim ivanGot As New Concurrent.BlockingCollection(Of String), jackGot As New Concurrent.BlockingCollection(Of String)
+            Using ivan = Connect(t, SignIn(t, "ivan", superUser:=True), ivanHub), jack = Connect(t, SignIn(t, "jack"), jackHub)
+                jackHub.On(Of String, String)("ForceShutdown", Sub(admin, message) jackGot.Add($"{admin}: {message}"))
+                ivanHub.On(Of String)("LookupDataChanged", Sub(dataType) ivanGot.Add(dataType))
+                jackHub.On(Of String)("LookupDataChanged", Sub(dataType) jackGot.Add(dataType))
 
-                annHub.Invoke("ForceShutdown", New List(Of String) From {"jack"}, "maintenance").Wait()
-                Assert.Equal("ivan: maintenance", Take(benGot))
-                annHub.Invoke("NotifyLookupDataModified", "Dealer").Wait()
-                Assert.Equal("Dealer", Take(annGot))
-                Assert.Equal("Dealer", Take(benGot))
+                ivanHub.Invoke("ForceShutdown", New List(Of String) From {"jack"}, "maintenance").Wait()
+                Assert.Equal("ivan: maintenance", Take(jackGot))
+                ivanHub.Invoke("NotifyLookupDataModified", "Dealer").Wait()
+                Assert.Equal("Dealer", Take(ivanGot))
+                Assert.Equal("Dealer", Take(jackGot))
 
-                annHub.On(Of SystemMessageModel)("SystemMessage", Sub(m) annGot.Add("system: " & m.Message))
-                benHub.On(Of SystemMessageModel)("SystemMessage", Sub(m) benGot.Add("system: " & m.Message))
-                annHub.Invoke("SendSystemMessage", New List(Of String) From {"jack"}, New SystemMessageModel With {.Message = "to jack"}).Wait()
-                Assert.Equal("system: to jack", Take(benGot))
-                annHub.Invoke("SendSystemMessageAllUsers", New SystemMessageModel With {.Message = "Server restarts at 18:00"}).Wait()
-                Assert.Equal("system: Server restarts at 18:00", Take(annGot))
-                Assert.Equal("system: Server restarts at 18:00", Take(benGot))
+                ivanHub.On(Of SystemMessageModel)("SystemMessage", Sub(m) ivanGot.Add("system: " & m.Message))
+                jackHub.On(Of SystemMessageModel)("SystemMessage", Sub(m) jackGot.Add("system: " & m.Message))
+                ivanHub.Invoke("SendSystemMessage", New List(Of String) From {"jack"}, New SystemMessageModel With {.Message = "to jack"}).Wait()
+                Assert.Equal("system: to jack", Take(jackGot))
+                ivanHub.Invoke("SendSystemMessageAllUsers", New SystemMessageModel With {.Message = "Server restarts at 18:00"}).Wait()
+                Assert.Equal("system: Server restarts at 18:00", Take(ivanGot))
+                Assert.Equal("system: Server restarts at 18:00", Take(jackGot))
 
                 ' Shutdowns, system messages and role changes are for administrators only.
-                Dim refused = {benHub.Invoke("ForceShutdown", New List(Of String) From {"ivan"}, "bye"), benHub.Invoke("ForceSystemWideShutdown", "bye"),
-                    benHub.Invoke("SendSystemMessageAllUsers", New SystemMessageModel With {.Message = "bye"}),
-                    benHub.Invoke("NotifySecurityRolesModified", New List(Of Integer) From {1})}
+                Dim refused = {jackHub.Invoke("ForceShutdown", New List(Of String) From {"ivan"}, "bye"), jackHub.Invoke("ForceSystemWideShutdown", "bye"),
+                    jackHub.Invoke("SendSystemMessageAllUsers", New SystemMessageModel With {.Message = "bye"}),
+                    jackHub.Invoke("NotifySecurityRolesModified", New List(Of Integer) From {1})}
                 For Each refusal In refused
                     Assert.Contains("administrator", Assert.ThrowsAny(Of AggregateException)(Sub() refusal.Wait()).InnerException.Message)
                 Next

@@ -234,7 +234,7 @@ Public Class ServiceTests
             Dim invoiceId = Create(t, Function(s) New SupplierCommissionInvoice(s))
             Edit(Of SupplierCommissionInvoice)(t, invoiceId, Sub(i) i.InvoiceAttachment = New Attachment(i.Session) With {
                 .LinkType = AttachmentType.SupplierCommissionInvoice, .LinkID = invoiceId, .FileLocation = "inv-1.csv", .Name = "inv 1", .FileExtension = ".csv"})
-            Dim folder = Path.Combine(t.Site.GetSetting().DataStoragePath, "attachments", "8", invoiceId.ToString)
+            Dim folder = Path.Combine(t.Site.GetSetting().DataStoragePath, "attachments", CInt(AttachmentType.SupplierCommissionInvoice).ToString, invoiceId.ToString)
             Directory.CreateDirectory(folder)
             File.WriteAllLines(Path.Combine(folder, "inv-1.csv"), {"sale id,amount,description", $"{saleId},12.50,March commission", "999,1.00,nobody"})
 
