@@ -4,14 +4,14 @@ Namespace Communication
 Public Class ExpandBinding
     Inherits CustomBinding
     Private _ReliableSession As ReliableSessionBindingElement
-    Private _FlowControl As TransactionFlowBindingElement
+    Private _TransactionFlow As TransactionFlowBindingElement
     Private _Security As SymmetricSecurityBindingElement
     Private _MessageEncoder As BinaryMessageEncodingBindingElement
     Private _Transport As HttpTransportBindingElement
 
     Public Sub New()
         MyBase.New()
-        Me._FlowControl = New TransactionFlowBindingElement
+        Me._TransactionFlow = New TransactionFlowBindingElement
         ' True turns on ordered delivery.
         Me._ReliableSession = New ReliableSessionBindingElement(True)
         Me._ReliableSession.FlowControlEnabled = True

@@ -19,7 +19,7 @@ Public Class FileTransferDownload
 		MyBase.New(RemoteFileServer, LocalStream, RemoteFileInfo)
 	End Sub
 
-	Private downloadFileInfo As FolderFileInfo
+	Private serverFileInfo As FolderFileInfo
 	Private MaxRetryCount As Integer = 3
 #End Region
 #Region "Task/Transfer/Processing"
@@ -60,16 +60,16 @@ Public Class FileTransferDownload
 			Threading.Interlocked.Exchange(Me.SessionBytesSent, 0)
 			' File info is fetched only once. Retries and resumes reuse it, and TotalBytes is set
 			' only here.
-			If Me.downloadFileInfo Is Nothing Then
-				Me.downloadFileInfo = Me.RemoteFileServer.GetFileInfo(Me.RemoteFileInfo, 0)
-				If Me.downloadFileInfo Is Nothing Then
+			If Me.serverFileInfo Is Nothing Then
+				Me.serverFileInfo = Me.RemoteFileServer.GetFileInfo(Me.RemoteFileInfo, 0)
+				If Me.serverFileInfo Is Nothing Then
 					Me.TransferException = New RemoteFileMissingException("File does not exist on the remote server, please contact the system administrator if should not be the case")
 					Me.State = FileTransferBase.FileTransferState.Failed
 					Return
 				End If
-				Me.TotalBytes = Me.downloadFileInfo.Size
+				Me.TotalBytes = Me.serverFileInfo.Size
 			End If
-			If downloadFileInfo IsNot Nothing Then
+			If serverFileInfo IsNot Nothing Then
 				Try
 					' The remote read offset is the local stream's position, so retries and resumes
 					' carry on after the bytes already written.

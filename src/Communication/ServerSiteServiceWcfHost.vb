@@ -134,16 +134,16 @@ End Class
 ''' assigned.
 ''' </summary>
 Public Class ServerSiteStatus
-    Private fIsStarted As Boolean
+    Private fIsOnline As Boolean
     Private fSiteGuid As Guid
 
     Private fStatusCode As ServerSiteStatusEnum
 
     Private fStatusDescription As String
 
-    Public Sub New(ByVal IsStarted As Boolean, ByVal StatusCode As ServerSiteStatusEnum, ByVal Description As String)
+    Public Sub New(ByVal IsOnline As Boolean, ByVal StatusCode As ServerSiteStatusEnum, ByVal Description As String)
         MyBase.New()
-        Me.IsOnline = IsStarted
+        Me.IsOnline = IsOnline
         Me.StatusCode = StatusCode
         Me.StatusDescription = Description
     End Sub
@@ -158,15 +158,12 @@ Public Class ServerSiteStatus
         Me.StatusDescription = ""
     End Sub
 
-    ''' <summary>
-    ''' This property is backed by fIsStarted; the constructor's IsStarted argument sets it.
-    ''' </summary>
     Public Property IsOnline() As Boolean
         Get
-            Return Me.fIsStarted
+            Return Me.fIsOnline
         End Get
         Set(ByVal value As Boolean)
-            Me.fIsStarted = value
+            Me.fIsOnline = value
         End Set
     End Property
 

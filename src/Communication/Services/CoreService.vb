@@ -775,10 +775,10 @@ Public Class CoreService
     Public Function SendEmail(EmailData As Byte()) As Boolean Implements ICoreService.SendEmail
         DemandBmsUser()
         Try
-            Dim s As Expand.Core.Setting.MemoryServerSiteSetting = Site.GetSetting
+            Dim setting As Expand.Core.Setting.MemoryServerSiteSetting = Site.GetSetting
             Dim eml As EmailMessage = CompressedSerialiser.Decompress(Of EmailMessage)(EmailData)
             eml.UserId = GetIdentity?.UserId
-            SmtpHelper.SendEmail(s.Email, eml)
+            SmtpHelper.SendEmail(setting.Email, eml)
             Return True
         Catch ex As Exception
             LogError("Error in SendEmail: " & ex.Message, ex)
@@ -789,9 +789,9 @@ Public Class CoreService
     Public Function SendEmailInternal(Email As EmailMessage) As Boolean
         DemandBmsUser()
         Try
-            Dim s As Expand.Core.Setting.MemoryServerSiteSetting = Site.GetSetting
+            Dim setting As Expand.Core.Setting.MemoryServerSiteSetting = Site.GetSetting
             Email.UserId = GetIdentity?.UserId
-            SmtpHelper.SendEmail(s.Email, Email)
+            SmtpHelper.SendEmail(setting.Email, Email)
             Return True
         Catch ex As Exception
             LogError("Error in SendEmail: " & ex.Message, ex)
