@@ -1018,7 +1018,7 @@ Public Class BmsClient
             ' and no call is made.
             If Security.SecuritySystem.IsSuperUser(CurrentUserID) Then
                 Using Channel = New Lease(Of IBmsService)(Me.ChannelPool)
-                    Return CType(Channel.Item, ICoreService).UpdateSchema(dontCreateIfFirstTableNotExist, tables)
+                    Return Channel.Item.UpdateSchema(dontCreateIfFirstTableNotExist, tables)
                 End Using
             End If
             Return UpdateSchemaResult.SchemaExists
@@ -1043,7 +1043,7 @@ Public Class BmsClient
         Catch : End Try
         Try
             If fSetting IsNot Nothing Then
-                CType(fSetting, BaseObject).Session.Dispose()
+                fSetting.Session.Dispose()
                 fSetting = Nothing
                 If fDataLayer IsNot Nothing Then fDataLayer.Dispose()
             End If

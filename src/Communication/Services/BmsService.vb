@@ -418,8 +418,8 @@ Namespace Communication.Services
             End Try
         End Function
         Public Function CheckVersion(VersionNumber As Long) As ClientUpdateInfo Implements IBmsService.CheckVersion
-            If ServerSiteService.Site.GetClientCurrentVersion() > VersionNumber Then
-                Return New ClientUpdateInfo With {.BaseDownloadUrl = ServerSiteService.Site.GetDownloadBaseUrl(), .FileName = "BMS-Client-" & GetVersion(Site.GetClientCurrentVersion()) & ".exe", .Description = String.Empty, .VersionNumber = Site.GetClientCurrentVersion()}
+            If Site.GetClientCurrentVersion() > VersionNumber Then
+                Return New ClientUpdateInfo With {.BaseDownloadUrl = Site.GetDownloadBaseUrl(), .FileName = "BMS-Client-" & GetVersion(Site.GetClientCurrentVersion()) & ".exe", .Description = String.Empty, .VersionNumber = Site.GetClientCurrentVersion()}
             Else
                 Return Nothing
             End If

@@ -53,7 +53,7 @@ Public Class CoreService
 
     Private Sub DemandBmsUser()
         Try
-            Dim t As DateTime = Now
+            Dim startTime As DateTime = Now
             If ServiceSecurityContext.Current IsNot Nothing AndAlso ServiceSecurityContext.Current.PrimaryIdentity IsNot Nothing Then
                 Dim li = ExpandLoginIdentity.Decode(ServiceSecurityContext.Current.PrimaryIdentity.Name)
                 If li.UserId = -1 Then
@@ -62,7 +62,7 @@ Public Class CoreService
             Else
                 Throw ServerError("Operation", New Exception("Connection not authorised, no database credentials were provided"))
             End If
-            xInfo("DemandBmsUser: " & Now.Subtract(t).TotalMilliseconds, "DemandBmsUser")
+            xInfo("DemandBmsUser: " & Now.Subtract(startTime).TotalMilliseconds, "DemandBmsUser")
         Catch ex As Exception
             Throw ServerError("DemandBmsUser", ex)
         End Try
@@ -174,8 +174,8 @@ Public Class CoreService
         End Try
     End Function
     Public Function CheckVersion(VersionNumber As Long) As ClientUpdateInfo Implements ICoreService.CheckVersion
-        If ServerSiteService.Site.GetClientCurrentVersion > VersionNumber Then
-            Return New ClientUpdateInfo With {.BaseDownloadUrl = ServerSiteService.Site.GetDownloadBaseUrl, .FileName = "BMS-Client-" & GetVersion(Site.GetClientCurrentVersion) & ".exe", .Description = String.Empty, .VersionNumber = Site.GetClientCurrentVersion}
+        If Site.GetClientCurrentVersion > VersionNumber Then
+            Return New ClientUpdateInfo With {.BaseDownloadUrl = Site.GetDownloadBaseUrl, .FileName = "BMS-Client-" & GetVersion(Site.GetClientCurrentVersion) & ".exe", .Description = String.Empty, .VersionNumber = Site.GetClientCurrentVersion}
         Else
             Return Nothing
         End If
